@@ -1,0 +1,13 @@
+Option Strict On
+Option Explicit On
+
+Imports GALVENO.HtmlAgilityPack
+Imports System.Security.Principal
+Imports System.Data.SqlClient
+Imports System.ServiceModel
+Imports System.Web.UI.WebControls
+
+Partial Public Class ArchiveConfigPage
+	Inherits BasePage
+
+End Class

@@ -1,0 +1,38 @@
+Imports System.DirectoryServices
+
+Module modActiveDirectory
+
+  Public Function GetDomainName() As String
+
+    Dim sDom As String = System.Security.Principal.WindowsIdentity.GetCurrent.Name
+    TraceUtils.WriteLine("xdom: " & sDom)
+    ' Keeps the text before the first backslash, so "CORP\svc" gives "CORP". Without a backslash
+    ' InStr gives 0 and Mid gets a length of -1, which throws.
+    sDom = Mid(sDom, 1, InStr(sDom, "\") - 1)
+    Return sDom
+  End Function
+
+  Public Function AuthenticateUser(ByVal strDomain As String, ByVal strLoginName As String, ByVal strPassword As String) As Boolean
+
+    Dim blnReturn As Boolean = False
+    Try
+      TraceUtils.WriteLine("sdom: " & strDomain)
+      Dim objDirEntry As New System.DirectoryServices.DirectoryEntry("LDAP://" & strDomain, strLoginName, strPassword)
+
+      Dim objSearcher As New System.DirectoryServices.DirectorySearcher(objDirEntry)
+      objSearcher.PageSize = 9000
+
+      Dim objResult As System.DirectoryServices.SearchResult = objSearcher.FindOne()
+
+      ' The outcome depends only on FindOne not throwing. Any exception, including network errors,
+      ' gives False.
+      blnReturn = True
+    Catch ex As Exception
+      blnReturn = False
+    End Try
+
+    Return blnReturn
+
+  End Function
+
+End Module
