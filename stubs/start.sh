@@ -1,0 +1,52 @@
+#!/usr/bin/env bash
+# Starts the portal on this machine: builds the solution, makes the sample setup where it is
+# missing, starts the hosts that stand in for the missing servers, then serves src/ with
+# fastcgi-mono-server4 behind nginx on 127.0.0.1:8080. Run data lives in run/ at the root.
+# Stop it with: bash stubs/stop.sh
+set -euo pipefail
+root=$(cd "$(dirname "$0")/.." && pwd)
+run="$root/run"
+mkdir -p "$run/nginx" "$run/logs"
+export MONO_IOMAP=all
+[ "${SKIP_BUILD:-}" = 1 ] || dotnet build "$root/GALVENOArchive.sln" -v q -nologo
+bash "$root/stubs/stop.sh" >/dev/null 2>&1 || true
+for s in "$root"/stubs/hosts/*.sh; do [ -e "$s" ] && bash "$s" "$run"; done
+cat > "$run/nginx/nginx.conf" <<CONF
+worker_processes 1;
+pid $run/nginx/nginx.pid;
+error_log $run/logs/nginx-error.log;
+events { worker_connections 256; }
+http {
+  access_log $run/logs/nginx-access.log;
+  client_body_temp_path $run/nginx/body;
+  fastcgi_temp_path $run/nginx/fastcgi;
+  proxy_temp_path $run/nginx/proxy;
+  uwsgi_temp_path $run/nginx/uwsgi;
+  scgi_temp_path $run/nginx/scgi;
+  include /etc/nginx/mime.types;
+  client_max_body_size 50m;
+  server {
+    listen 127.0.0.1:8080;
+    root $root/src;
+    index logon.aspx;
+    location ~ /(bin|obj|App_Data)/ { deny all; }
+    location / {
+      include /etc/nginx/fastcgi_params;
+      fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
+      fastcgi_param PATH_INFO "";
+      fastcgi_pass 127.0.0.1:9001;
+      fastcgi_read_timeout 600s;
+    }
+  }
+}
+CONF
+nohup fastcgi-mono-server4 /applications=/:"$root/src/" /socket=tcp:127.0.0.1:9001 \
+  /logfile="$run/logs/fastcgi.log" /loglevels=Standard > "$run/logs/fastcgi.out" 2>&1 &
+echo $! > "$run/fastcgi.pid"
+nginx -c "$run/nginx/nginx.conf"
+for i in $(seq 1 60); do
+  code=$(curl -s -o /dev/null -w '%{http_code}' http://127.0.0.1:8080/logon.aspx || true)
+  [ "$code" != 000 ] && [ "$code" != 502 ] && break
+  sleep 1
+done
+echo "The portal answers at http://127.0.0.1:8080/logon.aspx  (stop it with: bash stubs/stop.sh)"
