@@ -1,0 +1,1 @@
+' Stand-in for EAGetMail (see README.md): filled by its issue.

@@ -1,0 +1,1 @@
+' Stand-in for ExchangeStore (see README.md): filled by its issue.

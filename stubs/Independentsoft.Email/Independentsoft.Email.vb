@@ -1,0 +1,1 @@
+' Stand-in for Independentsoft.Email (see README.md): filled by its issue.

@@ -1,0 +1,1 @@
+' Stand-in for Independentsoft.Exchange (see README.md): filled by its issue.

@@ -1,0 +1,1 @@
+' Stand-in for Independentsoft.Pst (see README.md): filled by its issue.

@@ -1,0 +1,1 @@
+' Stand-in for OleDb (see README.md): filled by its issue.

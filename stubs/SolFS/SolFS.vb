@@ -1,0 +1,1 @@
+' Stand-in for SolFS (see README.md): filled by its issue.
