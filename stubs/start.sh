@@ -1,16 +1,28 @@
 #!/usr/bin/env bash
 # Starts the portal on this machine: builds the solution, makes the sample setup where it is
 # missing, starts the hosts that stand in for the missing servers, then serves src/ with
-# fastcgi-mono-server4 behind nginx on 127.0.0.1:8080. Run data lives in run/ at the root.
-# Stop it with: bash stubs/stop.sh
+# fastcgi-mono-server4 behind nginx on 127.0.0.1:8080. Run data lives in run/ at the root
+# (ARCHIVE_RUN names another folder). Stop it with: bash stubs/stop.sh
 set -euo pipefail
 root=$(cd "$(dirname "$0")/.." && pwd)
-run="$root/run"
-mkdir -p "$run/nginx" "$run/logs"
+run=${ARCHIVE_RUN:-$root/run}
+mkdir -p "$run/nginx" "$run/logs" "$run/mailpickup" "$run/temp" "$root/src/App_Data"
 export MONO_IOMAP=all
 [ "${SKIP_BUILD:-}" = 1 ] || dotnet build "$root/GALVENOArchive.sln" -v q -nologo
 bash "$root/stubs/stop.sh" >/dev/null 2>&1 || true
-for s in "$root"/stubs/hosts/*.sh; do [ -e "$s" ] && bash "$s" "$run"; done
+for s in "$root"/stubs/hosts/*.sh; do bash "$s" "$run"; done
+cat > "$root/src/App_Data/portal.config" <<CONF
+<appSettings>
+  <add key="XmlFilePath" value="$run/ci-archive.xml" />
+  <add key="ExchangeStorePath" value="$run/exchange" />
+  <add key="CIArchiveTempPath" value="$run/temp/" />
+</appSettings>
+CONF
+cat > "$root/src/App_Data/smtp.config" <<CONF
+<smtp deliveryMethod="SpecifiedPickupDirectory" from="archive@archive.test">
+  <specifiedPickupDirectory pickupDirectoryLocation="$run/mailpickup" />
+</smtp>
+CONF
 cat > "$run/nginx/nginx.conf" <<CONF
 worker_processes 1;
 pid $run/nginx/nginx.pid;
