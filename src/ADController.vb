@@ -6,11 +6,11 @@ Imports System.Collections.Generic
 Imports System.Collections.Specialized
 Imports GALVENO.Archive.DB.Master
 Imports System.Threading
-Imports GALVENO.HtmlAgilityPack
+Imports HtmlAgilityPack
 Imports System.IO
 Imports System.Net
 Imports Microsoft.SqlServer
-Imports Independentsoft.Webdav.Exchange
+Imports WebdavExchange = Independentsoft.Webdav.Exchange
 
 Public Class ADController
     Private _adController As String
@@ -168,7 +168,9 @@ Public Class ADController
         ' becomes "corp.local\svc", and "CORP\svc" is kept as it is. GetDomainController and
         ' CheckAdController below receive the unqualified parameter instead.
         If _userName.IndexOf("\") = -1 Then
-            _userName = _domainName + "\" + _userName
+            ' Mono's DirectoryEntry makes a simple LDAP bind, which takes DOMAIN\user only with the
+            ' NetBIOS domain; user@dns.domain names the same account there.
+            _userName = IIf(Type.GetType("Mono.Runtime") Is Nothing, _domainName + "\" + _userName, _userName + "@" + _domainName)
         End If
 
         Log.Info("ADController: " + exchangeServer)
@@ -285,7 +287,9 @@ Public Class ADController
                 Dim strAus As IPHostEntry = Dns.GetHostEntry(adServer)
                 Log.Info("Hostname AD-CONTROLLER: " + strAus.HostName)
 
-                Using rootDSE = New DirectoryEntry("LDAP://" + IIf(Not String.IsNullOrEmpty(adServer), adServer + "/", "") + "RootDSE", _userName, _password)
+                ' Mono's DirectoryEntry takes "RootDSE" for a DN (invalid); it reads the root DSE from a
+                ' path without a DN.
+                Using rootDSE = New DirectoryEntry("LDAP://" + IIf(Not String.IsNullOrEmpty(adServer), adServer + "/", "") + IIf(Type.GetType("Mono.Runtime") Is Nothing, "RootDSE", ""), _userName, _password)
                     rootDSE.RefreshCache()
                     _domainConfigurationPath = rootDSE.Properties("configurationNamingContext")(0).ToString()
                     Log.Info("domainConfigurationPath: " & _domainConfigurationPath)
@@ -376,6 +380,9 @@ Public Class ADController
             ' be empty or end with a comma to keep a valid chain of names. Children.Find throws
             ' when nothing matches, and that surfaces as ExchangeException.
             Dim searcher As New DirectorySearcher(_configurationADEntry.Children.Find(UseOnlyThisExchange & "cn=Microsoft Exchange,cn=Services"), "(objectClass=msExchPrivateMDB)")
+            ' Mono's Children.Find gives an entry without the parent's credentials, and its search
+            ' binds anonymously.
+            searcher.SearchRoot.Username = _userName : searcher.SearchRoot.Password = _password
             searcher.SearchScope = SearchScope.Subtree
             ' A nonzero PageSize turns on paged searching, so every result is returned even when
             ' the server limits the size of each page.
@@ -936,9 +943,9 @@ Public Class ADController
     End Function
     Public Function GetUserByDistinguishedName(distinguishedName As String) As User
         Dim rootADEntry As DirectoryEntry
-        Dim docheck As Boolean = _userName.Contains("\")
-        ' Init always leaves a backslash in _userName, so after construction the first branch is
-        ' the one taken.
+        Dim docheck As Boolean = _userName.Contains("\") OrElse _userName.Contains("@")
+        ' Init always leaves a backslash (under Mono an "@") in _userName, so after construction
+        ' the first branch is the one taken.
         If docheck Then
             rootADEntry = New DirectoryEntry("LDAP://" + IIf(Not String.IsNullOrEmpty(_adController), _adController + "/", "") + distinguishedName, _userName, _password, AuthenticationTypes.Secure)
         Else
@@ -1639,8 +1646,10 @@ Public Class ADController
             Dim searcher As DirectorySearcher = New DirectorySearcher()
             searcher.PageSize = 9000
             searcher.SearchRoot = root
-            searcher.Sort.PropertyName = "sn"
-            searcher.Sort.Direction = SortDirection.Ascending
+            ' Mono's DirectorySearcher.Sort throws NotImplementedException; there the users are sorted
+            ' by sn after the loop.
+            Dim onMono As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
+            If Not onMono Then searcher.Sort.PropertyName = "sn" : searcher.Sort.Direction = SortDirection.Ascending
             ' Without Exchange, users without a mail address are included too.
             If NoExchange Then
                 searcher.Filter = "(&(objectClass=user)(objectCategory=person))"
@@ -1669,6 +1678,7 @@ Public Class ADController
                     End Try
                 Next
             End If
+            If onMono Then _result.Sort(Function(a, b) String.Compare(a.sn, b.sn, True))
 
             root.Close()
 
@@ -1695,7 +1705,9 @@ Public Class ADController
                         Log.Info(String.Format("ERROR 2 - GetAllUsers_And_Groups {0}", _sr.Path + " --- " + ex.ToString))
                     End Try
 
-                    _de.Close()
+                    ' Under Mono all result entries share the searcher's one connection: closing one
+                    ' closes it for the rest.
+                    If Not onMono Then _de.Close()
                 Next
             End If
 

@@ -1,4 +1,4 @@
-Imports System.Data.OleDb
+Imports GALVENO.Archive.DB.OleDb
 Partial Public Class About
     Inherits BasePage
 

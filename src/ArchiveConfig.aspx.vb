@@ -1,7 +1,7 @@
 Option Strict On
 Option Explicit On
 
-Imports GALVENO.HtmlAgilityPack
+Imports HtmlAgilityPack
 Imports System.Security.Principal
 Imports System.Data.SqlClient
 Imports System.ServiceModel

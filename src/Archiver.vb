@@ -634,7 +634,7 @@ Public Class Archiver
                         ' stays open until the retention cutoff has left its year. For example,
                         ' with OlderThanDays = 90 early in a year, the cutoff still falls in last
                         ' year, so last year's storage stays open for deletion marking.
-                        If Not closeStorage AndAlso ArchiveOptions.ArchiveMode = Archive.ArchiveMode.YearSplit AndAlso Not storageData.Closed AndAlso FailedMails.Count = 0 Then
+                        If Not closeStorage AndAlso ArchiveOptions.ArchiveMode = Archive.ArchiveMode.Year AndAlso Not storageData.Closed AndAlso FailedMails.Count = 0 Then
                             If Date.Now.Year > GetStorageYear(storageData.Name) Then
                                 closeStorage = True
                                 If DeleteOptions.Mode = DeleteOptionsEnum.OlderThanDays Then
@@ -933,7 +933,7 @@ Public Class Archiver
 
                         ' Mail with no From address is marked deleted through the reader and not
                         ' saved. The Finally block still counts it as processed.
-                        If mailType = MessageType.Mail AndAlso String.IsNullOrEmpty(msgInfo.SenderEmailAddress) Then
+                        If mailType = MessageType.Mime AndAlso String.IsNullOrEmpty(msgInfo.SenderEmailAddress) Then
                             Verbose("SKIPPED: {0}\{1}. REASON: Message hasn't From address and will be ignored. SUBJECT:""{2}""", msgInfo.Path, msgInfo.Filename, msgInfo.Subject)
                             MessageReader.MarkMessageAsDeleted(msgInfo)
                             Exit Sub
@@ -1151,7 +1151,7 @@ Public Class Archiver
     Private Sub ArchiveBackgroundWorker_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles ArchiveBackgroundWorker.DoWork
         ' Cleared again in the Finally block of RunWorkerCompleted.
         MailStorage.ArchiveStarted = True
-        MailStorage.LoadMode = PreferencesData.OpenStoragesMode.Normal
+        MailStorage.LoadMode = DB.Master.PreferencesData.OpenStoragesMode.Normal
 
         PerfCounters.Clean()
 
@@ -2110,7 +2110,7 @@ Public Class Archiver
         storageInfo.UserPreferencesId = UserPreferences.Id
         storageInfo.AppliedPatches.AddRange({"BODY_SEARCH_OPTIMISE", "PATH_INDEX"})
         MasterDB.Storages.InsertItem(storageInfo)
-        Info("Creating storage {0}", storageInfo.FullPath)
+        Me.Info("Creating storage {0}", storageInfo.FullPath)
         MailStorage.CreateStorage(storageInfo.Path, storageInfo.Name, UserPreferences)
 
         ' add needed PATCH table
@@ -2171,12 +2171,12 @@ Public Class Archiver
     End Function
 
     ''' <summary>
-    ''' YearSplit appends the year and "_". Complete uses the bare prefix, so every storage of the
+    ''' Year appends the year and "_". Complete uses the bare prefix, so every storage of the
     ''' user matches. Any other mode throws.
     ''' </summary>
     Public Function GetStorageName(mailDate As Date) As String
         Dim prefix = GetStorageNamePrefix()
-        If ArchiveOptions.ArchiveMode = Archive.ArchiveMode.YearSplit Then
+        If ArchiveOptions.ArchiveMode = Archive.ArchiveMode.Year Then
             prefix &= mailDate.Year.ToString & "_"
         ElseIf ArchiveOptions.ArchiveMode = Archive.ArchiveMode.Complete Then
         Else

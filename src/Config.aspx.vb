@@ -1,6 +1,6 @@
 Imports System.Security.Principal
 Imports Independentsoft.Exchange
-Imports GALVENO.HtmlAgilityPack
+Imports HtmlAgilityPack
 Imports System.Net.Mail
 Imports System.DirectoryServices.AccountManagement
 
@@ -149,13 +149,13 @@ Partial Public Class ArchiveConfigPage
             oPreferences.IsProviderLicence = cbIsProviderLicense.Checked
 
             oPreferences.AutoAddNewMailbox = cbAddNewMailboxAuto.Checked
-            If rbAddNewMailboxActive.Checked Then oPreferences.AutoAddMailboxMode = DB.Master.MailboxMode.Active
-            If rbAddNewMailboxInactive.Checked Then oPreferences.AutoAddMailboxMode = DB.Master.MailboxMode.Inactive
-            If rbAddNewMailboxIgnore.Checked Then oPreferences.AutoAddMailboxMode = DB.Master.MailboxMode.Ignore
-            If rbDelNever.Checked Then oPreferences.DeleteOptions.Mode = DB.Master.DeleteOptionsEnum.Never
-            If rbDelAfterArchive.Checked Then oPreferences.DeleteOptions.Mode = DB.Master.DeleteOptionsEnum.AfterArchiving
-            If rbDelOlderThanDays.Checked Then oPreferences.DeleteOptions.Mode = DB.Master.DeleteOptionsEnum.OlderThanDays
-            If rbDelOlderThan.Checked Then oPreferences.DeleteOptions.Mode = DB.Master.DeleteOptionsEnum.OlderThan
+            If rbAddNewMailboxActive.Checked Then oPreferences.AutoAddMailboxMode = MailboxMode.Active
+            If rbAddNewMailboxInactive.Checked Then oPreferences.AutoAddMailboxMode = MailboxMode.Inactive
+            If rbAddNewMailboxIgnore.Checked Then oPreferences.AutoAddMailboxMode = MailboxMode.Ignore
+            If rbDelNever.Checked Then oPreferences.DeleteOptions.Mode = DeleteOptionsEnum.Never
+            If rbDelAfterArchive.Checked Then oPreferences.DeleteOptions.Mode = DeleteOptionsEnum.AfterArchiving
+            If rbDelOlderThanDays.Checked Then oPreferences.DeleteOptions.Mode = DeleteOptionsEnum.OlderThanDays
+            If rbDelOlderThan.Checked Then oPreferences.DeleteOptions.Mode = DeleteOptionsEnum.OlderThan
             oPreferences.DeleteOptions.OlderThanDays = Integer.Parse(tbDelOlderDays.Text)
             oPreferences.DeleteOptions.CloseAutomatic = cbCloseAutomatic.Checked
             oPreferences.CompactEveryDays = NumCompactDays.Value

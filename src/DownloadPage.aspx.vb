@@ -1,6 +1,6 @@
 Imports System.Web
 Imports Telerik.Web.UI
-Imports System.Data.OleDb
+Imports GALVENO.Archive.DB.OleDb
 Imports System.Xml.XPath
 Imports GALVENO.Archive.StoragesList
 

@@ -1,7 +1,7 @@
 Imports System.Text.RegularExpressions
 Imports GALVENO.ArchiveDB
 Imports GALVENO.MailPolicy.Core
-Imports GALVENO.MailPolicy.Core.HtmlAgilityPack
+Imports HtmlAgilityPack
 Imports System.Net.Mail
 Imports Independentsoft.Webdav
 Imports System.Drawing

@@ -54,19 +54,19 @@ Public Class MailStorage
     Private Shared ReadOnly _storagesTable As New Dictionary(Of String, MailStorage)
     Private Shared ReadOnly _storagesPointers As New Dictionary(Of String, Integer)
 
-    Private Shared _loadMode As PreferencesData.OpenStoragesMode = PreferencesData.OpenStoragesMode.Normal
+    Private Shared _loadMode As DB.Master.PreferencesData.OpenStoragesMode = DB.Master.PreferencesData.OpenStoragesMode.Normal
 
-    Public Shared Property LoadMode As PreferencesData.OpenStoragesMode
+    Public Shared Property LoadMode As DB.Master.PreferencesData.OpenStoragesMode
         Get
             Return _loadMode
         End Get
-        Set(value As PreferencesData.OpenStoragesMode)
-            Dim v As PreferencesData.OpenStoragesMode = _loadMode
+        Set(value As DB.Master.PreferencesData.OpenStoragesMode)
+            Dim v As DB.Master.PreferencesData.OpenStoragesMode = _loadMode
             _loadMode = value
             If v <> value Then
                 ' Leaving Asynchron mode stops the background loader and drops pending
                 ' requests. Setting the same mode again does nothing.
-                If v = PreferencesData.OpenStoragesMode.Asynchron Then
+                If v = DB.Master.PreferencesData.OpenStoragesMode.Asynchron Then
                     StopAsyncStorageLoad()
                 End If
             End If
@@ -94,7 +94,7 @@ Public Class MailStorage
             ' Users match the prefix "<sAMAccountName>[<sAMAccountName>@" and public folders
             ' match "<DisplayName>_", both case-insensitive. Other user types get an empty
             ' list.
-            If userPreferences.UserType = GALVENO.Archive.UserType.User Then
+            If userPreferences.UserType = GALVENO.Archive.UserType.Mailbox Then
                 If storageFile.StartsWith(String.Format("{0}[{0}@", userPreferences.sAMAccountName), StringComparison.InvariantCultureIgnoreCase) Then
                     retVal.Add(storageFile)
                 End If
@@ -634,13 +634,13 @@ Public Class MailStorage
         Select Case GetIndexDbType(System.IO.Path.GetExtension(indexFile))
 
             Case "ACCESS"
-                AccessDatabase.CreateBlankDatabase(indexFile, indexPass)
+                DB.AccessDatabase.CreateBlankDatabase(indexFile, indexPass)
                 Using db As New AccessMailBoxDb(String.Format("Data Source='{0}';User ID=Admin; OLE DB Services = -2; Jet OLEDB:Database Password={1};Provider=" & DatabaseProvider & ";", indexFile, indexPass))
                     db.UpdateDb()
                 End Using
 
             Case Else
-                AccessDatabase.CreateBlankDatabase(indexFile, indexPass) 'For VistaDB
+                DB.AccessDatabase.CreateBlankDatabase(indexFile, indexPass) 'For VistaDB
                 Using db As New AccessMailBoxDb(String.Format("Data Source='{0}';User ID=Admin; OLE DB Services = -4; Jet OLEDB:Database Password={1};Provider=" & DatabaseProvider & ";", indexFile, indexPass))
                     db.UpdateDb()
                 End Using
@@ -770,9 +770,9 @@ Public Class MailStorage
 
     Private Sub EnsureSolFSOpened()
         Select Case LoadMode
-            Case PreferencesData.OpenStoragesMode.OnDemand, PreferencesData.OpenStoragesMode.Normal
+            Case DB.Master.PreferencesData.OpenStoragesMode.OnDemand, DB.Master.PreferencesData.OpenStoragesMode.Normal
                 OpenSolFSStorage()
-            Case PreferencesData.OpenStoragesMode.Asynchron
+            Case DB.Master.PreferencesData.OpenStoragesMode.Asynchron
                 ' In Asynchron mode the caller waits until the background loader has opened
                 ' the file. Each pass refreshes this storage's queue time, so the loader,
                 ' which takes the newest entry first, picks it next.
@@ -824,7 +824,7 @@ Public Class MailStorage
                     ' first message access, and Asynchron opens it through the background
                     ' loader.
                     PrepareSolFSStorageForOpen(storageFile, [readOnly])
-                    If LoadMode = PreferencesData.OpenStoragesMode.Normal Then
+                    If LoadMode = DB.Master.PreferencesData.OpenStoragesMode.Normal Then
                         EnsureSolFSOpened()
                     End If
                     ' StorageFile and IndexFile are set only after everything succeeded. Path,
@@ -1670,7 +1670,7 @@ A:
     Public Shared Function GetStorageDataForMail(mailDate As Date, mailbox As String, userPreferences As UserPreferencesData) As StoragesData
         Dim prefixName As String = String.Format("{0}[{1}]_", userPreferences.sAMAccountName, mailbox)
         Select Case userPreferences.ArchiveOptions.ArchiveMode
-            Case ArchiveMode.ArchiveByYear
+            Case ArchiveMode.Year
                 prefixName &= mailDate.Year.ToString
 
             Case Else
@@ -1946,7 +1946,7 @@ A:
     End Sub
 
     Private Shared Sub IncrementAsyncStorageLoadPriority(path As String, name As String)
-        If LoadMode <> PreferencesData.OpenStoragesMode.Asynchron Then Exit Sub
+        If LoadMode <> DB.Master.PreferencesData.OpenStoragesMode.Asynchron Then Exit Sub
         SyncLock StorageQueue
             Dim item As New AsyncLoadItem With {.Path = path, .Name = name}
             If Not StorageQueue.ContainsKey(item) Then

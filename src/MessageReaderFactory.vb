@@ -14,7 +14,7 @@ Public Class MessageReaderFactory
 			If ADuser Is Nothing Then
 				ADuser = myADcontroller.GetUserBysAMAccountName(user.sAMAccountName)
 			End If
-			If user.IsCloud = True AndAlso user.CloudOptions.CloudType = CloudOptions.CloudTypeEnum.Exchange Then
+			If user.IsCloud = True AndAlso user.CloudOptions.CloudType = CloudOptions.CloudTypeEnum.Office365 Then
 				' ExchangeTimeout is in seconds; readers take milliseconds, e.g. 100 becomes
 				' 100000.
 				Return New WebserviceMailbox() With {.Timeout = MasterDB.Preferences.Instance.ExchangeTimeout * 1000, .User = ADuser, .UserPref = user, .Server = user.CloudOptions.CloudServer, .Username = user.CloudOptions.Username, .UserMail = user.CloudOptions.EmailLogic, .Password = user.CloudOptions.Password, .Domain = "", .UseSSL = user.CloudOptions.UseSSL, .UseFBA = user.CloudOptions.UseFBA}

@@ -8,6 +8,7 @@ Imports System.Web
 Imports System.Web.UI.WebControls
 Imports System.Xml
 Imports GALVENO.Archive.DB.Master
+Imports GALVENO.Archive.UserUtils
 Imports System.Security.Cryptography
 Imports System.Diagnostics
 

@@ -113,7 +113,7 @@ Public Class ReportOptions
        ''' Excluded from XML, so the clear-text password is never written. Reading it returns
        ''' EnCryptString of PassCrypted, and writing it stores CryptString of the value.
        ''' </summary>
-       <Xml.Serialization.XmlIgnore()> _
+       <System.Xml.Serialization.XmlIgnore()> _
        Public Property Pass() As String
            Get
                Return SecurityCI.CryptEncryptCI.EnCryptString(PassCrypted)

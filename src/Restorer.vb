@@ -215,7 +215,7 @@ Public Class Restorer
 
         ' A storage that fails to open is logged and skipped here, but it is still processed
         ' in the loop below.
-        For Each storage In RestoreFolders.Keys
+        For Each storage As StoragesData In RestoreFolders.Keys
             Try
                 _openedStorageTable.Add(storage, MailStorage.GetStorage(storage.Path, storage.Name))
                 Me.Info("Storage ""{0}"" opened.", storage.Name)
@@ -243,7 +243,7 @@ Public Class Restorer
             Me.Info("Start rebuilding OI folders...")
         End If
 
-        For Each storage In RestoreFolders.Keys
+        For Each storage As StoragesData In RestoreFolders.Keys
             Try
                 Dim mailStorage As MailStorage = MailStorage.GetStorage(storage.Path, storage.Name)
 
@@ -397,8 +397,8 @@ Public Class Restorer
             ' This is the key of the per-user log. Without UserPreferences it throws, which
             ' WriteLog swallows.
             Select Case UserPreferences.UserType
-                Case DB.Master.UserType.Mailbox : Return UserPreferences.EmailAddress
-                Case DB.Master.UserType.PublicFolder : Return UserPreferences.Name
+                Case UserType.Mailbox : Return UserPreferences.EmailAddress
+                Case UserType.PublicFolder : Return UserPreferences.Name
                 Case Else : Return String.Empty
             End Select
         End Get

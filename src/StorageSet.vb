@@ -210,7 +210,7 @@ Public Class StorageSet
         Dim storagesToClose = (From item In _storagesTable Where item.Value IsNot Nothing AndAlso item.Value.AccessTime.Add(idleTime) < Date.Now Select item.Key).ToList()
         If storagesToClose.Count > 0 Then
             Logger.Verbose("Closing storages that idle more than {0} seconds", idleTime.TotalSeconds)
-            For Each storage In storagesToClose
+            For Each storage As StoragesData In storagesToClose
                 CloseStorage(storage)
             Next
         End If

@@ -1,5 +1,5 @@
 Imports System.Text.RegularExpressions
-Imports GALVENO.MailPolicy.Core.HtmlAgilityPack
+Imports HtmlAgilityPack
 Imports System.Net.Mail
 Imports System.Web
 Imports GALVENO.Archive.MessageReaders

@@ -62,7 +62,9 @@ Public Class TraceUtils
                 HttpContext.Current.Trace.Write(sText)
             End If
         Catch ex As Exception
-            If HttpContext.Current.Trace.IsEnabled Then
+            ' Outside a request (archiver threads, tests) there is no HttpContext: the line is
+            ' dropped.
+            If HttpContext.Current IsNot Nothing AndAlso HttpContext.Current.Trace.IsEnabled Then
                 HttpContext.Current.Trace.Write(ex.ToString)
             End If
         End Try

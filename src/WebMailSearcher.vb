@@ -402,7 +402,7 @@ Public Class WebMailSearcher
        End Sub
 
        Private Sub ProcessSearchItems(items As IEnumerable(Of ArchiveData))
-           For Each data In items
+           For Each data As ArchiveData In items
 
                If CheckCancel() Then
                    Exit For

@@ -87,8 +87,8 @@ Public Class WebServiceHelper
           End If
           result = RequestServerVersion.Exchange2007_SP1
           ' Only majors 1 to 13 set these global flags. No other path here resets them.
-          GlobalSettings.ForwardOverADOnly = True
-          GlobalSettings.DeleteADForwardingToo = True
+          gSettings.GlobalSettings.ForwardOverADOnly = True
+          gSettings.GlobalSettings.DeleteADForwardingToo = True
         Case 14
           If DebugMode Then
             Log.Info($"HandleExchangeVersion 14")

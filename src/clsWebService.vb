@@ -13,7 +13,7 @@ Public Class clsWebService
     ''' <summary>
     ''' None writes the XML on one line with no indentation before it is encrypted.
     ''' </summary>
-    Private xmlFormattingExchange As Xml.Formatting = Xml.Formatting.None
+    Private xmlFormattingExchange As System.Xml.Formatting = System.Xml.Formatting.None
     ''' <summary>
     ''' This value is written as the ServiceVersion attribute of every stored XML document, and each
     ''' reader accepts only "1.0". Changing it without changing the readers makes all stored users,
@@ -2539,7 +2539,7 @@ Public Class clsWebService
         Dim xmlStr As String
 
         Try
-            Dim writer As New Xml.XmlTextWriter(sw)
+            Dim writer As New System.Xml.XmlTextWriter(sw)
 
             writer.Formatting = xmlFormattingExchange
             writer.WriteStartDocument()
@@ -2777,7 +2777,7 @@ Public Class clsWebService
         Dim xmlStr As String
 
         Try
-            Dim writer As New Xml.XmlTextWriter(sw)
+            Dim writer As New System.Xml.XmlTextWriter(sw)
 
             writer.Formatting = xmlFormattingExchange
             writer.WriteStartDocument()
@@ -2935,7 +2935,7 @@ Public Class clsWebService
         Dim xmlStr As String
 
         Try
-            Dim writer As New Xml.XmlTextWriter(sw)
+            Dim writer As New System.Xml.XmlTextWriter(sw)
             writer.Formatting = xmlFormattingExchange
             writer.WriteStartDocument()
             writer.WriteStartElement("cioofTempOofUsers")

@@ -795,8 +795,8 @@ Public Class DefaultPage
                         Dim sConv As String = sInput.Substring(pos + 1, 5)
                         Dim sConvTmp() As String = sConv.Split("=")
                         If sConvTmp.Length = 2 Then
-                            tmp(0) = Convert.ToByte(Integer.Parse(sConvTmp(0), Globalization.NumberStyles.HexNumber))
-                            tmp(1) = Convert.ToByte(Integer.Parse(sConvTmp(1), Globalization.NumberStyles.HexNumber))
+                            tmp(0) = Convert.ToByte(Integer.Parse(sConvTmp(0), System.Globalization.NumberStyles.HexNumber))
+                            tmp(1) = Convert.ToByte(Integer.Parse(sConvTmp(1), System.Globalization.NumberStyles.HexNumber))
 
                             Dim result As String = u8.GetString(tmp)
                             sInput = sInput.Replace("=" & sConv, result)
@@ -1012,7 +1012,7 @@ Public Class DefaultPage
         Dim parentArr() As String = folder.Split(New String() {"/"}, StringSplitOptions.RemoveEmptyEntries) ' Separating the folder name by "/". Example "Inbox/Sub1/Sub2" will be separated to "Inbox", "Sub1" and "Sub2" 
         Dim u As New List(Of String)
         Dim col As New List(Of String)
-        For Each str In folders
+        For Each str As String In folders
             Dim strArr() As String = str.Split(New String() {"/"}, StringSplitOptions.RemoveEmptyEntries)
 
             If strArr.Length > parentArr.Length Then
@@ -1127,13 +1127,13 @@ Public Class DefaultPage
             Dim filters As List(Of Integer) = New List(Of Integer)
             filters.Add(Convert.ToInt32(GALVENO.Archive.DB.Mailbox.ArchiveTableField.EntryId))
             filters.Add(Convert.ToInt32(GALVENO.Archive.DB.Mailbox.ArchiveTableField.Subject))
-            filters.Add(Convert.ToInt32(GALVENO.Archive.DB.Mailbox.ArchiveTableField.MessageType))
+            filters.Add(Convert.ToInt32(GALVENO.Archive.DB.Mailbox.ArchiveTableField.MessageClass))
             filters.Add(Convert.ToInt32(GALVENO.Archive.DB.Mailbox.ArchiveTableField.RecievedDate))
             filters.Add(Convert.ToInt32(GALVENO.Archive.DB.Mailbox.ArchiveTableField.Attachments))
             filters.Add(Convert.ToInt32(GALVENO.Archive.DB.Mailbox.ArchiveTableField.ToHeader))
             filters.Add(Convert.ToInt32(GALVENO.Archive.DB.Mailbox.ArchiveTableField.CCHeader))
-            filters.Add(Convert.ToInt32(GALVENO.Archive.DB.Mailbox.ArchiveTableField.BccHeader))
-            filters.Add(Convert.ToInt32(GALVENO.Archive.DB.Mailbox.ArchiveTableField.Importance))
+            filters.Add(Convert.ToInt32(GALVENO.Archive.DB.Mailbox.ArchiveTableField.SenderName))
+            filters.Add(Convert.ToInt32(GALVENO.Archive.DB.Mailbox.ArchiveTableField.Id))
 
             Dim allMails As New List(Of ArchiveMailItem)
 

@@ -6,9 +6,9 @@ Module modActiveDirectory
 
     Dim sDom As String = System.Security.Principal.WindowsIdentity.GetCurrent.Name
     TraceUtils.WriteLine("xdom: " & sDom)
-    ' Keeps the text before the first backslash, so "CORP\svc" gives "CORP". Without a backslash
-    ' InStr gives 0 and Mid gets a length of -1, which throws.
-    sDom = Mid(sDom, 1, InStr(sDom, "\") - 1)
+    ' Keeps the text before the first backslash, so "CORP\svc" gives "CORP". An identity without
+    ' a domain (a local account, every account under Mono) gives "".
+    sDom = Mid(sDom, 1, Math.Max(InStr(sDom, "\") - 1, 0))
     Return sDom
   End Function
 

@@ -1,4 +1,4 @@
-Imports System.Data.OleDb
+Imports GALVENO.Archive.DB.OleDb
 Imports System.Threading
 Imports System.Text.RegularExpressions
 Namespace DB

@@ -243,7 +243,7 @@ Namespace MessageReaders
                 ' by MoveNext.
                 _client.Connect(MessageReader._mailServer)
 
-                If SearchOptions.Mode = GALVENO.Archive.MessageReaders.SearchOptions.SearchMode.Date Then
+                If SearchOptions.Mode = GALVENO.Archive.MessageReaders.SearchOptions.SearchMode.DateRange Then
                     ' With no bounds at all (MinValue to MaxValue), every message is listed with
                     ' GetMailInfos instead of a server-side search.
                     If SearchOptions.FromTime = Date.MinValue AndAlso SearchOptions.ToTime = Date.MaxValue Then
@@ -676,7 +676,7 @@ Namespace MessageReaders
             Return oClient
         End Function
 
-        Public Shared Function GetImapMail() As Mail
+        Public Shared Function GetImapMail() As EAGetMail.Mail
             Return New Mail("YOUR-EAGETMAIL-LICENSE-CODE")
         End Function
 

@@ -133,7 +133,7 @@ Public Class JournalMessageReader
             Logger.Verbose("Searching storage {0} ({1} items)", storage.Name, storage.Index.ArchiveTable.GetRecordsCount())
 
             ''user of type Inbox
-            For Each data In storage.Index.ArchiveTable.GetItemByEmailRecipient(UserMail, range)
+            For Each data As DB.Mailbox.ArchiveData In storage.Index.ArchiveTable.GetItemByEmailRecipient(UserMail, range)
                 ' Duplicates are skipped before the internal check. A message ignored as internal
                 ' is not recorded, so each further copy of it is checked again.
                 If Not result.ContainsKey(data.MessageID.ToLower()) Then
@@ -155,7 +155,7 @@ Public Class JournalMessageReader
                 End If
             Next
             'user Of type Sent
-            For Each data In storage.Index.ArchiveTable.GetItemsByEmailSender(UserMail, range)
+            For Each data As DB.Mailbox.ArchiveData In storage.Index.ArchiveTable.GetItemsByEmailSender(UserMail, range)
                 If Not result.ContainsKey(data.MessageID.ToLower()) Then
                     ' Ignore internal Mail from SentItem
                     If JournalUserPreferences.JournalMailboxOptions.IgnoreInternalMails AndAlso IsInternalMail(data) Then

@@ -195,7 +195,7 @@ Partial Public Class PstMessageReader
                             End If
                             d.AttachmentCount = itm.Attachments.Count
                             d.AttachmentNames = New List(Of String)
-                            For Each attach As Attachment In itm.Attachments
+                            For Each attach As Independentsoft.Pst.Attachment In itm.Attachments
                                 d.AttachmentNames.Add(attach.DisplayName)
                             Next
                             result.Add(d)

@@ -10,15 +10,15 @@ Namespace MessageReaders
 
         Private _mailsInfoCache As Dictionary(Of String, List(Of Independentsoft.Webdav.Exchange.Property))
 
-        Public Overrides Function FindMessages(ByVal searchOptions As MessageReader.SearchOptions) As IEnumerable(Of MessageInfo)
+        Public Overrides Function FindMessages(ByVal searchOptions As SearchOptions) As IEnumerable(Of MessageInfo)
             Dim messageInfoCollection As New List(Of MessageInfo)
 
             Dim propertyValueCollection As New List(Of List(Of Independentsoft.Webdav.Exchange.Property))
-            Dim properties As Independentsoft.Webdav.Exchange.PropertyName() = {Independentsoft.Webdav.Exchange.Properties.ItemProperty.ContentClass, Independentsoft.Webdav.Exchange.Properties.MessageProperty.MessageID, Properties.MessageClass, Independentsoft.Webdav.Exchange.Properties.MessageProperty.Path}
+            Dim properties As Independentsoft.Webdav.Exchange.PropertyName() = {Independentsoft.Webdav.Exchange.Properties.ItemProperty.ContentClass, Independentsoft.Webdav.Exchange.Properties.MessageProperty.MessageID, WebdavMessageReaderBase.Properties.MessageClass, Independentsoft.Webdav.Exchange.Properties.MessageProperty.Path}
 
-            If searchOptions.Mode = SearchOptions.SearchMode.Folder Then
+            If searchOptions.Mode = SearchOptions.SearchMode.DateRange Then
                 Dim select1 As New Sql.Select(properties)
-                Dim from1 As New Sql.From(_resource.Mailbox.Root, Sql.Scope.DeepTraversal)
+                Dim from1 As New Sql.From(_resource.Mailbox.Root, Sql.Scope.Deep)
 
                 Dim where1 As New Sql.Where
                 Dim orderBy1 As New Sql.OrderBy(Independentsoft.Webdav.Exchange.Properties.MessageProperty.DateReceived, Sql.Order.Ascending)
@@ -26,28 +26,28 @@ Namespace MessageReaders
                 ' Any DateProperty other than the two handled below falls back to LastModified.
                 Dim dateProp As Independentsoft.Webdav.Exchange.PropertyName = Independentsoft.Webdav.Exchange.Properties.ItemProperty.LastModified
                 Select Case searchOptions.DateProperty
-                    Case General.DateProperty.LastModified
+                    Case DateProperty.LastModified
                         dateProp = Independentsoft.Webdav.Exchange.Properties.ItemProperty.LastModified
-                    Case General.DateProperty.Received
+                    Case DateProperty.Received
                         dateProp = Independentsoft.Webdav.Exchange.Properties.MessageProperty.DateReceived
                 End Select
 
-                where1.Add(Sql.LogicalOperator.And_)
-                where1.Add(New Sql.Condition(Independentsoft.Webdav.Exchange.Properties.ItemProperty.IsFolder, Sql.Operator.Equal, False))
+                where1.Add(Sql.LogicalOperator.And)
+                where1.Add(New Sql.Condition(Independentsoft.Webdav.Exchange.Properties.ItemProperty.IsFolder, Sql.Operator.Equals, False))
 
                 ' The range is half-open, with FromTime included and toTime excluded, so
                 ' back-to-back ranges never return the same item twice.
-                Dim t1 = New Sql.Condition(dateProp, Sql.Operator.GreaterOrEqual, searchOptions.FromTime)
-                Dim t2 = New Sql.Condition(dateProp, Sql.Operator.Less, searchOptions.toTime)
+                Dim t1 = New Sql.Condition(dateProp, Sql.Operator.GreatThenOrEquals, searchOptions.FromTime)
+                Dim t2 = New Sql.Condition(dateProp, Sql.Operator.LessThen, searchOptions.toTime)
 
                 ' A FromTime in or before year 1900, or a toTime more than ten years ahead, counts
                 ' as unbounded and adds no condition.
                 If searchOptions.FromTime.Year > 1900 Then
-                    where1.Add(Sql.LogicalOperator.And_)
+                    where1.Add(Sql.LogicalOperator.And)
                     where1.Add(t1)
                 End If
                 If searchOptions.toTime.Year <= Date.Now.Year + 10 Then
-                    where1.Add(Sql.LogicalOperator.And_)
+                    where1.Add(Sql.LogicalOperator.And)
                     where1.Add(t2)
                 End If
 
@@ -234,7 +234,7 @@ Namespace MessageReaders
             ' added later are not seen.
             _mailsInfoCache = New Dictionary(Of String, List(Of Independentsoft.Webdav.Exchange.Property))
 
-            Dim properties As Independentsoft.Webdav.Exchange.PropertyName() = {Independentsoft.Webdav.Exchange.Properties.ItemProperty.ContentClass, Independentsoft.Webdav.Exchange.Properties.MessageProperty.MessageID, Properties.MessageClass, Independentsoft.Webdav.Exchange.Properties.MessageProperty.To, Independentsoft.Webdav.Exchange.Properties.MessageProperty.Cc, Independentsoft.Webdav.Exchange.Properties.ItemProperty.Subject, Independentsoft.Webdav.Exchange.Properties.MessageProperty.FromName, Independentsoft.Webdav.Exchange.Properties.MessageProperty.FromEmail}
+            Dim properties As Independentsoft.Webdav.Exchange.PropertyName() = {Independentsoft.Webdav.Exchange.Properties.ItemProperty.ContentClass, Independentsoft.Webdav.Exchange.Properties.MessageProperty.MessageID, WebdavMessageReaderBase.Properties.MessageClass, Independentsoft.Webdav.Exchange.Properties.MessageProperty.To, Independentsoft.Webdav.Exchange.Properties.MessageProperty.Cc, Independentsoft.Webdav.Exchange.Properties.ItemProperty.Subject, Independentsoft.Webdav.Exchange.Properties.MessageProperty.FromName, Independentsoft.Webdav.Exchange.Properties.MessageProperty.FromEmail}
 
             For Each _folderpath As String In _foldersTable
                 For Each rec As List(Of Independentsoft.Webdav.Exchange.Property) In Me.QueryProperties(properties, New Sql.From(_rootPath & _folderpath, Sql.Scope.Shallow), Nothing)

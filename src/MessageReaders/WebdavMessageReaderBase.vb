@@ -508,7 +508,7 @@ Namespace MessageReaders
       Return list
     End Function
 
-    Public Function GetFolderPath(folderType As GALVENO.Archive.FolderType) As String Implements IMessageReader.GetFolderPath
+    Public Function GetFolderPath(folderType As FolderType) As String Implements IMessageReader.GetFolderPath
 
     End Function
 
@@ -563,7 +563,7 @@ Namespace MessageReaders
               Dim from_Keyword As New Webdav.Exchange.Sql.From(_resource.Mailbox.Root & HttpUtility.UrlEncode(path), Webdav.Exchange.Sql.Scope.Shallow)
               Dim where_Keyword As New Webdav.Exchange.Sql.Where()
 
-              where_Keyword.Add(New Webdav.Exchange.Sql.Condition(Webdav.Exchange.Properties.MessageProperty.MessageID, Webdav.Exchange.Sql.[Operator].Eq, entryId))
+              where_Keyword.Add(New Webdav.Exchange.Sql.Condition(Webdav.Exchange.Properties.MessageProperty.MessageID, Webdav.Exchange.Sql.[Operator].Equals, entryId))
               Dim query As New Webdav.Exchange.Sql.SqlQuery(select_Keyword, from_Keyword, where_Keyword)
 
               Dim searchResults As Webdav.Exchange.MultiStatus = _resource.Search(query)
@@ -585,7 +585,7 @@ Namespace MessageReaders
           Dim from_Keyword As New Webdav.Exchange.Sql.From(_resource.Mailbox.Root, Webdav.Exchange.Sql.Scope.Deep)
           Dim where_Keyword As New Webdav.Exchange.Sql.Where()
 
-          where_Keyword.Add(New Webdav.Exchange.Sql.Condition(Webdav.Exchange.Properties.MessageProperty.MessageID, Webdav.Exchange.Sql.[Operator].Eq, entryId))
+          where_Keyword.Add(New Webdav.Exchange.Sql.Condition(Webdav.Exchange.Properties.MessageProperty.MessageID, Webdav.Exchange.Sql.[Operator].Equals, entryId))
           Dim query As New Webdav.Exchange.Sql.SqlQuery(select_Keyword, from_Keyword, where_Keyword)
 
           Dim searchResults As Webdav.Exchange.MultiStatus = _resource.Search(query)

@@ -44,10 +44,10 @@ Namespace MessageReaders
       ' array breaks it. The array on the message-ID lookup must keep the same order.
       Dim properties As PropertyName() = {ItemProperty.ContentClass, ItemProperty.LastModified, MessageProperty.MessageID, MessageProperty.DateReceived, ItemProperty.Read, MessageProperty.Date, New PropertyName("0x001A001E", "http://schemas.microsoft.com/mapi/proptag/"), ItemProperty.HRef}
 
-      If searchOptions.Mode = SearchOptions.SearchMode.Query Then
+      If searchOptions.Mode = SearchOptions.SearchMode.DateRange Then
 
         Dim sqlSelect As New Independentsoft.Webdav.Exchange.Sql.Select(properties)
-        Dim sqlFrom As New Independentsoft.Webdav.Exchange.Sql.From(_rootPath & folder, Exchange.Sql.Scope.DeepTraversal)
+        Dim sqlFrom As New Independentsoft.Webdav.Exchange.Sql.From(_rootPath & folder, Exchange.Sql.Scope.Deep)
         Dim sqlWhere As New Independentsoft.Webdav.Exchange.Sql.Where
         ' Results are ordered by received date even when the filter uses the last-modified date.
         Dim sqlOrderBy As New Exchange.Sql.OrderBy(MessageProperty.DateReceived, Exchange.Sql.Order.Ascending)
@@ -60,8 +60,8 @@ Namespace MessageReaders
             dateProp = MessageProperty.DateReceived
         End Select
 
-        Dim conMin As New Exchange.Sql.Condition(dateProp, Exchange.Sql.Operator.GreaterThanEqualTo, searchOptions.FromTime)
-        Dim conMax As New Exchange.Sql.Condition(dateProp, Exchange.Sql.Operator.LessThan, searchOptions.ToTime)
+        Dim conMin As New Exchange.Sql.Condition(dateProp, Exchange.Sql.Operator.GreatThenOrEquals, searchOptions.FromTime)
+        Dim conMax As New Exchange.Sql.Condition(dateProp, Exchange.Sql.Operator.LessThen, searchOptions.ToTime)
 
         ' Only items that define the ci-archive ArchiveMessage property are returned.
         sqlWhere.Add(New Exchange.Sql.Condition(New PropertyName("ArchiveMessage", "ci-archive:"), Exchange.Sql.Operator.IsDefined))
@@ -290,10 +290,10 @@ Namespace MessageReaders
         Dim properties As PropertyName() = {ItemProperty.ContentClass, ItemProperty.LastModified, MessageProperty.MessageID, MessageProperty.DateReceived, ItemProperty.Read, MessageProperty.Date, New PropertyName("0x001A001E", "http://schemas.microsoft.com/mapi/proptag/"), ItemProperty.HRef}
 
         Dim sqlSelect As New Independentsoft.Webdav.Exchange.Sql.Select(properties)
-        Dim sqlFrom As New Independentsoft.Webdav.Exchange.Sql.From(_rootPath & folder, Exchange.Sql.Scope.DeepTraversal)
+        Dim sqlFrom As New Independentsoft.Webdav.Exchange.Sql.From(_rootPath & folder, Exchange.Sql.Scope.Deep)
         Dim sqlWhere As New Independentsoft.Webdav.Exchange.Sql.Where
 
-        sqlWhere.Add(New Exchange.Sql.Condition(MessageProperty.MessageID, Exchange.Sql.Operator.EqualTo, messageId))
+        sqlWhere.Add(New Exchange.Sql.Condition(MessageProperty.MessageID, Exchange.Sql.Operator.Equals, messageId))
 
         Dim sql As New Exchange.Sql.SqlQuery(sqlSelect, sqlFrom, sqlWhere)
         Dim multi As MultiStatus = _resource.Search(_rootPath & folder, sql)

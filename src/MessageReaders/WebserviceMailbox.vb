@@ -1,7 +1,7 @@
 Imports System.Net.Mail
 Imports System.IO
 Imports System.Net
-Imports GALVENO.HtmlAgilityPack
+Imports HtmlAgilityPack
 Imports System.Text
 Imports Telerik.Web.UI
 Imports System.Collections.Generic
@@ -1050,14 +1050,14 @@ Namespace MessageReaders
             Dim _startTime As DateTime = DateTime.Now
             ''' <summary>
             ''' Decides whether MoveNext keeps blocking while the worker runs. With no items it
-            ''' always waits. In LastTime mode over the whole time range it waits for the full
+            ''' always waits. In DateRange mode over the whole time range it waits for the full
             ''' search. Otherwise it starts handing out items once 25 seconds have passed since the
             ''' search began, while the search goes on.
             ''' </summary>
             Private Function ShouldWait() As Boolean
                 If _items.Count = 0 Then
                     Return True
-                ElseIf Me.SearchOptions.Mode = FindMessagesModes.LastTime AndAlso Me.SearchOptions.IsAllTimeRange Then
+                ElseIf Me.SearchOptions.Mode = SearchOptions.SearchMode.DateRange AndAlso Me.SearchOptions.IsAllTimeRange Then
                     Return True
                 Else
                     Return DateTime.Now.Subtract(_startTime).TotalSeconds < 25
@@ -1277,10 +1277,10 @@ Namespace MessageReaders
                 Try
                     Select Case Me.SearchOptions.Mode
 
-                        ' LastTime mode searches every folder in _folderTable and, if enabled,
+                        ' DateRange mode searches every folder in _folderTable and, if enabled,
                         ' Recoverable Items. Every other mode reads the items named in
                         ' AddressList.
-                        Case FindMessagesModes.LastTime
+                        Case SearchOptions.SearchMode.DateRange
                             'found a other way to "search" for all folders and all messages
 
                             Dim srt As PropertyOrder = Nothing

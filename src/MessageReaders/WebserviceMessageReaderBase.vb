@@ -2,7 +2,7 @@ Imports GALVENO.Archive.DB.Mailbox
 Imports GALVENO.Archive.DB.Master
 Imports GALVENO.Archive.Timers
 Imports GALVENO.Archive.DB
-Imports GALVENO.MailPolicy.Core.HtmlAgilityPack
+Imports HtmlAgilityPack
 Imports Independentsoft.Email.Mime
 Imports Utils.Logging.Utils.DebugLog
 Imports Independentsoft.Exchange

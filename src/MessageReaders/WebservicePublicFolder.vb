@@ -1,4 +1,4 @@
-Imports GALVENO.HtmlAgilityPack
+Imports HtmlAgilityPack
 
 Imports Independentsoft.Exchange
 Imports System.Net
@@ -210,9 +210,9 @@ Namespace MessageReaders
                     Log.Info("FindMessagesInFolder 2")
 
                     Select Case searchOptions.DateProperty
-                        Case DateProperty.LastModified
+                        Case Global.GALVENO.Archive.DateProperty.LastModified
                             dateProperty = ItemPropertyPath.LastModifiedTime
-                        Case DateProperty.Received
+                        Case Global.GALVENO.Archive.DateProperty.Received
                             dateProperty = MessagePropertyPath.ReceivedTime
                     End Select
 

@@ -1,4 +1,4 @@
-Imports System.Data.OleDb
+Imports GALVENO.Archive.DB.OleDb
 Imports GALVENO.Archive.SecurityCI
 Imports System.IO
 Imports System.Text

@@ -1,4 +1,4 @@
-Imports System.Data.OleDb
+Imports GALVENO.Archive.DB.OleDb
 Namespace DB.Mailbox
 ''' <summary>
 ''' Typed access to Archive rows. Each property looks up its column by name, so it only works when

@@ -1,4 +1,4 @@
-Imports System.Data.OleDb
+Imports GALVENO.Archive.DB.OleDb
 Imports GALVENO.Archive.DB
 Namespace DB.Master
 	''' <summary>
@@ -12,7 +12,7 @@ Namespace DB.Master
 		''' <summary>
 		''' Id is skipped by XML serialization, so a deserialized item comes back with Id -1.
 		''' </summary>
-		<Xml.Serialization.XmlIgnore()>
+		<System.Xml.Serialization.XmlIgnore()>
 		Public Property Id As Integer
 			Get
 				Return _id

@@ -1,5 +1,5 @@
 Imports System.Collections.Generic
-Imports System.Data.OleDb
+Imports GALVENO.Archive.DB.OleDb
 
 Namespace DB.Master
 

@@ -1,4 +1,4 @@
-Imports System.Data.OleDb
+Imports GALVENO.Archive.DB.OleDb
 Imports System.Xml.Serialization
 Imports System.IO
 Imports GALVENO.Archive.SecurityCI
