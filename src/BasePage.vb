@@ -59,4 +59,24 @@ Public Class BasePage
         Return dir
     End Function
 
+    ''' <summary>
+    ''' Mono's Page has no ModelState: the pages' errors go to the page's validators instead, so the
+    ''' page's ValidationSummary shows them as before.
+    ''' </summary>
+    Public Shadows ReadOnly Property ModelState As PageErrors
+        Get
+            Return New PageErrors(Me)
+        End Get
+    End Property
+
+    Public Class PageErrors
+        Private ReadOnly _page As System.Web.UI.Page
+        Public Sub New(page As System.Web.UI.Page)
+            _page = page
+        End Sub
+        Public Sub AddModelError(key As String, errorMessage As String)
+            _page.Validators.Add(New CustomValidator With {.IsValid = False, .ErrorMessage = errorMessage})
+        End Sub
+    End Class
+
 End Class

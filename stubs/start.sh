@@ -10,6 +10,11 @@ mkdir -p "$run/nginx" "$run/logs" "$run/mailpickup" "$run/temp" "$root/src/App_D
 export MONO_IOMAP=all
 [ "${SKIP_BUILD:-}" = 1 ] || dotnet build "$root/GALVENOArchive.sln" -v q -nologo
 bash "$root/stubs/stop.sh" >/dev/null 2>&1 || true
+if [ ! -f "$run/ci-archive.xml" ]; then
+  rm -f "$run/ci-archive.mdb"
+  sqlite3 "$run/ci-archive.mdb" < "$root/src/App_Data/ci-archive.sql"
+  (cd "$run" && mono "$root/stubs/SampleSetup/bin/Debug/net48/SampleSetup.exe" "$run" > "$run/logs/setup.log")
+fi
 for s in "$root"/stubs/hosts/*.sh; do bash "$s" "$run"; done
 cat > "$root/src/App_Data/portal.config" <<CONF
 <appSettings>

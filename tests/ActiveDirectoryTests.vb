@@ -31,22 +31,26 @@ Public Class ActiveDirectoryTests
         Private ReadOnly _dbFile As String = Path.Combine(Path.GetTempPath(), "ad-tests-" & Guid.NewGuid().ToString("N") & ".mdb")
 
         Public Sub New()
-            DB.AccessDatabase.CreateBlankDatabase(_dbFile, "")
-            Dim master As New DB.Master.MasterDb("Data Source='" & _dbFile & "';User ID=Admin;Provider=" & DatabaseProvider & ";")
-            master.BuildCommand("CREATE TABLE Preferences (Id int IDENTITY, Data MEMO, CONSTRAINT [pk_id] PRIMARY KEY (Id))").ExecuteNonQuery()
-            Dim prefs = master.Preferences.Instance
-            prefs.ExchangeServer = "127.0.0.1"
-            prefs.ExchangeServerVersion = "2010"
-            MasterDB = master
-            INI_ADController = "127.0.0.1"
-            LastSucessFullADController = String.Empty
-            Controller = New ADController("archive.test", "svc-archive", "Service.Pass1", prefs.ExchangeServer)
-            myADcontroller = Controller
+            Try
+                DB.AccessDatabase.CreateBlankDatabase(_dbFile, "")
+                MasterDB = New DB.Master.MasterDb("Data Source='" & _dbFile & "';User ID=Admin;Provider=" & DatabaseProvider & ";")
+                MasterDB.BuildCommand("CREATE TABLE Preferences (Id int IDENTITY, Data MEMO, CONSTRAINT [pk_id] PRIMARY KEY (Id))").ExecuteNonQuery()
+                Dim prefs = MasterDB.Preferences.Instance
+                prefs.ExchangeServer = "127.0.0.1"
+                prefs.ExchangeServerVersion = "2010"
+                INI_ADController = "127.0.0.1"
+                LastSucessFullADController = String.Empty
+                Controller = New ADController("archive.test", "svc-archive", "Service.Pass1", prefs.ExchangeServer)
+                myADcontroller = Controller
+            Catch
+                Dispose()
+                Throw
+            End Try
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
             myADcontroller = Nothing
-            MasterDB.Dispose()
+            If MasterDB IsNot Nothing Then MasterDB.Dispose()
             MasterDB = Nothing
             File.Delete(_dbFile)
         End Sub

@@ -562,7 +562,7 @@ Namespace Telerik.Web.UI
             End Set
         End Property
 
-        Public Property CurrentPageIndex As Integer
+        Private Property CurrentPageIndex As Integer
             Get
                 Return CType(If(ViewState("CurrentPageIndex"), 0), Integer)
             End Get
@@ -571,7 +571,7 @@ Namespace Telerik.Web.UI
             End Set
         End Property
 
-        Public ReadOnly Property PageCount As Integer
+        Private ReadOnly Property PageCount As Integer
             Get
                 Return CType(If(ViewState("PageCount"), 1), Integer)
             End Get

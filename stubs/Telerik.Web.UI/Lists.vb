@@ -109,13 +109,13 @@ Namespace Telerik.Web.UI
             End Set
         End Property
 
-        Public ReadOnly Property SelectedItem As RadComboBoxItem
+        Private ReadOnly Property SelectedItem As RadComboBoxItem
             Get
                 Return _items.FirstOrDefault(Function(i) i.Selected)
             End Get
         End Property
 
-        Public Property SelectedIndex As Integer
+        Private Property SelectedIndex As Integer
             Get
                 Dim s As RadComboBoxItem = SelectedItem
                 Return If(s Is Nothing, -1, _items.IndexOf(s))
@@ -253,10 +253,8 @@ Namespace Telerik.Web.UI
         Public Property Text As String = ""
         Public Property Value As String = ""
         Public Property NavigateUrl As String = ""
-        Public Property ImageUrl As String = ""
         ''' <summary>Whether the item's image comes from a sprite (a CSS class of the item).</summary>
         Public Property EnableImageSprite As Boolean
-        Public Property CssClass As String = ""
 
         <PersistenceMode(PersistenceMode.InnerProperty), DesignerSerializationVisibility(DesignerSerializationVisibility.Content)>
         Public ReadOnly Property Items As RadMenuItemCollection
@@ -308,10 +306,6 @@ Namespace Telerik.Web.UI
         ''' <summary>The first item, at any depth, with that value.</summary>
         Public Function FindItemByValue(value As String) As RadMenuItem
             Return Find(_items, Function(i) i.Value = value)
-        End Function
-
-        Public Function FindItemByText(text As String) As RadMenuItem
-            Return Find(_items, Function(i) i.Text = text)
         End Function
 
         Private Shared Function Find(items As RadMenuItemCollection, match As Func(Of RadMenuItem, Boolean)) As RadMenuItem
@@ -370,7 +364,7 @@ Namespace Telerik.Web.UI
             For i As Integer = 0 To items.Count - 1
                 Dim item As RadMenuItem = items(i)
                 Dim path As String = prefix & i
-                writer.AddAttribute(HtmlTextWriterAttribute.Class, Trim("rmItem " & item.CssClass & If(item.EnableImageSprite, " rmSprite", "")))
+                writer.AddAttribute(HtmlTextWriterAttribute.Class, If(item.EnableImageSprite, "rmItem rmSprite", "rmItem"))
                 writer.RenderBeginTag(HtmlTextWriterTag.Li)
                 writer.AddAttribute(HtmlTextWriterAttribute.Class, "rmLink")
                 If item.NavigateUrl <> "" Then
@@ -380,12 +374,6 @@ Namespace Telerik.Web.UI
                     writer.AddAttribute(HtmlTextWriterAttribute.Onclick, ItemClickScript(path))
                 End If
                 writer.RenderBeginTag(HtmlTextWriterTag.A)
-                If item.ImageUrl <> "" Then
-                    writer.AddAttribute(HtmlTextWriterAttribute.Src, ResolveClientUrl(item.ImageUrl))
-                    writer.AddAttribute(HtmlTextWriterAttribute.Alt, "")
-                    writer.RenderBeginTag(HtmlTextWriterTag.Img)
-                    writer.RenderEndTag()
-                End If
                 writer.WriteEncodedText(item.Text)
                 writer.RenderEndTag()
                 RenderItems(writer, item.Items, path & ":")
@@ -434,10 +422,6 @@ Namespace Telerik.Web.UI
         Implements INamingContainer
 
         Public Property Text As String = ""
-        Public Property Value As String = ""
-        Public Property ImageUrl As String = ""
-        Public Property ToolTip As String = ""
-        Public Property CssClass As String = ""
 
         <PersistenceMode(PersistenceMode.InnerProperty), TemplateContainer(GetType(RadToolBarItem)), Browsable(False)>
         Public Property ItemTemplate As ITemplate
@@ -448,7 +432,6 @@ Namespace Telerik.Web.UI
         Inherits RadToolBarItem
 
         Public Property CommandName As String = ""
-        Public Property CommandArgument As String = ""
         Public Property NavigateUrl As String = ""
         Public Property IsSeparator As Boolean
     End Class
@@ -518,7 +501,7 @@ Namespace Telerik.Web.UI
             writer.RenderBeginTag(HtmlTextWriterTag.Ul)
             For Each item As RadToolBarItem In _items
                 If Not item.Visible Then Continue For
-                writer.AddAttribute(HtmlTextWriterAttribute.Class, Trim("rtbItem " & item.CssClass))
+                writer.AddAttribute(HtmlTextWriterAttribute.Class, "rtbItem")
                 writer.RenderBeginTag(HtmlTextWriterTag.Li)
                 Dim button As RadToolBarButton = TryCast(item, RadToolBarButton)
                 If item.ItemTemplate IsNot Nothing Then
@@ -535,16 +518,8 @@ Namespace Telerik.Web.UI
                         writer.AddAttribute(HtmlTextWriterAttribute.Onclick, "return RadStub.tbClick(this,event);")
                     End If
                     If button IsNot Nothing AndAlso button.CommandName <> "" Then writer.AddAttribute("data-cmd", button.CommandName)
-                    If item.Value <> "" Then writer.AddAttribute("data-value", item.Value)
-                    If item.ToolTip <> "" Then writer.AddAttribute(HtmlTextWriterAttribute.Title, item.ToolTip)
                     writer.AddAttribute(HtmlTextWriterAttribute.Class, "rtbWrap")
                     writer.RenderBeginTag(HtmlTextWriterTag.A)
-                    If item.ImageUrl <> "" Then
-                        writer.AddAttribute(HtmlTextWriterAttribute.Src, ResolveClientUrl(item.ImageUrl))
-                        writer.AddAttribute(HtmlTextWriterAttribute.Alt, "")
-                        writer.RenderBeginTag(HtmlTextWriterTag.Img)
-                        writer.RenderEndTag()
-                    End If
                     writer.WriteEncodedText(item.Text)
                     writer.RenderEndTag()
                 End If
@@ -561,7 +536,6 @@ Namespace Telerik.Web.UI
     Public Class NavigationNode
         Public Property Text As String = ""
         Public Property NavigateUrl As String = ""
-        Public Property CssClass As String = ""
     End Class
 
     Public Class NavigationNodeCollection
@@ -594,7 +568,7 @@ Namespace Telerik.Web.UI
             writer.AddAttribute(HtmlTextWriterAttribute.Class, "rnvRootGroup")
             writer.RenderBeginTag(HtmlTextWriterTag.Ul)
             For Each n As NavigationNode In _nodes
-                writer.AddAttribute(HtmlTextWriterAttribute.Class, Trim("rnvItem " & n.CssClass))
+                writer.AddAttribute(HtmlTextWriterAttribute.Class, "rnvItem")
                 writer.RenderBeginTag(HtmlTextWriterTag.Li)
                 writer.AddAttribute(HtmlTextWriterAttribute.Href, If(n.NavigateUrl = "", "#", ResolveClientUrl(n.NavigateUrl)))
                 writer.RenderBeginTag(HtmlTextWriterTag.A)
@@ -613,11 +587,10 @@ Namespace Telerik.Web.UI
     Public Enum RadSkinManagerPersistenceMode
         ViewState = 0
         Session = 1
-        Cookie = 2
     End Enum
 
     ''' <summary>
-    ''' Keeps the chosen skin (per PersistenceMode) and, with ShowChooser, shows the skin chooser (a RadComboBox with
+    ''' Keeps the chosen skin (in view state or the session) and, with ShowChooser, shows the skin chooser (a RadComboBox with
     ''' the ID "SkinChooser"). The skin is applied as the CSS class RadSkin_[name] of the page's form.
     ''' </summary>
     Public Class RadSkinManager
@@ -640,9 +613,6 @@ Namespace Telerik.Web.UI
                 Select Case PersistenceMode
                     Case RadSkinManagerPersistenceMode.Session
                         If HttpContext.Current IsNot Nothing AndAlso HttpContext.Current.Session IsNot Nothing Then s = CStr(HttpContext.Current.Session(PersistenceKey))
-                    Case RadSkinManagerPersistenceMode.Cookie
-                        Dim c As HttpCookie = If(HttpContext.Current Is Nothing, Nothing, HttpContext.Current.Request.Cookies(PersistenceKey))
-                        If c IsNot Nothing Then s = c.Value
                 End Select
                 Return If(s, CStr(If(ViewState("Skin"), "Default")))
             End Get
@@ -651,8 +621,6 @@ Namespace Telerik.Web.UI
                 Select Case PersistenceMode
                     Case RadSkinManagerPersistenceMode.Session
                         If HttpContext.Current IsNot Nothing AndAlso HttpContext.Current.Session IsNot Nothing Then HttpContext.Current.Session(PersistenceKey) = value
-                    Case RadSkinManagerPersistenceMode.Cookie
-                        If HttpContext.Current IsNot Nothing Then HttpContext.Current.Response.Cookies.Add(New HttpCookie(PersistenceKey, value) With {.Expires = Date.Now.AddYears(1)})
                 End Select
             End Set
         End Property

@@ -13,17 +13,8 @@ Namespace Telerik.Web.UI.Upload
 
     ''' <summary>The values a progress area shows.</summary>
     Public MustInherit Class ProgressData
-        Public Property PrimaryTotal As Object
         Public Property PrimaryValue As Object
-        Public Property PrimaryPercent As Object
-        Public Property SecondaryTotal As Object
-        Public Property SecondaryValue As Object
-        Public Property SecondaryPercent As Object
         Public Property CurrentOperationText As Object
-        Public Property TimeElapsed As Object
-        Public Property TimeEstimated As Object
-        Public Property Speed As Object
-        Public Property OperationComplete As Boolean
     End Class
 
 End Namespace
@@ -55,13 +46,6 @@ Namespace Telerik.Web.UI
             End Get
         End Property
 
-        ''' <summary>Drops the shared progress of the request.</summary>
-        Public Shared Sub RemoveProgressContext(context As HttpContext)
-            Dim urid As String = context.Request.QueryString(UridKey)
-            If Not String.IsNullOrEmpty(urid) Then HttpRuntime.Cache.Remove(CacheKey(urid))
-            context.Items.Remove(GetType(RadProgressContext))
-        End Sub
-
         Friend Shared Function Find(urid As String) As RadProgressContext
             If String.IsNullOrEmpty(urid) Then Return Nothing
             Return TryCast(HttpRuntime.Cache(CacheKey(urid)), RadProgressContext)
@@ -87,11 +71,7 @@ Namespace Telerik.Web.UI
             context.Response.Cache.SetCacheability(HttpCacheability.NoCache)
             Dim p As RadProgressContext = RadProgressContext.Find(context.Request.QueryString("RadUrid"))
             If p Is Nothing Then Return
-            Dim data As New Dictionary(Of String, Object) From {
-                {"InProgress", Not p.OperationComplete}, {"PrimaryTotal", p.PrimaryTotal}, {"PrimaryValue", p.PrimaryValue},
-                {"PrimaryPercent", p.PrimaryPercent}, {"SecondaryTotal", p.SecondaryTotal}, {"SecondaryValue", p.SecondaryValue},
-                {"SecondaryPercent", p.SecondaryPercent}, {"CurrentOperationText", p.CurrentOperationText},
-                {"TimeElapsed", p.TimeElapsed}, {"TimeEstimated", p.TimeEstimated}, {"TransferSpeed", p.Speed}}
+            Dim data As New Dictionary(Of String, Object) From {{"PrimaryValue", p.PrimaryValue}, {"CurrentOperationText", p.CurrentOperationText}}
             context.Response.Write(New JavaScriptSerializer().Serialize(data))
         End Sub
     End Class

@@ -46,7 +46,7 @@ S.menu = function (id) {
       m.style.left = e.clientX + 'px'; m.style.top = e.clientY + 'px'; openMenu = m;
       if (e.stopPropagation) e.stopPropagation(); if (e.preventDefault) e.preventDefault(); } };
 };
-S.win = function (id, modal) {
+S.win = function (id) {
   var w = el(id);
   S.objs[id] = { get_element: function () { return w; },
     show: function () { w.style.display = 'block'; }, close: function () { w.style.display = 'none'; } };
@@ -123,7 +123,7 @@ S.gridFilterKey = function (input, e) { if (e.keyCode == 13) { post(up(input, 'R
 S.gridFilter = function (input) { post(up(input, 'RadGrid').getAttribute('data-uid'), 'Filter'); };
 S.tbClick = function (a, e) {
   var tb = up(a, 'RadToolBar'), fn = tb.getAttribute('data-onclick');
-  var item = { get_commandName: function () { return a.getAttribute('data-cmd') || ''; }, get_value: function () { return a.getAttribute('data-value') || ''; },
+  var item = { get_commandName: function () { return a.getAttribute('data-cmd') || ''; },
     get_text: function () { return a.textContent; }, get_element: function () { return a; } };
   if (fn && window[fn]) window[fn](S.objs[tb.id] || tb, { get_item: function () { return item; }, get_domEvent: function () { return e; } });
   return false;

@@ -66,15 +66,6 @@ Namespace Telerik.Web.UI
             End Set
         End Property
 
-        Public Property AutoPostBack As Boolean
-            Get
-                Return CType(If(ViewState("AutoPostBack"), False), Boolean)
-            End Get
-            Set(value As Boolean)
-                ViewState("AutoPostBack") = value
-            End Set
-        End Property
-
         Protected Overridable ReadOnly Property InputType As String
             Get
                 Return "checkbox"
@@ -108,9 +99,6 @@ Namespace Telerik.Web.UI
             writer.AddAttribute(HtmlTextWriterAttribute.Value, InputValue)
             If Checked.GetValueOrDefault() Then writer.AddAttribute(HtmlTextWriterAttribute.Checked, "checked")
             If Not IsEnabled Then writer.AddAttribute(HtmlTextWriterAttribute.Disabled, "disabled")
-            If AutoPostBack AndAlso Page IsNot Nothing Then
-                writer.AddAttribute(HtmlTextWriterAttribute.Onclick, "setTimeout(function(){" & Page.ClientScript.GetPostBackEventReference(Me, "") & "},0)")
-            End If
             writer.RenderBeginTag(HtmlTextWriterTag.Input)
             writer.RenderEndTag()
             If Text <> "" Then
@@ -441,42 +429,13 @@ Namespace Telerik.Web.UI
         End Sub
     End Class
 
-    ''' <summary>
-    ''' A dialog window holding its child controls; hidden until $find(clientId).show() unless VisibleOnPageLoad.
-    ''' </summary>
+    ''' <summary>A dialog window holding its child controls, hidden until $find(clientId).show().</summary>
     Public Class RadWindow
         Inherits Panel
 
-        Public Property Title As String
-            Get
-                Return CStr(If(ViewState("Title"), ""))
-            End Get
-            Set(value As String)
-                ViewState("Title") = value
-            End Set
-        End Property
-
-        Public Property VisibleOnPageLoad As Boolean
-            Get
-                Return CType(If(ViewState("VisibleOnPageLoad"), False), Boolean)
-            End Get
-            Set(value As Boolean)
-                ViewState("VisibleOnPageLoad") = value
-            End Set
-        End Property
-
-        Public Property Modal As Boolean
-            Get
-                Return CType(If(ViewState("Modal"), False), Boolean)
-            End Get
-            Set(value As Boolean)
-                ViewState("Modal") = value
-            End Set
-        End Property
-
         Protected Overrides Sub OnPreRender(e As EventArgs)
             MyBase.OnPreRender(e)
-            StubScript.Startup(Page, Me, "", "RadStub.win(" & StubScript.Js(ClientID) & "," & If(Modal, "true", "false") & ");")
+            StubScript.Startup(Page, Me, "", "RadStub.win(" & StubScript.Js(ClientID) & ");")
         End Sub
 
         Protected Overrides Sub AddAttributesToRender(writer As HtmlTextWriter)
@@ -485,15 +444,12 @@ Namespace Telerik.Web.UI
             CssClass = Trim("RadWindow " & own)
             MyBase.AddAttributesToRender(writer)
             CssClass = own
-            If Not VisibleOnPageLoad Then writer.AddStyleAttribute(HtmlTextWriterStyle.Display, "none")
+            writer.AddStyleAttribute(HtmlTextWriterStyle.Display, "none")
         End Sub
 
         Protected Overrides Sub RenderContents(writer As HtmlTextWriter)
             writer.AddAttribute(HtmlTextWriterAttribute.Class, "rwTitleBar")
             writer.RenderBeginTag(HtmlTextWriterTag.Div)
-            writer.RenderBeginTag(HtmlTextWriterTag.Span)
-            writer.WriteEncodedText(Title)
-            writer.RenderEndTag()
             writer.AddAttribute(HtmlTextWriterAttribute.Href, "#")
             writer.AddAttribute(HtmlTextWriterAttribute.Class, "rwClose")
             writer.AddAttribute(HtmlTextWriterAttribute.Onclick, "$find(" & StubScript.Js(ClientID) & ").close();return false;")

@@ -186,7 +186,7 @@ Namespace Telerik.Web.UI
         End Property
 
         ''' <summary>Every node, depth first.</summary>
-        Public Function GetAllNodes() As IList(Of RadTreeNode)
+        Private Function GetAllNodes() As IList(Of RadTreeNode)
             Dim list As New List(Of RadTreeNode)
             Walk(_nodes, Sub(n, p) list.Add(n))
             Return list
@@ -198,18 +198,8 @@ Namespace Telerik.Web.UI
             End Get
         End Property
 
-        Public ReadOnly Property SelectedNode As RadTreeNode
-            Get
-                Return GetAllNodes().FirstOrDefault(Function(n) n.Selected)
-            End Get
-        End Property
-
         Public Function FindNodeByValue(value As String) As RadTreeNode
             Return GetAllNodes().FirstOrDefault(Function(n) n.Value = value)
-        End Function
-
-        Public Function FindNodeByText(text As String) As RadTreeNode
-            Return GetAllNodes().FirstOrDefault(Function(n) n.Text = text)
         End Function
 
         Private Shared Sub Walk(nodes As RadTreeNodeCollection, action As Action(Of RadTreeNode, String), Optional prefix As String = "")

@@ -238,7 +238,7 @@ if (exec 3<>/dev/tcp/127.0.0.1/143) 2>/dev/null; then
   echo "dovecot.sh: another server already listens on 127.0.0.1:143" >&2
   exit 1
 fi
-dovecot -c "$conf"
+dovecot -c "$conf" </dev/null >/dev/null 2>&1
 for i in $(seq 1 50); do
   (exec 3<>/dev/tcp/127.0.0.1/143) 2>/dev/null && exit 0
   sleep 0.1

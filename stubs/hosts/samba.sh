@@ -67,7 +67,7 @@ if ! grep -qx ArchiveUsers <<<"$have"; then
 fi
 
 if ! running; then
-  samba -s "$conf" -M single
+  samba -s "$conf" -M single </dev/null >/dev/null 2>&1
 fi
 answers() { ldbsearch -H ldap://127.0.0.1 -s base -b "" defaultNamingContext 2>/dev/null | grep -q '^defaultNamingContext:'; }
 for i in $(seq 1 100); do answers && break; sleep 0.1; done
