@@ -449,7 +449,9 @@ Public Class MailStorage
         ' root folder.
         If _folderStructure Is Nothing Then
             _folderStructure = Index.ArchiveTable.GetAllDirectories
-            For Each it In Index.ArchiveTable.GetItemsBy(ArchiveTableField.Path, String.Empty, Nothing)
+            ' Without a field list: a third argument Nothing binds the String value to the
+            ' generic range overload GetItemsBy(Of String), which throws.
+            For Each it In Index.ArchiveTable.GetItemsBy(ArchiveTableField.Path, String.Empty)
                 _folderStructure.Add("")
                 Exit For
             Next
@@ -830,8 +832,8 @@ Public Class MailStorage
                     ' StorageFile and IndexFile are set only after everything succeeded. Path,
                     ' Name and the pool key all derive from StorageFile, so a failed open
                     ' leaves them empty.
-                    StorageFile = storageFile
-                    IndexFile = indexFile
+                    Me.StorageFile = storageFile
+                    Me.IndexFile = indexFile
 
                 Catch ex As Exception
                     StorageFile = String.Empty
@@ -1199,10 +1201,12 @@ A:
     End Function
 
     ''' <summary>
-    ''' This does not open SolFS itself. .eml wins over .msg, and a guid with neither throws
-    ''' FileNotFoundException.
+    ''' Opens SolFS first, as the readers do: after an archiving run the pool opens storages
+    ''' asynchronously, and the viewer asks for the type before reading. .eml wins over .msg,
+    ''' and a guid with neither throws FileNotFoundException.
     ''' </summary>
     Public Function GetMessageType(guid As String) As MessageType
+        EnsureSolFSOpened()
         Dim fname As String
         fname = GetFileNameByGuid(guid, GetMessageExtension(MessageType.Mime))
         If _storage.FileExists(fname) Then Return MessageType.Mime

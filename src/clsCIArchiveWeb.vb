@@ -76,7 +76,7 @@ Public Class clsCIArchiveWeb
                                     msgStream = New FileStream(msgStreamPath, FileMode.Create)
 
                                     storage.GetMessageStream(item.myGuid, msgStream)
-                                    RestoreMessage(item, msgStream, storage.GetMessageType(item.myGuid), False)
+                                    Return RestoreMessage(item, msgStream, storage.GetMessageType(item.myGuid), False)
 
                                 Catch ex As Exception
                                     TraceUtils.WriteLine(String.Format("ERROR in clsCIArchiveWeb - RestoreMyMessageByWeb - Failed to restore mail '{0}'. Mailbox <{1}>: {2}", item.Subject, gSettings.mySelected_user.Mail, ex.Message))
@@ -91,6 +91,7 @@ Public Class clsCIArchiveWeb
 
                             Case MessageType.Msg
                                 Dim message As Independentsoft.Msg.Message = storage.GetMsgMessage(item.myGuid)
+                                Return RestoreMessage(item, message.GetStream(), MessageType.Msg, False)
 
                         End Select
 
@@ -102,10 +103,12 @@ Public Class clsCIArchiveWeb
 
                         Case MessageType.Mime
                             Dim message As Independentsoft.Email.Mime.Message = item.StorageObject.GetMimeMessage(item.myGuid)
+                            Return RestoreMessage(item, message.GetStream(), MessageType.Mime, False)
 
                         Case MessageType.Msg
 
                             Dim message As Independentsoft.Msg.Message = item.StorageObject.GetMsgMessage(item.myGuid)
+                            Return RestoreMessage(item, message.GetStream(), MessageType.Msg, False)
 
                     End Select
 
@@ -137,7 +140,7 @@ Public Class clsCIArchiveWeb
 
                     Dim mime As Independentsoft.Email.Mime.Message = New Independentsoft.Email.Mime.Message(messageStream)
                     Using mimeStream = New MemoryStream()
-
+                        messageStream.Position = 0
                         Utils.CopyStreams(messageStream, mimeStream, 32768)
 
                         Return clsCIArchiveWeb.RestoreMimeMessage(archiveInfo, mime, mimeStream.ToArray())
@@ -203,7 +206,7 @@ Public Class clsCIArchiveWeb
             End If
 
             ' Saving email thought Exchange web service:
-            Dim mail As Independentsoft.Exchange.Message = New Independentsoft.Exchange.Message(New Independentsoft.Exchange.MimeContent(New Independentsoft.Email.Mime.Header(Independentsoft.Email.Mime.StandardHeader.Unsupported, "ci-archive restore tool;" & archiveInfo.RecievedDate.ToString("R")).ToString() & Environment.NewLine & System.Text.Encoding.ASCII.GetString(messageStream)))
+            Dim mail As Independentsoft.Exchange.Message = New Independentsoft.Exchange.Message(New Independentsoft.Exchange.MimeContent(New Independentsoft.Email.Mime.Header(Independentsoft.Email.Mime.StandardHeader.Received, "ci-archive restore tool;" & archiveInfo.RecievedDate.ToString("R")).ToString() & Environment.NewLine & System.Text.Encoding.ASCII.GetString(messageStream)))
             ' Any archived flags are dropped, so the restored message always shows as read and
             ' from the mailbox owner.
             mail.MessageFlags.Clear()

@@ -46,8 +46,9 @@ Public Class gSettings
     Public Shared Property StopProcess As Boolean
         Get
             ' Flags are stored as the strings "True"/"False" by the setter. A missing key
-            ' reads as False, and Convert.ToBoolean parses the stored string back.
-            If String.IsNullOrEmpty(HttpContext.Current.Session("StopProcess")) Then
+            ' reads as False, and Convert.ToBoolean parses the stored string back. An archiving
+            ' run's worker threads have no request (and no session): no stop was asked there.
+            If HttpContext.Current Is Nothing OrElse String.IsNullOrEmpty(HttpContext.Current.Session("StopProcess")) Then
                 Return False
             Else
                 Return Convert.ToBoolean(HttpContext.Current.Session("StopProcess"))

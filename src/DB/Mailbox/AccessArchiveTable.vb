@@ -718,8 +718,7 @@ Public Class AccessArchiveTable
         Next
         Dim s = If(searchAll, String.Join(" AND ", parts.ToArray()), String.Join(" OR ", parts.ToArray()))
 
-        ' Written as "s AND (f1 OR f2)". Access gives AND higher precedence than OR, so with
-        ' several word groups joined by OR the folder filter binds only to the last group.
+        ' Written as "(s) AND (f1 OR f2)", so the folder filter applies to every word group.
         If (folders IsNot Nothing AndAlso folders.Count > 0) Then
             Dim inner = String.Empty
 
@@ -730,7 +729,7 @@ Public Class AccessArchiveTable
                 pv.Add(String.Format("[PATH]={0}", wordcmd))
             Next
             inner = String.Format("{0}", String.Join(" OR ", pv.ToArray()))
-            cmd.CommandText &= String.Format("{0} AND ({1})", s, inner)
+            cmd.CommandText &= String.Format("({0}) AND ({1})", s, inner)
         Else
             cmd.CommandText &= s
         End If
