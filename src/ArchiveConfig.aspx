@@ -25,12 +25,13 @@
             <telerik:RadLabel ID="RadLabel4" runat="server" />
         </div>
     </asp:Panel>
+    <div class="cfg-actions">
+        <telerik:RadButton ID="btSave" runat="server" Text="Save" OnClick="btSave_Click" />
+        <telerik:RadLabel ID="lblInputRequired" runat="server" />
+    </div>
+    <p><telerik:RadLabel ID="lblGobalInfo" runat="server" /></p>
+    <%-- The Exchange section: for the portal's master users only (Page_Load hides it for others). --%>
     <asp:Panel ID="pnlExchange" runat="server">
-        <div class="cfg-actions">
-            <telerik:RadButton ID="btSave" runat="server" Text="Save" OnClick="btSave_Click" />
-            <telerik:RadLabel ID="lblInputRequired" runat="server" />
-        </div>
-        <p><telerik:RadLabel ID="lblGobalInfo" runat="server" /></p>
         <h3><telerik:RadLabel ID="pnlHeaderExchange" runat="server" /></h3>
         <div class="cfg-row">
             <telerik:RadLabel ID="lblConfigureExchange" runat="server" />
@@ -139,6 +140,7 @@
             <telerik:RadLabel ID="lbLogsPath" runat="server" />
             <telerik:RadTextBox ID="tbLogsPath" runat="server" />
         </div>
+    </asp:Panel>
         <asp:Panel ID="pnlArchive" runat="server" CssClass="cfg-section">
             <h3><telerik:RadLabel ID="pnlHeaderArchive" runat="server" /></h3>
             <div class="cfg-row">
@@ -622,7 +624,8 @@
                 <telerik:RadListView ID="RadListView1" runat="server" />
             </div>
         </asp:Panel>
-        <asp:Panel ID="pnlRegistration" runat="server" CssClass="cfg-section">
+        <%-- Licence and portal data: shown, not edited here (the portal and the provider tool set them). --%>
+        <asp:Panel ID="pnlRegistration" runat="server" CssClass="cfg-section" Enabled="false">
             <h3><telerik:RadLabel ID="pnlHeaderRegistration" runat="server" /></h3>
             <div class="cfg-row">
                 <telerik:RadLabel ID="lblTextBoxName" runat="server" />
@@ -680,5 +683,4 @@
                 <telerik:RadButton ID="bcCmdlet" runat="server" ButtonType="ToggleButton" ToggleType="CheckBox" AutoPostBack="false" />
             </div>
         </asp:Panel>
-    </asp:Panel>
 </asp:Content>

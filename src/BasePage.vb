@@ -75,7 +75,10 @@ Public Class BasePage
             _page = page
         End Sub
         Public Sub AddModelError(key As String, errorMessage As String)
-            _page.Validators.Add(New CustomValidator With {.IsValid = False, .ErrorMessage = errorMessage})
+            Dim validator As New CustomValidator With {.IsValid = False, .ErrorMessage = errorMessage}
+            ' The error stays when a button's postback validates the page after Load.
+            AddHandler validator.ServerValidate, Sub(s, args) args.IsValid = False
+            _page.Validators.Add(validator)
         End Sub
     End Class
 

@@ -32,8 +32,13 @@ Partial Public Class ArchiveConfigPage
             gSettings.CurrentUser = New DB.Master.UserPreferencesData
         End If
         gSettings.CurrentUser.Id = gSettings.mySelected_user.ExchangeID
-        InitMe()
+        ' A postback keeps the posted edits; the stored settings are loaded on the first showing only.
+        If Not IsPostBack Then InitMe()
 
+    End Sub
+
+    Protected Sub btSave_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+        Fill()
     End Sub
 
     Sub InitMe()
@@ -84,6 +89,104 @@ Partial Public Class ArchiveConfigPage
             tbEWSServerUrl.Text = oPreferences.EWSServerUrl
             tbEWSSettingsUrl.Text = oPreferences.EWSSettingsUrl
             cbMultiServer.Checked = oPreferences.MultiServer
+            ' Everything else Fill saves, so that a save keeps what was not edited.
+            cbNoOwnExchange.Checked = INI_NoExchange
+            cbNoOwnAD.Checked = INI_NoActiveDirectory
+            cbLicenceFromCICloudPortal.Checked = oPreferences.LicenceFromCICloudPortal
+            cbAllInsideCICloudPortal.Checked = oPreferences.AllInsideCICloudPortal
+            cbUseOauth.Checked = oPreferences.UseOauth
+            cbIsCIPVerified.Checked = oPreferences.IsCIPVerified
+            tbCustomerID.Text = oPreferences.CustomerID
+            tbWebCode.Text = oPreferences.WebCode
+            NumArchiveDelay.Value = oPreferences.ArchiveDelay
+            cboAlias.Text = oPreferences.UserAlias
+            TextBoxName.Text = oPreferences.LicenseUser
+            TextBoxUsers.Text = oPreferences.Quantity.ToString()
+            TextBoxSerial.Text = oPreferences.Serial
+            cbIsProviderLicense.Checked = oPreferences.IsProviderLicence
+            cbAddNewMailboxAuto.Checked = oPreferences.AutoAddNewMailbox
+            rbAddNewMailboxActive.Checked = oPreferences.AutoAddMailboxMode = MailboxMode.Active
+            rbAddNewMailboxInactive.Checked = oPreferences.AutoAddMailboxMode = MailboxMode.Inactive
+            rbAddNewMailboxIgnore.Checked = oPreferences.AutoAddMailboxMode = MailboxMode.Ignore
+            rbDelNever.Checked = oPreferences.DeleteOptions.Mode = DeleteOptionsEnum.Never
+            rbDelAfterArchive.Checked = oPreferences.DeleteOptions.Mode = DeleteOptionsEnum.AfterArchiving
+            rbDelOlderThanDays.Checked = oPreferences.DeleteOptions.Mode = DeleteOptionsEnum.OlderThanDays
+            rbDelOlderThan.Checked = oPreferences.DeleteOptions.Mode = DeleteOptionsEnum.OlderThan
+            tbDelOlderDays.Text = oPreferences.DeleteOptions.OlderThanDays.ToString()
+            cbCloseAutomatic.Checked = oPreferences.DeleteOptions.CloseAutomatic
+            NumCompactDays.Value = oPreferences.CompactEveryDays
+            cbResyncFolders.Checked = oPreferences.ResyncFolders
+            cbActivate4Eyes.Checked = oPreferences.FourEyes
+            ' Fill puts the prefix back in front.
+            tbPrivateHeader.Text = oPreferences.PrivateMailHeader.Replace("GALVENO-Archive-Private-", "")
+            cbCreatePersonalFolder.Checked = oPreferences.CreatePersonalFolder
+            cbMarkPersionalItems.Checked = oPreferences.MarkPersonalItems
+            cbMarkPrio.SelectedValue = oPreferences.MarkPrio
+            cbArchiveRecoverableItems.Checked = oPreferences.ArchiveOptions.ArchiveRecoverableItems
+            cbArchiveOnlyFolder.Checked = oPreferences.ArchiveOptions.UseArchiveOnlyFolder
+            tbArchiveOnlyFolder.Text = oPreferences.ArchiveOptions.ArchiveOnlyFolder
+            cbAllowArchiving.Checked = oPreferences.ArchiveOptions.AllowArchiving
+            cbAllowRestore.Checked = oPreferences.ArchiveOptions.AllowRestore
+            cbAllowOfflineStorages.Checked = oPreferences.ArchiveOptions.AllowOfflineStorages
+            rbOpenStorageNormal.Checked = oPreferences.OpenStorageMode = DB.Master.PreferencesData.OpenStoragesMode.Normal
+            rbOpenStorageAsync.Checked = oPreferences.OpenStorageMode = DB.Master.PreferencesData.OpenStoragesMode.Asynchron
+            rbOpenStorageOnDemand.Checked = oPreferences.OpenStorageMode = DB.Master.PreferencesData.OpenStoragesMode.OnDemand
+            cbOutlookIntegratedActivate.Checked = oPreferences.ArchiveOptions.OutlookIntegrationActive
+            tbOutlookIntegrationFolder.Text = oPreferences.ArchiveOptions.OutlookIntegrationFolder
+            cbIncomingArchiveSubfolders.Checked = oPreferences.ArchiveOptions.ArchiveIncomingSubfoldersIfIgnored
+            cbSentArchiveSubfolders.Checked = oPreferences.ArchiveOptions.ArchiveSentSubfoldersIfIgnored
+            tbMaxArchiveSize.Text = oPreferences.ArchiveOptions.MaxSize.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            cbMoveAutomatic.Checked = oPreferences.ArchiveOptions.MoveAutomatic
+            cbIgnoreDeleted.Checked = oPreferences.ArchiveOptions.IgnoreDeletedItems
+            cbIgnoreIncoming.Checked = oPreferences.ArchiveOptions.IgnoreIncomingFolder
+            cbIgnoreDraft.Checked = oPreferences.ArchiveOptions.IgnoreDraftItems
+            cbIgnoreJunk.Checked = oPreferences.ArchiveOptions.IgnoreJunkItems
+            cbIgnorePersonal.Checked = oPreferences.ArchiveOptions.IgnorePersonalFolder
+            cbIgnoreSend.Checked = oPreferences.ArchiveOptions.IgnoreSentItems
+            tbIgnorePersonalFolder.Text = oPreferences.ArchiveOptions.IgnorePersonalFolderName
+            cbArchiveUnread.Checked = oPreferences.ArchiveOptions.ArchiveUnread
+            cbArchiveOlderThan.Checked = oPreferences.ArchiveOptions.ArchiveOlderThan
+            cbArchiveNewerThan.Checked = oPreferences.ArchiveOptions.ArchiveNewerThan
+            cbFromLastArchiving.Checked = oPreferences.ArchiveOptions.UseLastArchivingDate
+            txtAdminPass.Text = oPreferences.AdminPass
+            txtName.Text = oPreferences.AdminName
+            txtEmail.Text = oPreferences.AdminEMail
+            tbMasterPass.Text = oPreferences.MasterPass
+            tbInitialPass.Text = oPreferences.InitialPass
+            tbClpAdmin.Text = oPreferences.ClpAdmin
+            tbextension.Text = oPreferences.XtensionAttribut
+            chkAutoSyncAd2Contact.Checked = oPreferences.AutoSyncAd2Contact
+            chkAllowDelegateOpenStore.Checked = oPreferences.AllowDelegateOpenStore
+            chkAllowFullAccessOpenStore.Checked = oPreferences.AllowFullAccessOpenStore
+            chkSendLogsbyMail.Checked = oPreferences.ReportOptions.SendLogsPerEmail
+            tbeMailSrv.Text = oPreferences.ReportOptions.Server
+            tbeMailUsr.Text = oPreferences.ReportOptions.User
+            tbeMailPass.Text = oPreferences.ReportOptions.Pass
+            tbeMailFrom.Text = oPreferences.ReportOptions.From
+            tbeMailTO.Text = oPreferences.ReportOptions.To
+            tbeMailSubject.Text = oPreferences.ReportOptions.Subject
+            tbeMailSrvPort.Text = oPreferences.ReportOptions.Port.ToString()
+            cbMailUseSSL.Checked = oPreferences.ReportOptions.SSL
+            cbAttachLogs.Checked = oPreferences.ReportOptions.AttachLogFiles
+            cbReportOnlyIfErrors.Checked = oPreferences.ReportOptions.ReportCompact
+            tbCloudServer.Text = oPreferences.CloudOptions.CloudServer
+            tbCloudLogic.Text = oPreferences.CloudOptions.EmailLogic
+            tbCloudPassword.Text = oPreferences.CloudOptions.Password
+            numTimeoutCloud.Value = oPreferences.CloudOptions.Timeout
+            cbFBACloud.Checked = oPreferences.CloudOptions.UseFBA
+            tbCloudUser.Text = oPreferences.CloudOptions.Username
+            cbSSLCloud.Checked = oPreferences.CloudOptions.UseSSL
+            cbJournalStructured.Checked = oPreferences.JournalMailboxOptions.JournalWithStructure
+            tbDefaultFilter.Text = oPreferences.JournalMailboxOptions.DefaultFilter
+            cbJournalDeleteNonMailClass.Checked = oPreferences.JournalMailboxOptions.CleanJournalAfterArchive
+            cbJournalIgnoreInternalMails.Checked = oPreferences.JournalMailboxOptions.IgnoreInternalMails
+            tbDefaultInbox.Text = oPreferences.JournalMailboxOptions.InboxPath
+            tbDefaultSentItems.Text = oPreferences.JournalMailboxOptions.SentPath
+            tbInternalDomains.Text = String.Join(System.Environment.NewLine, oPreferences.JournalMailboxOptions.InternalDomains)
+            NumericUpDown1.Value = oPreferences.MaintenanceDuration
+            numMaxOpenedStorages.Value = oPreferences.MaxOpenedStorages
+            cbSimulateDelete.Checked = oPreferences.SimulateDelete
+            cbImpersonate.Checked = Not String.IsNullOrEmpty(INI_ImpersonateUser)
         Catch ex As Exception
             Log.Info("MBox 108: " + ex.ToString())
         End Try
@@ -121,7 +224,8 @@ Partial Public Class ArchiveConfigPage
                 oPreferences.ExchangeServerVersion = "2003"
             ElseIf rbExchange2007.Checked Then
                 oPreferences.ExchangeServerVersion = "2007"
-            ElseIf rbExchange2010.Checked Then
+            ElseIf rbExchange2010.Checked AndAlso oPreferences.ExchangeServerVersion <> "2013" Then
+                ' The 2010 button stands for 2010/2013/2016: a stored "2013" stays.
                 oPreferences.ExchangeServerVersion = "2010"
             End If
             oPreferences.Exchange2003Ext = tbEx2k3ext.Text
@@ -233,7 +337,7 @@ Partial Public Class ArchiveConfigPage
             oPreferences.JournalMailboxOptions.IgnoreInternalMails = cbJournalIgnoreInternalMails.Checked
             oPreferences.JournalMailboxOptions.InboxPath = tbDefaultInbox.Text
             oPreferences.JournalMailboxOptions.SentPath = tbDefaultSentItems.Text
-            oPreferences.JournalMailboxOptions.InternalDomains = New List(Of String)(tbInternalDomains.Text.Split(New String() {" ", System.Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries))
+            oPreferences.JournalMailboxOptions.InternalDomains = New List(Of String)(tbInternalDomains.Text.Split(New String() {" ", vbTab, vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries))
             If rbOpenStorageAsync.Checked Then
                 oPreferences.OpenStorageMode = DB.Master.PreferencesData.OpenStoragesMode.Asynchron
             ElseIf rbOpenStorageNormal.Checked Then
@@ -254,8 +358,12 @@ Partial Public Class ArchiveConfigPage
                 INI_ImpersonatePass = ""
                 INI_ImpersonateDomain = ""
             End If
-            XMLWriter(IniFile)
+            MasterDB.Preferences.SavePreferences()
+            XMLWriter(gSettings.XmlFilePath)
         Catch ex As Exception
+            ' Nothing is saved: drop the half-filled preferences so the stored ones show again.
+            Log.Info("Fill: " + ex.ToString())
+            MasterDB.Preferences.Refresh()
         End Try
     End Sub
 End Class

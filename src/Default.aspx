@@ -25,7 +25,7 @@
 
     <telerik:RadToolBar ID="RadToolBar1" runat="server" Width="100%" OnClientButtonClicked="toolbarButtonClicked">
         <Items>
-            <telerik:RadToolBarButton Text="Select storage" />
+            <telerik:RadToolBarButton CommandName="selectStorage" Text="Select storage" />
             <telerik:RadToolBarButton CommandName="selectAll" Text="Select all" />
             <telerik:RadToolBarButton CommandName="selectNone" Text="Select none" />
             <telerik:RadToolBarButton CommandName="selectInvert" Text="Invert" />

@@ -14,8 +14,9 @@ Public Class DownloadPage
         End If
         ' The file is sent only when a download has been requested for the message last opened.
         If (gSettings.DownloadFile = True) Then
-            DownloadCurrentFile()
+            ' Cleared first: sending the file ends the request (Response.End).
             gSettings.DownloadFile = False
+            DownloadCurrentFile()
             Response.Redirect("Default.aspx")
         End If
     End Sub

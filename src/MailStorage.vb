@@ -91,11 +91,11 @@ Public Class MailStorage
     Public Shared Function ListUserStoragesInPath(path As String, userPreferences As UserPreferencesData) As List(Of String)
         Dim retVal As New List(Of String)
         For Each storageFile As String In ListStoragesInPath(path)
-            ' Users match the prefix "<sAMAccountName>[<sAMAccountName>@" and public folders
-            ' match "<DisplayName>_", both case-insensitive. Other user types get an empty
+            ' Users match the archiver's prefix "<sAMAccountName>[<alias, else mail>]_" and public
+            ' folders match "<DisplayName>_", both case-insensitive. Other user types get an empty
             ' list.
             If userPreferences.UserType = GALVENO.Archive.UserType.Mailbox Then
-                If storageFile.StartsWith(String.Format("{0}[{0}@", userPreferences.sAMAccountName), StringComparison.InvariantCultureIgnoreCase) Then
+                If storageFile.StartsWith(String.Format("{0}[{1}]_", userPreferences.sAMAccountName, If(String.IsNullOrEmpty(userPreferences.OurAlias), userPreferences.EmailAddress, userPreferences.OurAlias)).Replace("/", "-"), StringComparison.InvariantCultureIgnoreCase) Then
                     retVal.Add(storageFile)
                 End If
             ElseIf userPreferences.UserType = GALVENO.Archive.UserType.PublicFolder Then

@@ -62,6 +62,13 @@ Public Class MasterPageLayout
                 item.Selected = True
             End If
             RadCbLang.Items.Add(item)
+            ' Then the languages the settings file defines (DefineLanguageN: code;name), read from their
+            ' language files.
+            For Each lng As clsLanguage In ModXML.INI_DefineLanguage
+                item = New RadComboBoxItem(lng.Description, lng.Recognition.ToLower)
+                item.Selected = (Session("UserLanguage") = item.Value)
+                RadCbLang.Items.Add(item)
+            Next
         End If
     End Sub
     ''' <summary>
@@ -140,6 +147,8 @@ Public Class MasterPageLayout
     End Sub
 
     Protected Sub FeedbackSendButton_Click(sender As Object, e As EventArgs) Handles FeedbackSendButton.Click
+        ' The subject and the message are required (their validators in the Feedback group).
+        If Not Page.IsValid Then Return
         ' With no selected user, nothing is sent and no notice is shown.
         If gSettings.mySelected_user IsNot Nothing Then
             Dim str_to As String = gSettings.mySelected_user.Mail
@@ -164,8 +173,9 @@ Public Class MasterPageLayout
         Dim esito As Boolean = clsCIArchiveWeb.RestoreMyMessageByWeb(gSettings.DisplayedID, gSettings.DisplayedIDFromStorage)
         If esito Then
             ' The format text is encoded before the <em> markup is inserted, so the tags render
-            ' while the subject and folder name stay encoded.
-            myMsg = String.Format(Server.HtmlEncode(clr(gSettings.UserLanguage).ReturnLngString(clsLanguageStringContainer.LngString.sLngMessageRestoredOK)), "<em>" & Server.HtmlEncode(gSettings.LastOpenedSubject) & "</em>", Server.HtmlEncode(gSettings.DraftsFolderName))
+            ' while the subject and folder name stay encoded. The restore puts the message into the
+            ' Inbox (clsCIArchiveWeb), so the Inbox's name is shown.
+            myMsg = String.Format(Server.HtmlEncode(clr(gSettings.UserLanguage).ReturnLngString(clsLanguageStringContainer.LngString.sLngMessageRestoredOK)), "<em>" & Server.HtmlEncode(gSettings.LastOpenedSubject) & "</em>", Server.HtmlEncode(gSettings.cWS.ewsService.GetFolder(New Independentsoft.Exchange.StandardFolderId(Independentsoft.Exchange.StandardFolder.Inbox, gSettings.cWS.ewsMailbox)).DisplayName))
             manager.RadAlert(myMsg, 350, 150, clr(gSettings.UserLanguage).ReturnLngString(clsLanguageStringContainer.LngString.sLngActionSuccessful), "", "images/ok-32.png")
         Else
             myMsg = String.Format(clr(gSettings.UserLanguage).ReturnLngString(clsLanguageStringContainer.LngString.sLngMessageRestoredError), gSettings.DraftsFolderName)

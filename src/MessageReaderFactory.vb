@@ -15,11 +15,10 @@ Public Class MessageReaderFactory
 				ADuser = myADcontroller.GetUserBysAMAccountName(user.sAMAccountName)
 			End If
 			If user.IsCloud = True AndAlso user.CloudOptions.CloudType = CloudOptions.CloudTypeEnum.Office365 Then
-				' ExchangeTimeout is in seconds; readers take milliseconds, e.g. 100 becomes
-				' 100000.
-				Return New WebserviceMailbox() With {.Timeout = MasterDB.Preferences.Instance.ExchangeTimeout * 1000, .User = ADuser, .UserPref = user, .Server = user.CloudOptions.CloudServer, .Username = user.CloudOptions.Username, .UserMail = user.CloudOptions.EmailLogic, .Password = user.CloudOptions.Password, .Domain = "", .UseSSL = user.CloudOptions.UseSSL, .UseFBA = user.CloudOptions.UseFBA}
+				' ExchangeTimeout is in seconds, as the readers take it (they scale it to milliseconds).
+				Return New WebserviceMailbox() With {.Timeout = MasterDB.Preferences.Instance.ExchangeTimeout, .User = ADuser, .UserPref = user, .Server = user.CloudOptions.CloudServer, .Username = user.CloudOptions.Username, .UserMail = New clsReplacement().ReplaceTxTVariable(ADuser, user.CloudOptions.EmailLogic), .Password = user.CloudOptions.Password, .Domain = "", .UseSSL = user.CloudOptions.UseSSL, .UseFBA = user.CloudOptions.UseFBA}
 			ElseIf user.IsCloud AndAlso user.CloudOptions.CloudType = CloudOptions.CloudTypeEnum.Imap Then
-				Return New ImapMessageReader() With {.Timeout = MasterDB.Preferences.Instance.ExchangeTimeout * 1000, .Server = user.CloudOptions.CloudServer, .Username = user.CloudOptions.Username, .Password = user.CloudOptions.Password, .UseSSL = user.CloudOptions.UseSSL, .UseFBA = user.CloudOptions.UseFBA}
+				Return New ImapMessageReader() With {.Timeout = MasterDB.Preferences.Instance.ExchangeTimeout, .Server = user.CloudOptions.CloudServer, .Username = user.CloudOptions.Username, .Password = user.CloudOptions.Password, .UseSSL = user.CloudOptions.UseSSL, .UseFBA = user.CloudOptions.UseFBA}
 			Else
 				Return CreateMessageReader(ADuser, user)
 			End If
@@ -97,11 +96,11 @@ Public Class MessageReaderFactory
 
 		Select Case exVersion
 			Case "2003"
-				Return New WebdavMailbox() With {.Timeout = MasterDB.Preferences.Instance.ExchangeTimeout * 1000, .ExchangeFolder = prefs.Exchange2003Ext, .Username = prefs.ExchangeUser, .Password = prefs.ExchangePassword, .Domain = prefs.ExchangeDomain, .UseSSL = prefs.UseSSL, .Server = user.ExchangeHomeMDB, .UseFBA = prefs.FBA2003, .User = user}
+				Return New WebdavMailbox() With {.Timeout = MasterDB.Preferences.Instance.ExchangeTimeout, .ExchangeFolder = prefs.Exchange2003Ext, .Username = prefs.ExchangeUser, .Password = prefs.ExchangePassword, .Domain = prefs.ExchangeDomain, .UseSSL = prefs.UseSSL, .Server = user.ExchangeHomeMDB, .UseFBA = prefs.FBA2003, .User = user}
 			Case "2007", "2010", "2013"
 				Dim cMailbox As New WebserviceMailbox()
 				If up IsNot Nothing Then cMailbox.IsJournalMailbox = up.IsJournalMailbox
-				cMailbox.Timeout = MasterDB.Preferences.Instance.ExchangeTimeout * 1000
+				cMailbox.Timeout = MasterDB.Preferences.Instance.ExchangeTimeout
 				cMailbox.User = user
 
 				' With this flag set, up must not be Nothing. If SecondEmailAddress is empty,
@@ -147,11 +146,11 @@ Public Class MessageReaderFactory
 		Dim prefs As DB.Master.PreferencesData
 		prefs = MasterDB.Preferences.Instance
 		Dim version As String = myADcontroller.GetExchangeServerVersionbyServername(prefs.ExchangeServer)
-		' In VB, Nothing also equals String.Empty here, so a missing version defaults to "15"
-		' and therefore to the 2013 reader.
+		' In VB, Nothing also equals String.Empty here: a version AD does not give keeps the
+		' configured ExchangeServerVersion, as for mailboxes.
 		If version = String.Empty Then
-			Log.Info("Change Version 15: " & version)
-			version = "15"
+			Log.Info("No version from AD, configured: " & prefs.ExchangeServerVersion)
+			version = String.Empty
 		End If
 		Log.Info("CreatePublicFolderMessageReader version:" & version)
 
@@ -162,18 +161,18 @@ Public Class MessageReaderFactory
 			exVersion = "2010"
 		ElseIf version.StartsWith("15") Then
 			exVersion = "2013"
-		Else
+		ElseIf version <> String.Empty Then
 			exVersion = "2003"
 
 		End If
 		Log.Info("CreatePublicFolderMessageReader exVersion:" & exVersion)
 		Select Case exVersion
 			Case "2003"
-				Return New WebdavPublicFolder() With {.Timeout = MasterDB.Preferences.Instance.ExchangeTimeout * 1000, .Username = prefs.ExchangeUser, .Password = prefs.ExchangePassword, .Domain = prefs.ExchangeDomain, .UseSSL = prefs.UseSSL, .Server = prefs.ExchangeServer, .UseFBA = prefs.FBA2003, .RootFolder = user.RootPublicFolder, .Folders = user.PublicSubFolders}
+				Return New WebdavPublicFolder() With {.Timeout = MasterDB.Preferences.Instance.ExchangeTimeout, .Username = prefs.ExchangeUser, .Password = prefs.ExchangePassword, .Domain = prefs.ExchangeDomain, .UseSSL = prefs.UseSSL, .Server = prefs.ExchangeServer, .UseFBA = prefs.FBA2003, .RootFolder = user.RootPublicFolder, .Folders = user.PublicSubFolders}
 			Case "2007", "2010", "2013"
 				Dim m As New WebservicePublicFolder()
 				Log.Info("webservice...")
-				m.Timeout = MasterDB.Preferences.Instance.ExchangeTimeout * 1000
+				m.Timeout = MasterDB.Preferences.Instance.ExchangeTimeout
 				m.Server = prefs.ExchangeServer
 				Log.Info("SERVER: " & m.Server)
 				m.UserPref = user

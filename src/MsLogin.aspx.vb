@@ -8,6 +8,8 @@ Public Class MicrosoftLogin
         ' Whatever GetJwtToken returns is stored before the redirect, so logon.aspx can read it
         ' from the session.
         Session("MicrosoftLogin") = token
+        ' The sign-in round trip of the Microsoft button has ended: logon.aspx signs in by form again.
+        Session("GetMSToken") = Nothing
         Response.Redirect("~/logon.aspx")
     End Sub
 End Class

@@ -488,6 +488,10 @@ Partial Public Class OtherMailboxPage
         If gSettings.Save_mySelectedUser IsNot Nothing Then
             gSettings.mySelected_user = gSettings.Save_mySelectedUser
         End If
+        ' The viewer reads the record, storages and mails of the mailbox now in view afresh.
+        gSettings.CurrentUser = Nothing
+        gSettings.CurrentStorage = Nothing
+        gSettings.MyMessages = Nothing
         Response.Redirect("Default.aspx", True)
     End Sub
 
@@ -546,6 +550,10 @@ Partial Public Class OtherMailboxPage
                         Else
                             gSettings.mySelected_user.ExchangeID = CStr(modBase.MasterDB.UserPreferences.GetItemByEmail(gSettings.mySelected_user.Mail).Id)
                         End If
+                        ' The viewer reads the record, storages and mails of the mailbox now in view afresh.
+                        gSettings.CurrentUser = Nothing
+                        gSettings.CurrentStorage = Nothing
+                        gSettings.MyMessages = Nothing
                         Response.Redirect("Default.aspx", True)
                     Catch ex As Exception
                         RadAjaxManager1.Alert(ex.Message)

@@ -52,11 +52,6 @@ Public Class UserSelectPage
                                             .sn = resultUsers.returnValue(i).sn}
                         u.OurDisplayName = myADcontroller.buildOurDisplayname(u)
                         u.ExchangeVersion = "2010"
-                        AppAllUsers.Add(u)
-                        ' Only display names containing both [ and ] also go into AppAllOnlyUsers.
-                        If u.OurDisplayName.Contains("[") And u.OurDisplayName.Contains("]") Then
-                            AppAllOnlyUsers.Add(u)
-                        End If
                         ShowSplasher(u.DisplayName, "")
                         ' Only users accepted by CheckForAddUser reach the grid's UserList.
                         ' Rejected users are only logged.

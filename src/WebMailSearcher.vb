@@ -172,8 +172,10 @@ Public Class WebMailSearcher
 
                    Case MailSearchOptions.MailSearchMode.Folder
 
-                       ' Folder mode only uses the first entry of SearchOptions.Text.
-                       ProcessSearchItems(pair.Key.Index.ArchiveTable.GetItemsBy(ArchiveTableField.Path, SearchOptions.Text(0), Nothing))
+                       ' Folder mode only uses the first entry of SearchOptions.Text. No field list is
+                       ' passed: a third argument Nothing would bind the String to the generic range
+                       ' overload GetItemsBy(Of String), which throws.
+                       ProcessSearchItems(pair.Key.Index.ArchiveTable.GetItemsBy(ArchiveTableField.Path, SearchOptions.Text(0)))
 
                End Select
 

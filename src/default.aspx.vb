@@ -13,7 +13,9 @@ Imports System.Text.RegularExpressions
 Public Class DefaultPage
     Inherits BasePage
 
-    Private Shared IsFirstSearch As Boolean = True
+    ' Starts False: the flag is shared by the whole application, so the first search after a start
+    ' (whoever ran it) was cut after its first batch and answered with an error.
+    Private Shared IsFirstSearch As Boolean = False
     Dim _higlightSource As String
 
 
@@ -90,7 +92,9 @@ Public Class DefaultPage
 
         'Telerik components
 
-        RadToolBar1.FindItemByText("Select storage").Text = "Select storage"
+        ' Looked up by its command: the language changes its text, and the toolbar keeps the text
+        ' of a postback in its view state.
+        RadToolBar1.FindButtonByCommandName("selectStorage").Text = "Select storage"
         CType(RadToolBar1.FindItemByText("toolbarInfoSection1").FindControl("lblSearch"), Label).Text = "Search:"
         RadToolBar1.FindButtonByCommandName("showFilter").Text = "Filter"
         RadToolBar1.FindButtonByCommandName("selectAll").Text = "Select all"
@@ -155,7 +159,7 @@ Public Class DefaultPage
                 'Telerik components
 
                 RadToolBar1.FindButtonByCommandName("showFilter").Text = "Filter"
-                RadToolBar1.FindItemByText("Select storage").Text = "Speicher auswählen"
+                RadToolBar1.FindButtonByCommandName("selectStorage").Text = "Speicher auswählen"
                 RadToolBar1.FindButtonByCommandName("selectAll").Text = "Alle auswählen"
                 RadToolBar1.FindButtonByCommandName("selectNone").Text = "Keine auswählen"
                 RadToolBar1.FindButtonByCommandName("selectInvert").Text = "Auswahl invertieren"
@@ -183,7 +187,7 @@ Public Class DefaultPage
             Else
                 'Telerik components
                 RadToolBar1.FindButtonByCommandName("showFilter").Text = GetLngValue(FormLanguageList, "lblFilter")
-                RadToolBar1.FindItemByText("Select storage").Text = GetLngValue(FormLanguageList, "lblSelectStorage")
+                RadToolBar1.FindButtonByCommandName("selectStorage").Text = GetLngValue(FormLanguageList, "lblSelectStorage")
                 RadToolBar1.FindButtonByCommandName("selectAll").Text = GetLngValue(FormLanguageList, "lblSelectAll")
                 RadToolBar1.FindButtonByCommandName("selectNone").Text = GetLngValue(FormLanguageList, "lblSelectNone")
                 RadToolBar1.FindButtonByCommandName("selectInvert").Text = GetLngValue(FormLanguageList, "lblSelectInvert")
@@ -499,6 +503,8 @@ Public Class DefaultPage
             SelectFirstGridRow()
         Catch ex As Exception
             TraceUtils.WriteLine("ERROR in Default.aspx - FulltextSearch: " & ex.Message.ToString)
+            ' A failed search raises no SearchCompleted: the session could not search again.
+            gSettings.SearchIsRunning = False
         End Try
     End Sub
 
@@ -717,6 +723,8 @@ Public Class DefaultPage
             RadGrid1.Rebind()
         Catch ex As Exception
             TraceUtils.WriteLine("ERROR in Default.aspx - FulltextSearch: " & ex.Message.ToString)
+            ' A failed search raises no SearchCompleted: the session could not search again.
+            gSettings.SearchIsRunning = False
         End Try
 
         SelectFirstGridRow()
@@ -869,7 +877,7 @@ Public Class DefaultPage
                 Next
                 ' And add the information to the message body
                 For Each fName As String In Directory.GetFiles(sPath, "*.*")
-                    sFName = sFName & fName.Substring(fName.LastIndexOf("\") + 1) & " "
+                    sFName = sFName & IO.Path.GetFileName(fName) & " "
                 Next
                 sFName = sFName.Trim
             End If
@@ -1127,7 +1135,10 @@ Public Class DefaultPage
             Dim filters As List(Of Integer) = New List(Of Integer)
             filters.Add(Convert.ToInt32(GALVENO.Archive.DB.Mailbox.ArchiveTableField.EntryId))
             filters.Add(Convert.ToInt32(GALVENO.Archive.DB.Mailbox.ArchiveTableField.Subject))
-            filters.Add(Convert.ToInt32(GALVENO.Archive.DB.Mailbox.ArchiveTableField.MessageClass))
+            ' The grid's rows are looked up again by Id and storage, and open and restore read the
+            ' message by its guid and show its path: those columns are read too.
+            filters.Add(Convert.ToInt32(GALVENO.Archive.DB.Mailbox.ArchiveTableField.myGuid))
+            filters.Add(Convert.ToInt32(GALVENO.Archive.DB.Mailbox.ArchiveTableField.Path))
             filters.Add(Convert.ToInt32(GALVENO.Archive.DB.Mailbox.ArchiveTableField.RecievedDate))
             filters.Add(Convert.ToInt32(GALVENO.Archive.DB.Mailbox.ArchiveTableField.Attachments))
             filters.Add(Convert.ToInt32(GALVENO.Archive.DB.Mailbox.ArchiveTableField.ToHeader))

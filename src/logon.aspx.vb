@@ -212,6 +212,8 @@ Public Class LogonPage
                     End Try
 
                     If Not tmpContact Is Nothing Then
+                        ' The contact is the signed-in user: address, groups and delegates (OtherMailboxPage).
+                        tmpuser = tmpContact
                         If Not ConfigurationManager.AppSettings("useUPNatLogin") Is Nothing AndAlso CType(ConfigurationManager.AppSettings("useUPNatLogin"), Boolean) = True Then
                             TraceUtils.WriteLine("logon.aspx CheckAndRedirect: Contact found. UPN is: " & tmpContact.UserPrincipalName)
                             sEmail = tmpContact.UserPrincipalName
@@ -310,7 +312,7 @@ Public Class LogonPage
                     TraceUtils.WriteLine("logon.aspx CheckAndRedirect: Error in read contact (email). Contact NOT found. Contacts synched and up to date? Exit here.")
                     Return
                 End If
-            Else
+            ElseIf tmpuser Is Nothing Then
                 tmpuser = New User(sUser)
                 tmpuser.Mail = sUser
             End If
@@ -569,6 +571,8 @@ Public Class LogonPage
     End Function
 
     Protected Sub ChkRememberMe_CheckedChanged(sender As Object, e As EventArgs)
+        ' Unchecking "remember me" keeps no credentials.
+        If Not chkRememberMe.Checked.Value Then Return
         setCookieValue(Request, Response, Cookies.Cookie_User, "email", txtEmail.Text)
         setCookieValue(Request, Response, Cookies.Cookie_User, "user", txtUser.Text)
         setCookieValue(Request, Response, Cookies.Cookie_User, "pass", CryptEncryptCI.CryptString(txtPass.Text))

@@ -14,6 +14,7 @@ Public Class LogoutPage
         Catch ex As Exception
             TraceUtils.WriteLine("ERROR on logout - error deleting temporary user files: " & ex.ToString())
         End Try
+        System.Web.Security.FormsAuthentication.SignOut()
         Response.Redirect("logon.aspx?logoff=true", True)
     End Sub
 

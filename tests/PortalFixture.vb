@@ -50,6 +50,9 @@ Public Class PortalClient
     Private ReadOnly _cookies As New CookieContainer()
     Public Property LastUrl As String
     Public Property Html As String
+    ''' <summary>The headers and bytes of the last answer (a download's name and content).</summary>
+    Public Property LastHeaders As WebHeaderCollection
+    Public Property LastBytes As Byte()
 
     Public Function [Get](url As String) As String
         Return Send(url, Nothing)
@@ -99,7 +102,12 @@ Public Class PortalClient
                     Continue For
                 End If
                 LastUrl = target.ToString()
-                Using reader As New StreamReader(response.GetResponseStream())
+                LastHeaders = response.Headers
+                Using received As New MemoryStream()
+                    response.GetResponseStream().CopyTo(received)
+                    LastBytes = received.ToArray()
+                End Using
+                Using reader As New StreamReader(New MemoryStream(LastBytes))
                     Html = reader.ReadToEnd()
                 End Using
                 Return Html

@@ -943,15 +943,10 @@ Namespace MessageReaders
                                     End If
                                 End While
 
-                                Console.Read()
-
                             Catch ex As Independentsoft.Exchange.ServiceRequestException
-                                Console.WriteLine("Error: " & ex.Message)
-                                Console.WriteLine("Error: " & ex.XmlMessage)
-                                Console.Read()
+                                Logger.Error(ex, "RuleWork failed: {0}", ex.XmlMessage)
                             Catch ex As WebException
-                                Console.WriteLine("Error: " & ex.Message)
-                                Console.Read()
+                                Logger.Error(ex, "RuleWork failed")
                             End Try
                         End If
                     Next

@@ -680,7 +680,7 @@ Namespace MessageReaders
                             Dim urlList As IList(Of Independentsoft.Exchange.Autodiscover.OutlookWebAccessUrl) = webProtocol.ExternalAccess.OutlookWebAccessUrls
 
                             For i As Integer = 0 To urlList.Count - 1
-                                Console.WriteLine("OWA Url = " & urlList(i).Url)
+                                Logger.Verbose("OWA Url = " & urlList(i).Url)
 
 
                                 For j As Integer = 0 To urlList(i).AuthenticationMethods.Count - 1
@@ -691,8 +691,6 @@ Namespace MessageReaders
                     End If
 
                 End If
-
-                Console.Read()
 
                 Logger.Verbose("---Autodiscover Outlook END --- Return value: " & webserviceUrl)
 

@@ -79,8 +79,9 @@ Module SampleSetup
         ModBase.MasterDB.Preferences.SavePreferences()
         ModXML.XMLWriter(gSettings.XmlFilePath)
 
-        AddUser("alice", "Alice", "Archer", Nothing)
-        AddUser("bob", "Bob", "Baker", Nothing)
+        AddUser("alice", "Alice", "Archer", Nothing, "CN=ArchiveUsers,CN=Users,DC=archive,DC=test")
+        ' Bob's mailbox is shared with the members of ArchiveUsers: alice may open it (OtherMailboxPage).
+        AddUser("bob", "Bob", "Baker", Sub(up) up.Share1 = "ArchiveUsers", "CN=ArchiveUsers,CN=Users,DC=archive,DC=test")
         AddUser("journal", "Journal", "Mailbox", Sub(up) up.IsJournalMailbox = True)
         AddUser("carol", "Carol", "Cloud", Sub(up)
                                                up.IsCloud = True
@@ -93,13 +94,17 @@ Module SampleSetup
         Console.WriteLine("Sample setup made in " & run)
     End Sub
 
-    ''' <summary>A user's row in the master database and the contact record the sign-in looks up.</summary>
-    Private Sub AddUser(login As String, givenName As String, surname As String, customize As Action(Of UserPreferencesData))
+    ''' <summary>A user's row in the master database and the contact record the sign-in looks up (with the
+    ''' user's directory entry and groups, as the directory holds them).</summary>
+    Private Sub AddUser(login As String, givenName As String, surname As String, customize As Action(Of UserPreferencesData), ParamArray memberOf As String())
         Dim mail = login & "@" & Domain
-        Dim up As New UserPreferencesData() With {.sAMAccountName = login, .EmailAddress = mail, .OurDisplayname = givenName & " " & surname, .UserType = UserType.Mailbox}
+        Dim up As New UserPreferencesData() With {.sAMAccountName = login, .EmailAddress = mail, .OurDisplayname = givenName & " " & surname, .UserType = UserType.Mailbox,
+            .ArchiveOptions = ModBase.MasterDB.Preferences.Instance.ArchiveOptions}
         If customize IsNot Nothing Then customize(up)
         ModBase.MasterDB.UserPreferences.InsertItem(up)
-        Dim user As New User(login) With {.Mail = mail, .givenName = givenName, .sn = surname, .DisplayName = givenName & " " & surname, .UserPrincipalName = mail}
+        Dim user As New User(login) With {.Mail = mail, .givenName = givenName, .sn = surname, .DisplayName = givenName & " " & surname, .UserPrincipalName = mail,
+            .DistinguishedName = "CN=" & givenName & " " & surname & ",CN=Users,DC=archive,DC=test"}
+        user.MemberOf.AddRange(memberOf)
         If gSettings.cWS Is Nothing Then
             gSettings.cWS = New clsWebService(gSettings.GlobalSettings.User, gSettings.GlobalSettings.Password, gSettings.GlobalSettings.Domain, False, False)
         End If

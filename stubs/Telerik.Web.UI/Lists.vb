@@ -421,7 +421,15 @@ Namespace Telerik.Web.UI
         Inherits Control
         Implements INamingContainer
 
-        Public Property Text As String = ""
+        ''' <summary>Kept in view state, as the library does: a text set by the page stays over postbacks.</summary>
+        Public Property Text As String
+            Get
+                Return CStr(If(ViewState("Text"), ""))
+            End Get
+            Set(value As String)
+                ViewState("Text") = value
+            End Set
+        End Property
 
         <PersistenceMode(PersistenceMode.InnerProperty), TemplateContainer(GetType(RadToolBarItem)), Browsable(False)>
         Public Property ItemTemplate As ITemplate
