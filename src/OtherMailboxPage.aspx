@@ -39,11 +39,12 @@
 <asp:Content ContentPlaceHolderID="Script" runat="server">
     <telerik:RadCodeBlock ID="RadCodeBlock1" runat="server">
         <script type="text/javascript">
-            // Apply sends the selected row's mailbox ("rowcount" 0), Cancel goes back ("rowcount" 1).
+            // Apply sends the selected row's mailbox ("rowcount" 0), Cancel goes back ("rowcount" 1);
+            // the page reads the number unquoted.
             function otherMailboxCommand(command) {
                 var items = $find('RadGrid1').get_masterTableView().get_selectedItems();
                 var mail = items.length > 0 ? items[0].getDataKeyValue('email_Adress') : 'null';
-                var argument = JSON.stringify({ email_address: mail, rowcount: command == 'applyom' ? '0' : '1' });
+                var argument = JSON.stringify({ email_address: mail, rowcount: command == 'applyom' ? 0 : 1 });
                 $find('RadAjaxManager1').ajaxRequest(argument);
             }
             function otherMailboxToolbarClicked(sender, args) {

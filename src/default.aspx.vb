@@ -40,7 +40,8 @@ Public Class DefaultPage
             If gSettings.CurrentUser Is Nothing Then gSettings.CurrentUser = MasterDB.UserPreferences.GetItem(gSettings.mySelected_user.ExchangeID)
             gSettings.CurrentUser.Id = gSettings.mySelected_user.ExchangeID
         Catch ex As Exception
-            Trace.Warn(String.Format("Error: default.aspx Page_Load -- Error assigning ExchangeID ({0}) to CurrentUser.Id ({1}) -- details: {2}", gSettings.mySelected_user.ExchangeID, gSettings.CurrentUser.Id.ToString, ex.Message))
+            ' Without a signed-in user both are Nothing: under Mono the code can still get here after the redirect above.
+            Trace.Warn(String.Format("Error: default.aspx Page_Load -- Error assigning ExchangeID ({0}) to CurrentUser.Id ({1}) -- details: {2}", gSettings.mySelected_user?.ExchangeID, gSettings.CurrentUser?.Id, ex.Message))
         End Try
 
         If Not IsPostBack Then

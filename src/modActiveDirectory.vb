@@ -17,6 +17,11 @@ Module modActiveDirectory
     Dim blnReturn As Boolean = False
     Try
       TraceUtils.WriteLine("sdom: " & strDomain)
+      ' Mono binds simply, not with Negotiate as Windows does: the directory takes a bare login name
+      ' then only as name@domain, the domain being the DC= parts of the path.
+      If strLoginName.IndexOfAny({"\"c, "@"c}) < 0 AndAlso strDomain.ToUpper.Contains("DC=") Then
+        strLoginName &= "@" & String.Join(".", strDomain.Substring(strDomain.ToUpper.IndexOf("DC=")).Split(","c).Select(Function(p) p.Trim.Substring(3)))
+      End If
       Dim objDirEntry As New System.DirectoryServices.DirectoryEntry("LDAP://" & strDomain, strLoginName, strPassword)
 
       Dim objSearcher As New System.DirectoryServices.DirectorySearcher(objDirEntry)

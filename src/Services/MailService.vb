@@ -42,6 +42,13 @@ Public NotInheritable Class MailService
       ' With no arguments, SmtpClient takes its host, port and sender from the mail settings in
       ' the configuration file.
       Using smtpClient = New SmtpClient()
+        ' Mono's SmtpClient takes the host and sender from the mail settings but not the delivery
+        ' method and pickup folder: those are taken over here.
+        Dim settings = CType(WebConfigurationManager.GetSection("system.net/mailSettings/smtp"), System.Net.Configuration.SmtpSection)
+        If settings IsNot Nothing AndAlso settings.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory Then
+          smtpClient.DeliveryMethod = settings.DeliveryMethod
+          smtpClient.PickupDirectoryLocation = settings.SpecifiedPickupDirectory.PickupDirectoryLocation
+        End If
         smtpClient.Send(mail)
       End Using
 
