@@ -154,7 +154,8 @@ Public Class MasterPageLayout
             Dim str_to As String = gSettings.mySelected_user.Mail
             Dim str_subject As String = FeedbackSubjectTextbox.Text
             Dim str_message As String = FeedbackMessageTextbox.Text
-            Dim str_positive As Boolean = False
+            ' Handed on as isBad: the thumbs-down button of the window.
+            Dim str_positive As Boolean = FeedbackBadButton.Checked
             ' On failure the form keeps its input and no flash message is set.
             If (Services.MailService.SendFeedback(str_to, str_subject, str_message, str_positive)) Then
                 Session("flashtype") = "success"

@@ -60,6 +60,8 @@ Public Class ActiveDirectoryTests
     Public Sub AuthenticateUserAcceptsTheRightPasswordAndRefusesAWrongOne()
         Assert.True(AuthenticateUser(LoginDomain, "ARCHIVE\alice", "Alice.Pass1"))
         Assert.True(AuthenticateUser(LoginDomain, "alice@archive.test", "Alice.Pass1"))
+        ' The bare login name, as logon.aspx passes it.
+        Assert.True(AuthenticateUser(LoginDomain, "alice", "Alice.Pass1"))
         Assert.False(AuthenticateUser(LoginDomain, "ARCHIVE\alice", "Bob.Pass1"))
         Assert.False(AuthenticateUser(LoginDomain, "ARCHIVE\nobody", "Alice.Pass1"))
     End Sub
