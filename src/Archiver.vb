@@ -894,7 +894,7 @@ Public Class Archiver
                         ' streamed from the journal instead of being read from the mailbox.
                         If Not String.IsNullOrEmpty(msgInfo.MessageID) Then
                             For Each journalStorage In JournalStorages
-                                Dim journalItem As ArchiveData = journalStorage.Index.ArchiveTable.GetItemsBy(ArchiveTableField.MessageID, msgInfo.MessageID, Nothing).FirstOrDefault
+                                Dim journalItem As ArchiveData = journalStorage.Index.ArchiveTable.GetItemsBy(ArchiveTableField.MessageID, msgInfo.MessageID).FirstOrDefault
                                 If journalItem IsNot Nothing Then
                                     journalStorage.GetMessageStream(MessageSearchProperty.Guid, journalItem.myGuid, stream)
                                     mailType = journalStorage.GetMessageTypeByMessageId(msgInfo.MessageID)
@@ -1827,12 +1827,12 @@ Public Class Archiver
 
                 If result Is Nothing AndAlso Not String.IsNullOrEmpty(info.EntryId) Then
                     If startMod.xDetail Then Verbose("MBTEST FindMessage 1a")
-                    result = st.Index.ArchiveTable.GetItemsBy(ArchiveTableField.EntryId, info.EntryId, Nothing).FirstOrDefault
+                    result = st.Index.ArchiveTable.GetItemsBy(ArchiveTableField.EntryId, info.EntryId).FirstOrDefault
                     If startMod.xDetail Then Verbose("MBTEST FindMessage 2a")
                 End If
                 If result Is Nothing AndAlso Not String.IsNullOrEmpty(info.MessageID) Then
                     If startMod.xDetail Then Verbose("MBTEST FindMessage 1b")
-                    result = st.Index.ArchiveTable.GetItemsBy(ArchiveTableField.MessageID, info.MessageID, Nothing).FirstOrDefault
+                    result = st.Index.ArchiveTable.GetItemsBy(ArchiveTableField.MessageID, info.MessageID).FirstOrDefault
                     If startMod.xDetail Then Verbose("MBTEST FindMessage 2b")
                 End If
 
@@ -2076,7 +2076,7 @@ Public Class Archiver
         ' lowest number from 1 not already used by this user's rows, compared case-insensitively.
         ' For example, with _1 and _2 taken, _3 is used. A file already present under that name at
         ' DefaultPath stops the run instead of being adopted. The MasterDB row is inserted before
-        ' the files are created.
+        ' the files are created, and removed again when they cannot be.
         Dim msgDate As Date = info.DateRecieved
         If msgDate < info.DateSent Then
             msgDate = info.DateSent
@@ -2111,7 +2111,12 @@ Public Class Archiver
         storageInfo.AppliedPatches.AddRange({"BODY_SEARCH_OPTIMISE", "PATH_INDEX"})
         MasterDB.Storages.InsertItem(storageInfo)
         Me.Info("Creating storage {0}", storageInfo.FullPath)
-        MailStorage.CreateStorage(storageInfo.Path, storageInfo.Name, UserPreferences)
+        Try
+            MailStorage.CreateStorage(storageInfo.Path, storageInfo.Name, UserPreferences)
+        Catch
+            MasterDB.Storages.DeleteItem(storageInfo.Id)
+            Throw
+        End Try
 
         ' add needed PATCH table
         Using st = MailStorage.GetStorage(storageInfo.Path, storageInfo.Name)

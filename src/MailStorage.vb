@@ -1192,7 +1192,7 @@ A:
     End Function
 
     Public Function GetMessageTypeByMessageId(messageId As String) As MessageType
-        Dim a = Me.Index.ArchiveTable.GetItemsBy(ArchiveTableField.MessageID, messageId, Nothing).FirstOrDefault
+        Dim a = Me.Index.ArchiveTable.GetItemsBy(ArchiveTableField.MessageID, messageId).FirstOrDefault
         If a IsNot Nothing Then
             Return GetMessageType(a.myGuid)
         Else
@@ -1777,8 +1777,8 @@ A:
             Dim srcIndex As String = String.Format("{0}\{1}.cii", st.Path, st.Name)
             Dim dstIndex As String = String.Format("{0}\{1}.cii", pref.ArchiveOptions.DefaultClosedPath, st.Name)
 
-            ' Copy progress dialogs are shown unless the application runs hidden. A cancel in
-            ' a dialog throws.
+            ' A server shows no copy dialogs, and Mono's CopyFile with a UIOption takes the file
+            ' for a folder: the copies below use File.Copy, so ui is not used.
             Dim ui As UIOption = Microsoft.VisualBasic.FileIO.UIOption.AllDialogs
             If startMod.myAppRunHidden Then
                 ui = Microsoft.VisualBasic.FileIO.UIOption.OnlyErrorDialogs
@@ -1817,9 +1817,9 @@ A:
 
             Try
                 Log.Info("Copying storage from {0} to {1}", srcStorage, dstStorage)
-                My.Computer.FileSystem.CopyFile(srcStorage, dstStorage, ui, Microsoft.VisualBasic.FileIO.UICancelOption.ThrowException)
+                IO.File.Copy(srcStorage, dstStorage)
                 Log.Info("Copying storage index from {0} to {1}", srcIndex, dstIndex)
-                My.Computer.FileSystem.CopyFile(srcIndex, dstIndex, ui, Microsoft.VisualBasic.FileIO.UICancelOption.ThrowException)
+                IO.File.Copy(srcIndex, dstIndex)
                 ' moved is set only after both copies succeed. A failure before that point
                 ' removes any partial copies at the destination. A later failure while
                 ' deleting the sources leaves the copies in place. In every failure case the

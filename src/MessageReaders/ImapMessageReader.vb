@@ -665,13 +665,13 @@ Namespace MessageReaders
         End Function
 
         ''' <summary>
-        ''' Unless NoImapLog is set, each client writes its own log file to the temp folder, named
-        ''' with a timestamp and the Windows user name.
+        ''' Unless NoImapLog is set, each client logs to a file in the temp folder named with the
+        ''' time to the second and the user name; clients started in the same second share it.
         ''' </summary>
         Public Shared Function GetImapClient() As MailClient
             Dim oClient As New MailClient("YOUR-EAGETMAIL-LICENSE-CODE")
             If Not startMod.NoImapLog Then
-                oClient.LogFileName = IO.Path.GetTempPath & "GALVENO-Archive-EAGetMail_" & Format(Now(), "yyyymmddHHMMss") & "_" & System.Environment.UserName.ToString & ".log"
+                oClient.LogFileName = IO.Path.GetTempPath & "GALVENO-Archive-EAGetMail_" & Format(Now(), "yyyyMMddHHmmss") & "_" & System.Environment.UserName.ToString & ".log"
             End If
             Return oClient
         End Function

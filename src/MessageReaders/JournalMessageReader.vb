@@ -110,7 +110,7 @@ Public Class JournalMessageReader
     Private Shared Function GetMessageInfo(data As GALVENO.Archive.DB.Mailbox.ArchiveData) As MessageInfo
         ' All three dates come from RecievedDate, so DateSent and LastModified equal DateRecieved
         ' here.
-        Dim info As MessageInfo = New MessageInfo() With {.DateRecieved = data.RecievedDate, .DateSent = data.RecievedDate, .EntryId = data.EntryId, .Filename = data.Filename, .LastModified = data.RecievedDate, .MessageClass = data.MessageClass, .MessageID = data.MessageID, .Path = data.Path, .SenderName = data.SenderName, .SenderEmailAddress = data.SenderEmailAddress, .Subject = data.Subject, .ToHeader = data.ToHeader, .CcHeader = data.CcHeader, .Unread = False}
+        Dim info As MessageInfo = New MessageInfo() With {.DateRecieved = data.RecievedDate, .DateSent = data.RecievedDate, .EntryId = data.EntryId, .Filename = data.Filename, .LastModified = data.RecievedDate, .MessageClass = data.MessageClass, .MessageID = data.MessageID, .Path = data.Path, .SenderName = data.SenderName, .SenderEmailAddress = data.SenderEmailAddress, .Subject = data.Subject, .ToHeader = data.ToHeader, .CcHeader = data.CcHeader, .AttachmentCount = data.Attachments, .AttachmentNames = data.AttachmentNames, .Unread = False}
         ' ReadMessage later uses this key to fetch the stored bytes.
         info.Properties.Add("myGuid", data.myGuid)
         Return info

@@ -63,8 +63,6 @@ Namespace MessageReaders
         Dim conMin As New Exchange.Sql.Condition(dateProp, Exchange.Sql.Operator.GreatThenOrEquals, searchOptions.FromTime)
         Dim conMax As New Exchange.Sql.Condition(dateProp, Exchange.Sql.Operator.LessThen, searchOptions.ToTime)
 
-        ' Only items that define the ci-archive ArchiveMessage property are returned.
-        sqlWhere.Add(New Exchange.Sql.Condition(New PropertyName("ArchiveMessage", "ci-archive:"), Exchange.Sql.Operator.IsDefined))
         ' A FromTime in or before 1900 means no lower bound, and a ToTime more than ten years
         ' ahead means no upper bound. Otherwise the range is FromTime inclusive to ToTime
         ' exclusive.
@@ -214,6 +212,8 @@ Namespace MessageReaders
       If info.Address Is Nothing Then
         Return Nothing
       End If
+      ' An archive copy (ci-archive ArchiveMessage set) is not archived again, as in the mailbox.
+      If Not String.IsNullOrEmpty(_resource.GetProperty(info.Address, Properties.CIArchiveMessage).Value) Then Return Nothing
 
       ' With OnlyMessages set, only the listed content classes are kept.
       If OnlyMessages Then

@@ -1586,8 +1586,9 @@ Namespace MessageReaders
                                         sw.Stop()
                                         ' StopProcess is checked only between folders. Exit Sub
                                         ' ends the search without the final log lines, and
-                                        ' RunWorkerCompleted sees no error.
-                                        If gSettings.StopProcess = True Then
+                                        ' RunWorkerCompleted sees no error. A search off the
+                                        ' request (the archiver's worker) has no session to ask.
+                                        If System.Web.HttpContext.Current IsNot Nothing AndAlso gSettings.StopProcess = True Then
                                             Exit Sub
                                         End If
                                         MessageReader.Logger.Verbose("Searching folder {0} finished in {1} seconds. {2} entries returned", MessageReader.GetFolderName(fld), sw.Elapsed.TotalSeconds, _foundcount)

@@ -157,7 +157,10 @@ Namespace EAGetMail
         Public Sub New(licenseCode As String)
         End Sub
 
-        ''' <summary>When set, the IMAP conversation of each connection is appended to this file.</summary>
+        ''' <summary>
+        ''' When set, the IMAP conversation of each connection is appended to this file; clients that
+        ''' name the same file share it, as the library's log does.
+        ''' </summary>
         Public Property LogFileName As String
 
         Public Sub Connect(server As MailServer)
@@ -166,7 +169,7 @@ Namespace EAGetMail
             If String.IsNullOrEmpty(LogFileName) Then
                 client = New ImapClient()
             Else
-                client = New ImapClient(New ProtocolLogger(LogFileName, True))
+                client = New ImapClient(New ProtocolLogger(New System.IO.FileStream(LogFileName, System.IO.FileMode.Append, System.IO.FileAccess.Write, System.IO.FileShare.ReadWrite), False))
             End If
             Try
                 client.Connect(server.Server, server.Port, If(server.SSLConnection, SecureSocketOptions.SslOnConnect, SecureSocketOptions.None))
