@@ -1030,9 +1030,9 @@ A:
         Select Case prop
             Case MessageSearchProperty.EntryID
                 ' First throws when the index has no row for the value.
-                guid = Me.Index.ArchiveTable.GetItemsBy(ArchiveTableField.EntryId, value, Nothing).First.myGuid
+                guid = Me.Index.ArchiveTable.GetItemsBy(ArchiveTableField.EntryId, value).First.myGuid
             Case MessageSearchProperty.MessageID
-                guid = Me.Index.ArchiveTable.GetItemsBy(ArchiveTableField.MessageID, value, Nothing).First.myGuid
+                guid = Me.Index.ArchiveTable.GetItemsBy(ArchiveTableField.MessageID, value).First.myGuid
             Case MessageSearchProperty.Guid
                 guid = value
         End Select
@@ -1183,7 +1183,7 @@ A:
     ''' A message with no index row is reported as MIME.
     ''' </summary>
     Public Function GetMessageTypeByEntryId(entryId As String) As MessageType
-        Dim a = Me.Index.ArchiveTable.GetItemsBy(ArchiveTableField.EntryId, entryId, Nothing).FirstOrDefault
+        Dim a = Me.Index.ArchiveTable.GetItemsBy(ArchiveTableField.EntryId, entryId).FirstOrDefault
         If a IsNot Nothing Then
             Return GetMessageType(a.myGuid)
         Else
@@ -1226,7 +1226,7 @@ A:
     End Function
 
     Public Function GetMessageBytesByEntryId(entryId As String) As Byte()
-        Dim a = Me.Index.ArchiveTable.GetItemsBy(ArchiveTableField.EntryId, entryId, Nothing).FirstOrDefault
+        Dim a = Me.Index.ArchiveTable.GetItemsBy(ArchiveTableField.EntryId, entryId).FirstOrDefault
         If a IsNot Nothing Then
             Return GetMessageBytes(a.myGuid)
         Else
@@ -1235,7 +1235,7 @@ A:
     End Function
 
     Public Function GetMessageBytesByMessageId(messageId As String) As Byte()
-        Dim a = Me.Index.ArchiveTable.GetItemsBy(ArchiveTableField.MessageID, messageId, Nothing).FirstOrDefault
+        Dim a = Me.Index.ArchiveTable.GetItemsBy(ArchiveTableField.MessageID, messageId).FirstOrDefault
         If a IsNot Nothing Then
             Return GetMessageBytes(a.myGuid)
         Else
@@ -1244,7 +1244,7 @@ A:
     End Function
 
     Public Function GetMimeMessageByEntryId(entryId As String) As Independentsoft.Email.Mime.Message
-        Dim a = Me.Index.ArchiveTable.GetItemsBy(ArchiveTableField.EntryId, entryId, Nothing).FirstOrDefault
+        Dim a = Me.Index.ArchiveTable.GetItemsBy(ArchiveTableField.EntryId, entryId).FirstOrDefault
         If a IsNot Nothing Then
             Dim m As Independentsoft.Email.Mime.Message = GetMimeMessage(a.myGuid)
             m.Headers(0).Name = m.Headers(0).Name.Replace("ï»¿", "")
@@ -1256,7 +1256,7 @@ A:
     End Function
 
     Public Function GetMsgMessageByEntryId(entryId As String) As Independentsoft.Msg.Message
-        Dim a = Me.Index.ArchiveTable.GetItemsBy(ArchiveTableField.EntryId, entryId, Nothing).FirstOrDefault
+        Dim a = Me.Index.ArchiveTable.GetItemsBy(ArchiveTableField.EntryId, entryId).FirstOrDefault
         If a IsNot Nothing Then
             Return GetMsgMessage(a.myGuid)
         Else
@@ -1265,7 +1265,7 @@ A:
     End Function
 
     Public Function GetInfo(entryId As String) As IDictionary(Of String, [Object])
-        Dim a = Me.Index.ArchiveTable.GetItemsBy(ArchiveTableField.EntryId, entryId, Nothing).FirstOrDefault
+        Dim a = Me.Index.ArchiveTable.GetItemsBy(ArchiveTableField.EntryId, entryId).FirstOrDefault
         If a IsNot Nothing Then
             Return GetInfoByGuid(a.myGuid)
         Else

@@ -383,7 +383,7 @@ Public Class WebMailSearcher
 
                    Case MailSearchOptions.MailSearchMode.Folder
 
-                       ProcessSearchItems(pair.Key.Index.ArchiveTable.GetItemsBy(ArchiveTableField.Path, SearchOptions.Text(0), Nothing))
+                       ProcessSearchItems(pair.Key.Index.ArchiveTable.GetItemsBy(ArchiveTableField.Path, SearchOptions.Text(0)))
 
                End Select
 

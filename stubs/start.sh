@@ -57,7 +57,18 @@ http {
   }
 }
 CONF
-nohup fastcgi-mono-server4 /applications=/:"$root/src/" /socket=tcp:127.0.0.1:9001 \
+# The host runs from a copy whose config keeps the process alive when a finalizer throws: Mono's LDAP
+# connections (System.DirectoryServices) can throw from their finalizer, which would end the host.
+mkdir -p "$run/fastcgi"
+cp /usr/lib/mono/4.5/fastcgi-mono-server4.exe "$run/fastcgi/"
+cat > "$run/fastcgi/fastcgi-mono-server4.exe.config" <<CONF
+<?xml version="1.0" encoding="utf-8"?>
+<configuration>
+  <dllmap dll="fpm_helper" target="libfpm_helper.so"/>
+  <runtime><legacyUnhandledExceptionPolicy enabled="1"/></runtime>
+</configuration>
+CONF
+nohup mono "$run/fastcgi/fastcgi-mono-server4.exe" /applications=/:"$root/src/" /socket=tcp:127.0.0.1:9001 \
   /logfile="$run/logs/fastcgi.log" /loglevels=Standard > "$run/logs/fastcgi.out" 2>&1 &
 echo $! > "$run/fastcgi.pid"
 nginx -c "$run/nginx/nginx.conf"

@@ -341,7 +341,8 @@ Namespace Independentsoft.Exchange
 
             If shape <> Shape.Find Then
                 Dim html = m.HtmlBody
-                Dim txt = If(m.TextBody, HtmlToText(html))
+                ' Exchange hands text bodies out with CRLF line ends.
+                Dim txt = If(m.TextBody, HtmlToText(html))?.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
                 it.BodyHtmlText = html
                 it.BodyPlainText = If(txt, "")
                 it.Body = If(html IsNot Nothing, New Body(html, BodyType.Html), New Body(If(txt, ""), BodyType.Text))

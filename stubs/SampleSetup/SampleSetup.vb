@@ -43,7 +43,10 @@ Module SampleSetup
         AddMail(alice, StoreMailbox.SentItems, "alice", "bob", "Re: Lunch on Friday", "Friday works for me.", 39, Nothing)
         AddMail(bob, StoreMailbox.Inbox, "alice", "bob", "Re: Lunch on Friday", "Friday works for me.", 39, Nothing)
         AddMail(bob, StoreMailbox.SentItems, "bob", "alice", "Quarterly figures", "Here are the quarterly figures.", 75, "figures.csv")
-        AddMail(journal, StoreMailbox.Inbox, "bob", "alice", "Quarterly figures", "Here are the quarterly figures.", 75, Nothing)
+        AddJournalReport(journal, "bob", "alice", "Quarterly figures", "Here are the quarterly figures.", 75)
+        AddJournalReport(journal, "alice", "bob", "Re: Lunch on Friday", "Friday works for me.", 39)
+        ' carol's archive is her IMAP mailbox; she signs in to the portal like the others.
+        store.CreateMailbox("carol@" & Domain, "Carol Cloud", "Carol.Pass1", "carol", "ARCHIVE\carol")
 
         ' The settings the settings file carries, and the master database beside it.
         gSettings.XmlFilePath = Path.Combine(run, "ci-archive.xml")
@@ -111,7 +114,23 @@ Module SampleSetup
         If Not gSettings.cWS.Service_Contact_Create(user) Then Throw New InvalidOperationException("The contact of " & mail & " was not written.")
     End Sub
 
+    ''' <summary>A journal report as Exchange writes it: the envelope's text names the original, which is attached.</summary>
+    Private Sub AddJournalReport(mailbox As StoreMailbox, from As String, [to] As String, subject As String, body As String, daysAgo As Integer)
+        Dim original = MailText(from, [to], subject, body, daysAgo, Nothing)
+        Dim messageId = RegularExpressions.Regex.Match(original, "Message-ID: (<[^>]*>)").Groups(1).Value
+        Dim envelope = MailText("journal", "journal", subject, "", daysAgo, Nothing)
+        envelope = envelope.Substring(0, envelope.IndexOf("Content-Type: ")) & "Content-Type: multipart/mixed; boundary=""report""" & vbCrLf & vbCrLf &
+            "--report" & vbCrLf & "Content-Type: text/plain; charset=utf-8" & vbCrLf & vbCrLf &
+            "Sender: " & from & "@" & Domain & vbCrLf & "Subject: " & subject & vbCrLf & "Message-ID: " & messageId & vbCrLf & "To: " & [to] & "@" & Domain & vbCrLf & vbCrLf &
+            "--report" & vbCrLf & "Content-Type: message/rfc822" & vbCrLf & "Content-Disposition: attachment" & vbCrLf & vbCrLf & original & "--report--" & vbCrLf
+        AddItem(mailbox, StoreMailbox.Inbox, envelope, daysAgo)
+    End Sub
+
     Private Sub AddMail(mailbox As StoreMailbox, folder As String, from As String, [to] As String, subject As String, body As String, daysAgo As Integer, attachment As String)
+        AddItem(mailbox, folder, MailText(from, [to], subject, body, daysAgo, attachment), daysAgo)
+    End Sub
+
+    Private Function MailText(from As String, [to] As String, subject As String, body As String, daysAgo As Integer, attachment As String) As String
         Dim sent = Date.Now.AddDays(-daysAgo)
         Dim text As New StringBuilder()
         text.Append("From: " & from & "@" & Domain & vbCrLf & "To: " & [to] & "@" & Domain & vbCrLf & "Subject: " & subject & vbCrLf)
@@ -124,7 +143,12 @@ Module SampleSetup
             text.Append("--part" & vbCrLf & "Content-Type: text/csv; name=""" & attachment & """" & vbCrLf & "Content-Disposition: attachment; filename=""" & attachment & """" & vbCrLf & vbCrLf)
             text.Append("quarter;sum" & vbCrLf & "1;100" & vbCrLf & "--part--" & vbCrLf)
         End If
-        Dim item = mailbox.GetFolder(folder).AddItem(Encoding.UTF8.GetBytes(text.ToString()), Nothing)
+        Return text.ToString()
+    End Function
+
+    Private Sub AddItem(mailbox As StoreMailbox, folder As String, mime As String, daysAgo As Integer)
+        Dim sent = Date.Now.AddDays(-daysAgo)
+        Dim item = mailbox.GetFolder(folder).AddItem(Encoding.UTF8.GetBytes(mime), Nothing)
         item.ItemClass = "IPM.Note"
         item.IsRead = True
         item.ReceivedTime = sent
