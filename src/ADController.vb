@@ -347,7 +347,7 @@ Public Class ADController
             End Try
         End If
 
-        Log.Info("ADC Init -Active Directory root..." + _rootADEntry.Path)
+        Log.Info("ADC Init -Active Directory root..." + If(_rootADEntry Is Nothing, String.Empty, _rootADEntry.Path))
         ' Every later path is built from _adController. Empty means a serverless bind to the
         ' domain of the process.
         _adController = adServer
@@ -915,7 +915,7 @@ Public Class ADController
         ' The server is matched by its exact name attribute under the configuration container.
         searcher.Filter = "(&(objectClass=msExchExchangeServer)(name=" & EscapeLdapFilterValue(Servername) & "))"
         searcher.SearchScope = SearchScope.Subtree
-        Dim results As SearchResultCollection = searcher.FindAll()
+        Using results As SearchResultCollection = searcher.FindAll()
         Log.Info(String.Format("GetExchangeServerVersionbyServername - Found {0} entries", results.Count))
 
         ' Only the first result is used.
@@ -931,12 +931,13 @@ Public Class ADController
                 Return _serial
             Next
         End If
+        End Using
 
         Return Nothing
     End Function
 
     Public Function GetUserByCompleteDistinguishedName(distinguishedName As String) As User
-        Dim rootUser As DirectoryEntry = New DirectoryEntry(distinguishedName, _domainName + "\" + _userName, _password, AuthenticationTypes.Secure)
+        Dim rootUser As DirectoryEntry = New DirectoryEntry(distinguishedName, _userName, _password, AuthenticationTypes.Secure)
         rootUser.RefreshCache()
 
         Return FetchTheUser(rootUser)
