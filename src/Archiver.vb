@@ -1274,6 +1274,7 @@ Public Class Archiver
             If String.IsNullOrEmpty(UserPreferences.EmailAddress) Then
                 If UserPreferences.UserType = UserType.Mailbox Then
                     [Error](Nothing, "E-Mail Adress of User {0} is empty", UserPreferences.sAMAccountName)
+                    e.Cancel = True
                     Exit Sub
                 ElseIf UserPreferences.UserType = UserType.PublicFolder Then
                     Warning("E-Mail Adress of User {0} is empty", UserPreferences.sAMAccountName)
@@ -1342,7 +1343,7 @@ Public Class Archiver
                 errOps.FolderFilter = New SearchOptions.FolderFilterDelegate(AddressOf FolderFilter)
                 For Each msgInf In MessageReader.FindMessages(errOps)
                     If ArchiveBackgroundWorker.CancellationPending Then e.Cancel = True : Exit For
-                    If msgInf.IsExist Then
+                    If msgInf.IsExist AndAlso Not String.IsNullOrEmpty(msgInf.MessageID) Then
                         If Not processedIDs.ContainsKey(msgInf.MessageID) Then
                             processedIDs.Add(msgInf.MessageID, Nothing)
                             Try
@@ -1445,6 +1446,7 @@ Public Class Archiver
                     ' messages are searched for deletion. It is put back after the loop.
                     Dim archiveRecoverableItems As Boolean = MasterDB.Preferences.Instance.ArchiveOptions.ArchiveRecoverableItems
                     MasterDB.Preferences.Instance.ArchiveOptions.ArchiveRecoverableItems = False
+                    Try
                     Dim messagesToDelete As List(Of MessageInfo) = FindMessages(MessageReader, opts2)
                     For Each messageInfo In messagesToDelete
                         If ArchiveBackgroundWorker.CancellationPending Then e.Cancel = True : Exit For
@@ -1456,7 +1458,9 @@ Public Class Archiver
                             End Try
                         End If
                     Next
+                    Finally
                     MasterDB.Preferences.Instance.ArchiveOptions.ArchiveRecoverableItems = archiveRecoverableItems
+                    End Try
                 End If
             End If
             FinishedOk = True
@@ -1465,6 +1469,7 @@ Public Class Archiver
             If myAppArchiveSecondMailbox And ex.ResponseCode = "ErrorNonExistentMailbox" Then
                 Info("Second mailbox is not exist")
                 ArchiveBackgroundWorker.CancelAsync()
+                e.Cancel = True
                 Exit Sub
             Else
                 Throw
