@@ -227,7 +227,10 @@ Namespace DB
                 If String.IsNullOrEmpty(adminPass) = False Then
                     Using conn As OleDbConnection = New OleDbConnection(String.Format("Provider=" & DatabaseProvider & ";Data Source='{0}';Persist Security Info=False;Mode=12;Jet OLEDB:Database Password=''", path))
                         conn.Open()
-                        Using cmd As OleDbCommand = New OleDbCommand("ALTER DATABASE PASSWORD " & adminPass & " NULL", conn)
+                        If adminPass.IndexOfAny(New Char() {"["c, "]"c}) >= 0 Then
+                            Throw New ArgumentException("The password cannot contain square brackets.", "adminPass")
+                        End If
+                        Using cmd As OleDbCommand = New OleDbCommand("ALTER DATABASE PASSWORD [" & adminPass & "] NULL", conn)
                             cmd.ExecuteNonQuery()
                         End Using
                     End Using
