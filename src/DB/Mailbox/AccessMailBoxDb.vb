@@ -143,7 +143,7 @@ Public Shared ReadOnly DatabasePatches as New Dictionary(Of Integer, AccessDatab
 					' one.
 					Using cmd As New OleDbCommand("INSERT INTO Folders (Path) VALUES (@Path)", transaction.Connection, transaction)
 						cmd.Parameters.Add("Path", OleDbType.VarChar).Value = reader.GetString(0)
-						cmd.ExecuteReader()
+						cmd.ExecuteNonQuery()
 					End Using
 				End While
 			End Using
