@@ -28,6 +28,7 @@ Namespace DB.Master
             Optional ByVal fields As IEnumerable(Of Integer) = Nothing) As ArchiveHistoryData
             Return New ArchiveHistoryData() With _
                 {
+                    .Id = reader.Id,
                     .UserPreferencesId = reader.UserPreferencesId,
                     .Saved = reader.Saved,
                     .Deleted = reader.Deleted,
