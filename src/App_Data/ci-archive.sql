@@ -70,9 +70,9 @@ CREATE TABLE UserRepresentative (
     UserRepresentativeId INT NOT NULL
 );
 
--- UsersTable reads usr_id, sAMAccountName and Language.
+-- UsersTable reads id, sAMAccountName and Language.
 CREATE TABLE Users (
-    usr_id INTEGER PRIMARY KEY AUTOINCREMENT,
+    id INTEGER PRIMARY KEY AUTOINCREMENT,
     sAMAccountName varchar(255) COLLATE NOCASE UNIQUE NOT NULL,
     [Language] varchar(255) COLLATE NOCASE NULL
 );

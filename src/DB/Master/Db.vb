@@ -207,14 +207,14 @@ Namespace DB.Master
 
 		''' <summary>
 		''' Language and sAMAccountName must not be null, or GetString throws. Id is read from the
-		''' usr_id column.
+		''' id column.
 		''' </summary>
 		Public Overrides Function Fetch(reader As OleDbDataReader, Optional fields As IEnumerable(Of Integer) = Nothing) As UsersData
 			Return New UsersData() _
 			 With { _
 				.Language = reader.GetString(reader.GetOrdinal("Language")),
 				.sAMAccountName = reader.GetString(reader.GetOrdinal("sAMAccountName")),
-				.Id = reader.GetInt32(reader.GetOrdinal("usr_id"))
+				.Id = reader.GetInt32(reader.GetOrdinal("id"))
 				}
 		End Function
 
