@@ -81,7 +81,7 @@ CREATE TABLE UsersFourEyes (
     usr_id INTEGER PRIMARY KEY AUTOINCREMENT,
     sAMAccountName varchar(255) COLLATE NOCASE UNIQUE NOT NULL,
     [Language] varchar(255) COLLATE NOCASE NULL,
-    pass varchar(255) COLLATE NOCASE UNIQUE NOT NULL,
+    pass varchar(255) COLLATE NOCASE NOT NULL,
     Notes TEXT COLLATE NOCASE
 );
 

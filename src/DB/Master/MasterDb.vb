@@ -209,11 +209,11 @@ Namespace DB.Master
         End Sub
 
         Public Shared Sub DbPatch10(ByVal transaction As OleDb.OleDbTransaction, ByVal db As AccessDatabase)
-            ' usr_id is an autonumber. sAMAccountName and pass must each be unique, so no two rows
-            ' can share either value.
+            ' usr_id is an autonumber. sAMAccountName must be unique, so no two rows
+            ' can share that value.
             Using com As New OleDb.OleDbCommand("CREATE TABLE UsersFourEyes (usr_id Counter, sAMAccountName varchar(255) UNIQUE NOT NULL," & _
             "[Language] varchar(255) NULL," & _
-            "pass varchar(255) UNIQUE NOT NULL," & _
+            "pass varchar(255) NOT NULL," & _
             "Notes MEMO)", transaction.Connection, transaction)
                 com.ExecuteNonQuery()
             End Using
