@@ -493,19 +493,21 @@ Namespace DB.Master
                         ' Runs on a connection from _db.GetNewConnection(), not the one the
                         ' caller's reader is using. The id is an Int32 read from the row, so it is
                         ' formatted straight into the SQL.
-                        Using cmd As New OleDbCommand("SELECT * FROM [UserPreferences2] WHERE [id]=" + id.ToString, _db.GetNewConnection())
+                        Using conn = _db.GetNewConnection()
+                        Using cmd As New OleDbCommand("SELECT * FROM [UserPreferences2] WHERE [id]=" + id.ToString, conn)
                             Using reader2 As OleDbDataReader = cmd.ExecuteReader()
                                 If reader2.Read() Then
                                     Using stringReader As New StringReader(reader2.GetString(reader2.GetOrdinal("Data")))
                                         Try
                                             data = Serializer.Deserialize(stringReader)
                                         Catch ex As Exception
-                                            Dim xml = reader.GetString(reader.GetOrdinal("Data"))
+                                            Dim xml = reader2.GetString(reader2.GetOrdinal("Data"))
                                             Log.Error(ex, "Failed to read BACKUP xml user preferences {0}", xml)
                                         End Try
                                     End Using
                                 End If
                             End Using
+                        End Using
                         End Using
                     Catch ex As Exception
 
