@@ -73,7 +73,7 @@ Module Extensions
 
 	<System.Runtime.CompilerServices.Extension()> _
 	Public Sub Verbose(ByVal log As ILog, ByVal ex As Exception, ByVal format As String, ByVal ParamArray args() As Object)
-		log.Entry(System.Diagnostics.TraceEventType.Warning, ex, format, args)
+		log.Entry(System.Diagnostics.TraceEventType.Verbose, ex, format, args)
 	End Sub
 
 	<System.Runtime.CompilerServices.Extension()> _
