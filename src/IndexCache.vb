@@ -47,7 +47,7 @@ Public Class IndexCache
 	End Function
 	Public Shared Function GetKey(info As MessageReaders.MessageInfo) As String
 		Dim d As DateTime = New DateTime(info.DateRecieved.Year, info.DateRecieved.Month, info.DateRecieved.Day, info.DateRecieved.Hour, info.DateRecieved.Minute, info.DateRecieved.Second)
-		Return Utils.GetMd5Hash(String.Format("{0}-{1}-{2}-{3}", info.EntryId, info.MessageID, info.DateRecieved, If(String.IsNullOrEmpty(info.Subject), "_", info.Subject)))
+		Return Utils.GetMd5Hash(String.Format("{0}-{1}-{2}-{3}", DB.Mailbox.AccessArchiveTable.CompactId(info.EntryId), info.MessageID, d, If(String.IsNullOrEmpty(info.Subject), "_", info.Subject)))
 	End Function
 #Region "IDisposable Support"
 	Private disposedValue As Boolean ' Dient zur Erkennung redundanter Aufrufe.
