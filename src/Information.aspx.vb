@@ -42,6 +42,7 @@ Partial Public Class InformationPage
             Me.RadGrid1.Rebind()
 
         Catch ex As Exception
+            System.Diagnostics.Trace.TraceError("ShowData failed for user " & UserId.ToString() & ": " & ex.ToString())
         End Try
     End Sub
 
