@@ -35,7 +35,7 @@ Public Class Log
             Warning(msg)
         Else
             If EventType = EventLogEntryType.Error Then
-                Warning(msg)
+                [Error](Nothing, msg)
             Else
                 Info(msg, EventLogEntryType.Information)
             End If
@@ -54,7 +54,7 @@ Public Class Log
             If args IsNot Nothing Then
                 Dim values As New List(Of String)
                 For Each arg In args
-                    values.Add(arg.ToString())
+                    values.Add(If(arg Is Nothing, String.Empty, arg.ToString()))
                 Next
                 result = result & " " & String.Join("; ", values.ToArray())
             End If
@@ -421,10 +421,11 @@ Public Class Log
                 If MasterDB.Preferences.Instance.ReportOptions.AttachLogFiles Then
                     Dim CodeString As String = "<SEVZIP_LICENSE_KEY>"
                     If sevZIP_Init(CodeString) Then
+                        Dim logFiles = _logs.GetRange(1, _logs.Count - 1)
                         Dim zipFile = Path.GetTempFileName()
-                        _logs.RemoveAt(0)
-                        Zip_Files(_logs, zipFile)
-                        Dim attLogs = New Net.Mail.Attachment(zipFile, "application/zip")
+                        Zip_Files(logFiles, zipFile)
+                        Dim attLogs = New Net.Mail.Attachment(New MemoryStream(File.ReadAllBytes(zipFile)), "logs.zip", "application/zip")
+                        File.Delete(zipFile)
                         attLogs.Name = "logs.zip"
                         MailMsg.Attachments.Add(attLogs)
                     End If
@@ -477,7 +478,7 @@ Public Class Log
             If Files.Count = 1 Then
                 RootDir = Files(0).Substring(0, Files(0).LastIndexOf("\"))
             Else
-                RootDir = Files(1).Substring(0, Files(0).LastIndexOf("\"))
+                RootDir = Files(0).Substring(0, Files(0).LastIndexOf("\"))
             End If
 
             sevZIP_SetRootDir(RootDir)
