@@ -138,6 +138,10 @@ Public Class MailStorage
             ' OpenStorage runs before Add, so if the open throws, neither dictionary has been
             ' changed. A new entry starts with one reference, which is the one handed to this
             ' caller.
+            If _storagesTable.ContainsKey(GetKey(path, name)) Then
+                _storagesPointers(GetKey(path, name)) += 1
+                Return _storagesTable(GetKey(path, name))
+            End If
             _storagesTable.Add(GetKey(path, name), OpenStorage(path, name))
             _storagesPointers.Add(GetKey(path, name), 1)
             ' Eviction starts once the pool holds more than MaxOpenStorages entries. With the
@@ -669,8 +673,10 @@ Public Class MailStorage
     Public Shared Sub SetLock(path As String, name As String, lockTill As Date)
         ' Date.MinValue clears the lock by deleting the file. Any other date overwrites the
         ' file with that date's FILETIME.
-        If lockTill = Date.MinValue AndAlso System.IO.File.Exists(GetLockFileName(path, name)) Then
-            System.IO.File.Delete(GetLockFileName(path, name))
+        If lockTill = Date.MinValue Then
+            If System.IO.File.Exists(GetLockFileName(path, name)) Then
+                System.IO.File.Delete(GetLockFileName(path, name))
+            End If
         Else
             System.IO.File.WriteAllText(GetLockFileName(path, name), lockTill.ToFileTimeUtc.ToString)
         End If
@@ -681,7 +687,9 @@ Public Class MailStorage
     End Function
 
     Public Shared Function IsOpened(path As String, name As String) As Boolean
-        Return _storagesTable.ContainsKey(GetKey(path, name))
+        SyncLock _lock
+            Return _storagesTable.ContainsKey(GetKey(path, name))
+        End SyncLock
     End Function
 
     ''' <summary>
@@ -693,7 +701,7 @@ Public Class MailStorage
         End If
         Select Case GetIndexDbType(System.IO.Path.GetExtension(indexFile))
 
-            Case "ACCESS"
+            Case "ACCESS", "VISTADB"
                 _index = New AccessMailBoxDb(String.Format("Data Source='{0}';User ID=Admin;OLE DB Services=-4;Jet OLEDB:Database Password={1};Provider=" & DatabaseProvider & ";", indexFile, indexPass))
                 _index.GetDbVersion() 'здесь подключение не происходит
 
@@ -781,6 +789,10 @@ Public Class MailStorage
                 Do While Not _storage.Active
                     IncrementAsyncStorageLoadPriority(Path, Name)
                     Thread.Sleep(500)
+                    Dim openError As Exception = _storageOpenError
+                    If openError IsNot Nothing AndAlso Not _storage.Active Then
+                        Throw New IOException(String.Format("Failed to open storage {0}", StorageFile), openError)
+                    End If
                 Loop
         End Select
     End Sub
@@ -836,6 +848,10 @@ Public Class MailStorage
                     Me.IndexFile = indexFile
 
                 Catch ex As Exception
+                    If _index IsNot Nothing Then
+                        _index.Dispose()
+                        _index = Nothing
+                    End If
                     StorageFile = String.Empty
                     IndexFile = String.Empty
                     Throw
@@ -928,6 +944,7 @@ A:
                     ' EML files carry no separate entry id, so the Message-ID serves as both.
                     msgInfo.EntryId = oMsg.MessageID
                     msgInfo.MessageID = oMsg.MessageID
+                    msgInfo.Subject = oMsg.Subject
                     msgInfo.LastModified = oMsg.Date
                     msgInfo.Filename = System.IO.Path.GetFileNameWithoutExtension(messageFile)
                     ' When the file name has no name part, the subject is used as the file
@@ -957,6 +974,7 @@ A:
                     Dim msgInfo As New MessageReaders.MessageInfo
                     msgInfo.EntryId = oMsg.InternetMessageId
                     msgInfo.MessageID = oMsg.InternetMessageId
+                    msgInfo.Subject = oMsg.Subject
                     msgInfo.LastModified = oMsg.LastModificationTime
                     msgInfo.Filename = System.IO.Path.GetFileNameWithoutExtension(messageFile)
                     If String.IsNullOrEmpty(msgInfo.Filename) Then
@@ -1247,7 +1265,9 @@ A:
         Dim a = Me.Index.ArchiveTable.GetItemsBy(ArchiveTableField.EntryId, entryId).FirstOrDefault
         If a IsNot Nothing Then
             Dim m As Independentsoft.Email.Mime.Message = GetMimeMessage(a.myGuid)
-            m.Headers(0).Name = m.Headers(0).Name.Replace("ï»¿", "")
+            If m IsNot Nothing Then
+                m.Headers(0).Name = m.Headers(0).Name.Replace("ï»¿", "")
+            End If
 
             Return m
         Else
@@ -1658,6 +1678,7 @@ A:
         ' Only the last reference really closes the storage. Each GetStorage adds one
         ' reference and each Dispose removes one, so every GetStorage must be paired with
         ' exactly one Dispose, usually through Using.
+        If String.IsNullOrEmpty(StorageFile) Then Exit Sub
         If Release(System.IO.Path.GetDirectoryName(StorageFile), Me.Name()) Then
             Dispose(True)
             GC.SuppressFinalize(Me)
@@ -1922,9 +1943,10 @@ A:
                     ' noticed quickly.
                     Continue While
                 End If
-                Dim st As MailStorage = GetStorage(item.Path, item.Name)
-                st._storageOpenError = Nothing
-                st.OpenSolFSStorage()
+                Using st As MailStorage = GetStorage(item.Path, item.Name)
+                    st._storageOpenError = Nothing
+                    st.OpenSolFSStorage()
+                End Using
 
             Catch ex As Exception
             Finally
