@@ -14,7 +14,7 @@ Public Class MessageConverter
 			Case MessageType.Msg
 				Return "msg"
 		End Select
-		Throw New ArgumentException(String.Format("Message type {0} has no known extension or not implemented.", messageType.GetType().Name))
+		Throw New ArgumentException(String.Format("Message type {0} has no known extension or not implemented.", messageType))
 	End Function
 	Public Shared Function ConvertMimeToMsg(mimeMessage As Independentsoft.Email.Mime.Message) As Independentsoft.Msg.Message
 		Return New Independentsoft.Msg.Message(mimeMessage)
