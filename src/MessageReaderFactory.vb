@@ -20,6 +20,7 @@ Public Class MessageReaderFactory
 			ElseIf user.IsCloud AndAlso user.CloudOptions.CloudType = CloudOptions.CloudTypeEnum.Imap Then
 				Return New ImapMessageReader() With {.Timeout = MasterDB.Preferences.Instance.ExchangeTimeout, .Server = user.CloudOptions.CloudServer, .Username = user.CloudOptions.Username, .Password = user.CloudOptions.Password, .UseSSL = user.CloudOptions.UseSSL, .UseFBA = user.CloudOptions.UseFBA}
 			Else
+				If ADuser Is Nothing Then Return Nothing
 				Return CreateMessageReader(ADuser, user)
 			End If
 		ElseIf user.UserType = UserType.PublicFolder Then
@@ -59,6 +60,22 @@ Public Class MessageReaderFactory
 				Next
 			End If
 		End If
+		' An empty HomeMDB is filled from a root-level AD lookup, or else from the configured
+		' Exchange server, because it becomes the reader's Server.
+		If String.IsNullOrEmpty(user.ExchangeHomeMDB) = True Then
+			Log.Info("User-HomeMDB Nothing. Start...")
+			Dim user2 As User = myADcontroller.GetUserByEmailAddressInROOT(user.Mail)
+			If user2 IsNot Nothing Then
+				Log.Info("UserAD2 found. Start...")
+				user.ExchangeHomeMDB = user2.ExchangeHomeMDB
+			Else
+				Log.Info(String.Format("USERAD2 nothing, User-HomeMDB Nothing. Change to: {0}", MasterDB.Preferences.Instance.ExchangeServer))
+				user.ExchangeHomeMDB = MasterDB.Preferences.Instance.ExchangeServer
+			End If
+
+
+		End If
+
 		Dim exVersion As String = String.Empty
 		Dim version As String = myADcontroller.GetExchangeServerVersionbyServername(user.ExchangeHomeMDB)
 		exVersion = MasterDB.Preferences.Instance.ExchangeServerVersion
@@ -76,22 +93,6 @@ Public Class MessageReaderFactory
 				exVersion = "2003"
 
 			End If
-		End If
-
-		' An empty HomeMDB is filled from a root-level AD lookup, or else from the configured
-		' Exchange server, because it becomes the reader's Server.
-		If String.IsNullOrEmpty(user.ExchangeHomeMDB) = True Then
-			Log.Info("User-HomeMDB Nothing. Start...")
-			Dim user2 As User = myADcontroller.GetUserByEmailAddressInROOT(user.Mail)
-			If user2 IsNot Nothing Then
-				Log.Info("UserAD2 found. Start...")
-				user.ExchangeHomeMDB = user2.ExchangeHomeMDB
-			Else
-				Log.Info(String.Format("USERAD2 nothing, User-HomeMDB Nothing. Change to: {0}", MasterDB.Preferences.Instance.ExchangeServer))
-				user.ExchangeHomeMDB = MasterDB.Preferences.Instance.ExchangeServer
-			End If
-
-
 		End If
 
 		Select Case exVersion
