@@ -193,7 +193,7 @@ Public Class FileSystemMessageReader
         Dim i As Integer = 0
         ' Find a free name by adding a counter before the extension. For example, if "report.eml"
         ' exists, try "report-1.eml", then "report-2.eml".
-        While System.IO.File.Exists(fileName)
+        While overwrite = False AndAlso System.IO.File.Exists(fileName)
             i += 1
             orgExt = fileName.Substring(fileName.LastIndexOf("."))
             fileName = String.Format("{0}\{1}", folder, orgFileName & "-" & i.ToString & orgExt)
@@ -283,7 +283,7 @@ Public Class FileSystemMessageReader
 
     Public ReadOnly Property CanDeleteMessage As Boolean Implements IMessageReader.CanDeleteMessage
         Get
-            Return True
+            Return False
         End Get
     End Property
 
@@ -295,7 +295,7 @@ Public Class FileSystemMessageReader
 
     Public ReadOnly Property CanSendMessage As Boolean Implements IMessageReader.CanSendMessage
         Get
-            Return True
+            Return False
         End Get
     End Property
 
