@@ -203,7 +203,7 @@ Public Class JournalMessageReader
             For Each adr As String In addresses
                 Dim hit = False
                 For Each domain As String In JournalUserPreferences.JournalMailboxOptions.InternalDomains
-                    If adr.EndsWith(domain, StringComparison.InvariantCultureIgnoreCase) Then
+                    If adr.EndsWith(domain, StringComparison.InvariantCultureIgnoreCase) AndAlso (domain.StartsWith("@", StringComparison.Ordinal) OrElse domain.StartsWith(".", StringComparison.Ordinal) OrElse adr.Length = domain.Length OrElse "@.".IndexOf(adr(adr.Length - domain.Length - 1)) >= 0) Then
                         hit = True
                     End If
                 Next
