@@ -69,13 +69,13 @@ Partial Public Class OutlookMessageReader
         ' A ToTime more than ten years past the current year, including the default Date.MaxValue
         ' (year 9999), means there is no upper bound.
         If searchOptions.ToTime.Year <= (DateTime.Now.Year + 10) Then
-            filterList.Add(String.Format("([LastModificationTime] < '{0}')", searchOptions.FromTime.ToString("dd/MM/yyyy")))
+            filterList.Add(String.Format("([LastModificationTime] < '{0}')", searchOptions.ToTime.ToString("dd/MM/yyyy")))
         End If
 
         For Each item In _foldersTable
             Dim items = item.Value.Items
             If (filterList.Count > 0) Then
-                items.Restrict(String.Join(" AND ", filterList.ToArray))
+                items = items.Restrict(String.Join(" AND ", filterList.ToArray))
             End If
             For Each obj In items
                 ' Items that are not MailItem, such as meetings or contacts, add no entry.
