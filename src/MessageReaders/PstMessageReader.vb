@@ -90,7 +90,10 @@ Partial Public Class PstMessageReader
                             Exit While
                         Catch ex As Exception
                             tryCount = CInt(tryCount / 2)
-                            If tryCount <= 1 Then Throw
+                            If tryCount <= 1 Then
+                                offset += 1
+                                Throw
+                            End If
                         End Try
                     End While
 
@@ -102,6 +105,7 @@ Partial Public Class PstMessageReader
                     End If
 
                     For Each itm As Item In itms
+                      Try
                         ' Items without recipients are skipped entirely.
                         If (itm.Recipients IsNot Nothing AndAlso itm.Recipients.Count <> 0) Then
                             Dim d As New MessageInfo
@@ -200,6 +204,9 @@ Partial Public Class PstMessageReader
                             Next
                             result.Add(d)
                         End If
+                      Catch ex As Exception
+                        Logger.Error(ex, "ERROR {0}", "FindMessages")
+                      End Try
                     Next
                 Catch ex As Exception
                     Logger.Error(ex, "ERROR {0}", "FindMessages")
@@ -219,7 +226,7 @@ Partial Public Class PstMessageReader
         Dim b() As Byte = New System.Text.UnicodeEncoding().GetBytes(SourceText)
 
         ' The MD5CryptoServiceProvider does the actual work.
-        Dim md5 As New System.Security.Cryptography.MD5CryptoServiceProvider
+        Using md5 As New System.Security.Cryptography.MD5CryptoServiceProvider
 
         ' Calls the ComputeHash method, passing in the byte array.
         Dim Result() As Byte = md5.ComputeHash(b)
@@ -229,6 +236,7 @@ Partial Public Class PstMessageReader
 
         ' Return output
         Return Output
+        End Using
 
     End Function
 
