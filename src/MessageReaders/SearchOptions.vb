@@ -70,7 +70,8 @@ Public Class SearchOptions
             .FromTime = Me.FromTime,
             .DateProperty = Me.DateProperty,
             .ToTime = Me.ToTime,
-            .Mode = Me.Mode
+            .Mode = Me.Mode,
+            .OnlyMessages = Me.OnlyMessages
         }
         c.AddressList.AddRange(Me.AddressList)
         c.FolderFilter = Me.FolderFilter
