@@ -307,6 +307,8 @@ Namespace MessageReaders
         Dim fromHeader = newMessage.Headers(Independentsoft.Email.Mime.StandardHeader.From)
         If Not fromHeader Is Nothing Then
           fromHeader.Value = $"<{archiveInfo.SenderEmailAddress}>"
+        Else
+          newMessage.Headers.Add(New Independentsoft.Email.Mime.Header(Independentsoft.Email.Mime.StandardHeader.From, $"<{archiveInfo.SenderEmailAddress}>"))
         End If
         newMessage.Headers.Add(New Independentsoft.Email.Mime.Header("Priority", "non-urgent"))
         newMessage.Headers.Add(New Independentsoft.Email.Mime.Header("Importance", "low"))
@@ -416,7 +418,7 @@ Namespace MessageReaders
 
           Dim senderName As String = archiveInfo.SenderName
 
-          Dim displayToProp = New Independentsoft.Webdav.Exchange.Property(Independentsoft.Webdav.Exchange.Properties.MessageProperty.DisplayTo, senderName)
+          Dim displayToProp = New Independentsoft.Webdav.Exchange.Property(Independentsoft.Webdav.Exchange.Properties.MessageProperty.FromName, senderName)
           _resource.SetProperty(fileName, displayToProp)
           Return True
         End If
@@ -489,7 +491,7 @@ Namespace MessageReaders
 
         ' A 404 means the folder is already gone and counts as success; any other status is
         ' rethrown.
-        If CType(ex.Response, HttpWebResponse).StatusCode <> HttpStatusCode.NotFound Then
+        If ex.Response Is Nothing OrElse CType(ex.Response, HttpWebResponse).StatusCode <> HttpStatusCode.NotFound Then
           Throw
         End If
 
@@ -560,7 +562,7 @@ Namespace MessageReaders
               Dim propertyNames As Webdav.Exchange.PropertyName() = New Webdav.Exchange.PropertyName() {Webdav.Exchange.Properties.ItemProperty.HRef, Webdav.Exchange.Properties.MessageProperty.MessageID}
 
               Dim select_Keyword As New Webdav.Exchange.Sql.Select(propertyNames)
-              Dim from_Keyword As New Webdav.Exchange.Sql.From(_resource.Mailbox.Root & HttpUtility.UrlEncode(path), Webdav.Exchange.Sql.Scope.Shallow)
+              Dim from_Keyword As New Webdav.Exchange.Sql.From(_resource.Mailbox.Root & HttpUtility.UrlPathEncode(path), Webdav.Exchange.Sql.Scope.Shallow)
               Dim where_Keyword As New Webdav.Exchange.Sql.Where()
 
               where_Keyword.Add(New Webdav.Exchange.Sql.Condition(Webdav.Exchange.Properties.MessageProperty.MessageID, Webdav.Exchange.Sql.[Operator].Equals, entryId))
@@ -849,9 +851,13 @@ Namespace MessageReaders
       Dim headers As String() = SplitHeader(header)
       Dim decodedHeader As String = ""
       Dim index As Integer = -1
+      Dim separator As String = ""
+      Dim lastEncoded As Boolean = False
 
       For i As Integer = 0 To headers.Length - 1
         headers(i) = headers(i).Trim(""""c)
+        Dim isSeparator As Boolean = headers(i).Trim().Length = 0
+        Dim isEncoded As Boolean = headers(i).IndexOf("=?") > -1 AndAlso headers(i).IndexOf("?=") > -1
         If headers(i).IndexOf("=?") > -1 AndAlso headers(i).IndexOf("?=") > -1 Then
 
           Dim indexOfQuestionMark As Integer = headers(i).IndexOf("?", 2)
@@ -882,7 +888,7 @@ Namespace MessageReaders
               Catch
                 localEncoding = System.Text.Encoding.UTF8
               End Try
-              Dim decodedText As String = DecodeQuotedPrintable(encodedText, localEncoding)
+              Dim decodedText As String = DecodeQuotedPrintable(encodedText.Replace("_", " "), localEncoding)
 
               ' Text that directly follows "?=" inside the same piece is kept and appended after
               ' the decoded text.
@@ -911,14 +917,17 @@ Namespace MessageReaders
         End If
 
 
-        If headers(i) <> ControlChars.Tab AndAlso headers(i).Trim().Length > 0 Then ' do not add tab and black spaces
+        If Not isSeparator Then ' tabs and blank runs become one space, dropped between two encoded words
+          If separator.Length > 0 AndAlso Not (isEncoded AndAlso lastEncoded) Then
+            decodedHeader += separator
+          End If
           decodedHeader += headers(i)
+          lastEncoded = isEncoded
+          separator = ""
+        ElseIf decodedHeader.Length > 0 Then
+          separator = " "
         End If
       Next i
-
-      ' The underscore-to-space replacement runs over the whole joined result, so literal
-      ' underscores in unencoded parts become spaces too.
-      decodedHeader = decodedHeader.Replace("_", " ")
 
       Return decodedHeader
 
@@ -1060,7 +1069,7 @@ Namespace MessageReaders
                   ' Only uppercase hex digits (0-9, A-F) form an escape, so "=C3=A9" yields the
                   ' bytes 0xC3 0xA9. An "=" without a valid pair writes nothing, and the following
                   ' characters are then read as plain text.
-                  If (b1 > 47 AndAlso b1 < 58) OrElse (b1 > 64 AndAlso b1 < 71) AndAlso (b2 > 47 AndAlso b2 < 58) OrElse (b2 > 64 AndAlso b2 < 71) Then
+                  If ((b1 > 47 AndAlso b1 < 58) OrElse (b1 > 64 AndAlso b1 < 71)) AndAlso ((b2 > 47 AndAlso b2 < 58) OrElse (b2 > 64 AndAlso b2 < 71)) Then
                     Dim [single] As Byte = [Byte].Parse(Convert.ToString(Chr(b1)) & Char.ToString(Chr(b2)), System.Globalization.NumberStyles.HexNumber)
                     decodedBytes(index) = [single]
                     index += 1
