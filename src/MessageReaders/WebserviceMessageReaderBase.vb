@@ -113,8 +113,8 @@ Namespace MessageReaders
             data = data.Replace(":", "%3A")
             data = data.Replace("|", "%7C")
             data = data.Replace("\", "_xf8fe_")
-            data = data.Replace(">", "%3C")
-            data = data.Replace("\", "%3E")
+            data = data.Replace("<", "%3C")
+            data = data.Replace(">", "%3E")
 
             Return data
         End Function
@@ -122,8 +122,8 @@ Namespace MessageReaders
         Private Shared Function ConvertFolderSymbolsFromASCII(data As String) As String
             Console.WriteLine(data)
 
-            data = data.Replace("%3E", "\")
-            data = data.Replace("%3C", ">")
+            data = data.Replace("%3E", ">")
+            data = data.Replace("%3C", "<")
             data = data.Replace("_xf8fe_", "\")
             data = data.Replace("%7C", "|")
             data = data.Replace("%3A", ":")
@@ -196,18 +196,17 @@ Namespace MessageReaders
             ' and the exception reaches the caller's handler.
             eml.Headers(0).Name = eml.Headers(0).Name.Replace("ï»¿", "")
 
-            If messageStream Is Nothing Then
+            If generated OrElse messageStream Is Nothing Then
                 If generated OrElse messageStream Is Nothing Then
                     messageStream = eml.GetBytes()
                 End If
             End If
 
             ' A Received header carrying the archived received date in RFC 1123 ("R") format is
-            ' prepended to the raw MIME. The bytes are decoded as ASCII, so any byte above 127
-            ' becomes "?".
+            ' prepended to the raw MIME. The bytes are decoded as UTF-8.
             Dim newMsg As New Independentsoft.Exchange.Message(New Independentsoft.Exchange.MimeContent(
                 New Independentsoft.Email.Mime.Header(Independentsoft.Email.Mime.StandardHeader.Received, "ci-archive restore tool;" & archiveInfo.RecievedDate.ToString("R")).ToString() & Environment.NewLine &
-                Text.Encoding.ASCII.GetString(messageStream)))
+                Text.Encoding.UTF8.GetString(messageStream)))
 
             ' The flags are reset so the restored item shows as read and sent by the mailbox
             ' owner, whatever flags it was archived with.
@@ -249,9 +248,9 @@ Namespace MessageReaders
                 End Try
 
                 If messageType = messageType.Mime Then
-                    Dim eml As New Independentsoft.Email.Mime.Message(messageStream)
                     Using messageStream1 As New IO.MemoryStream
                         Utils.CopyStreams(messageStream, messageStream1, 32768)
+                        Dim eml As New Independentsoft.Email.Mime.Message(messageStream1.ToArray)
 
                         Return RestoreMimeMessage(archiveInfo, eml, folderId, messageStream1.ToArray)
                     End Using
@@ -277,6 +276,7 @@ Namespace MessageReaders
                         newAttach.ContentLocation = attach.ContentLocation
                         _ewsService.CreateAttachment(newAttach, newId)
                     Next
+                    Return True
                 End If
 
             Catch ex As Exception
@@ -378,6 +378,7 @@ readItem:
 
 
                     Catch ex As OutOfMemoryException
+                        Throw
                     Catch ex As Exception
                         msgRead = _ewsService.GetItem(CType(info.Properties("msgobj"), Item).ItemId.Id)
                     End Try
@@ -488,9 +489,9 @@ readItem:
 
                                     If xDetail Then Log.Debug("ReadM Writealltext start", EventLogEntryType.Information)
                                     ' The MIME text goes through a temporary file written as
-                                    ' ASCII, so non-ASCII characters become "?". The Finally block
+                                    ' UTF-8 without a byte order mark. The Finally block
                                     ' deletes the file on success and on failure.
-                                    IO.File.WriteAllText(sSource, msgRead.MimeContent.Text, Text.Encoding.ASCII)
+                                    IO.File.WriteAllText(sSource, msgRead.MimeContent.Text, New Text.UTF8Encoding(False))
                                     If xDetail Then Log.Debug("ReadM Writealltext done", EventLogEntryType.Information)
 
                                     If xDetail Then Log.Debug("ReadM FileStream start", EventLogEntryType.Information)
@@ -569,7 +570,7 @@ readItem:
                 For iFi = 0 To resp.Folders.Count - 1
                     Logger.Verbose("SFS EX: " + resp.Folders(iFi).DisplayName & " (" & resp.Folders(iFi).ChildFolderCount & ")")
                     Dim folder = resp.Folders.Item(iFi)
-                    folderTable.Add(folder.FolderId.Id, folder)
+                    folderTable(folder.FolderId.Id) = folder
                     Logger.Verbose(folder.DisplayName)
                     If folder.HasSubFolders Then
                         Logger.Verbose("SFS HasSubFolders")
