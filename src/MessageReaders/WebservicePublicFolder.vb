@@ -183,13 +183,18 @@ Namespace MessageReaders
 
                 MessageReader.Logger.Verbose("Async search start")
 
-                For Each fol In MessageReader.BuildFolderListToSearch()
-                    If _worker.CancellationPending Then Return
+                Try
+                    For Each fol In MessageReader.BuildFolderListToSearch()
+                        If _worker.CancellationPending Then Return
 
-                    Log.Info("Search folder {0}", MessageReader.GetFolderName(MessageReader.GetFolderPath(fol)))
+                        Log.Info("Search folder {0}", MessageReader.GetFolderName(MessageReader.GetFolderPath(fol)))
 
-                    FindMessagesInFolder(fol.FolderId, SearchOptions)
-                Next
+                        FindMessagesInFolder(fol.FolderId, SearchOptions)
+                    Next
+                Catch ex As Exception
+                    _error = ex
+                    Throw
+                End Try
             End Sub
 
             ''' <summary>
@@ -224,7 +229,7 @@ Namespace MessageReaders
                         restrictions.Add(New IsGreaterThanOrEqualTo(dateProperty, searchOptions.FromTime))
                     End If
 
-                    If searchOptions.FromTime.Year <= DateTime.Now.Year + 10 Then
+                    If searchOptions.ToTime.Year <= DateTime.Now.Year + 10 Then
                         restrictions.Add(New IsLessThanOrEqualTo(dateProperty, searchOptions.ToTime))
                     End If
 
@@ -335,7 +340,7 @@ Namespace MessageReaders
                         For Each kvp In _folderTable
                             Dim subFolder = GetFolderName(kvp.Value.FolderId)
 
-                            If subFolder.StartsWith(mapiFolder.Path) AndAlso
+                            If subFolder.StartsWith(mapiFolder.Path.TrimEnd("/"c) & "/") AndAlso
                                Not (String.Compare(subFolder, mapiFolder.Path, True) = 0) Then
                                 folderLst.Add(kvp.Value)
                             End If
@@ -572,8 +577,7 @@ Namespace MessageReaders
 
                                 _ewsPublicFolderRoot = _ewsService.GetFolder(publicFolderId)
                                 ' If any step of the walk throws, including a duplicate Id here,
-                                ' the walk stops silently. The last folder fetched is then used as
-                                ' the starting folder.
+                                ' the failure is rethrown, so Open fails.
                                 _folderTable.Add(_ewsPublicFolderRoot.FolderId.Id, _ewsPublicFolderRoot)
                                 Logger.Info("GetFolder: " & _ewsPublicFolderRoot.DisplayName)
 
@@ -582,7 +586,7 @@ Namespace MessageReaders
 
                     End If
                 Catch ex As Exception
-
+                    Throw
                 End Try
 
                 Logger.Info("GetFolder done.")
