@@ -65,9 +65,9 @@ Public Module modBase
             DatabaseProvider = System.Configuration.ConfigurationManager.AppSettings("dbConnectionProvider")
             TraceUtils.WriteLine("connectMasterDB: Set DB-Provider to: " & DatabaseProvider)
         End If
-        ' conStr is built only while it is empty, so a value already set is reused as is, Data
-        ' Source included.
-        If String.IsNullOrEmpty(conStr) Then
+        ' conStr is built while it is empty or points at another Data Source, so a value for the
+        ' same database file is reused as is.
+        If String.IsNullOrEmpty(conStr) OrElse Not conStr.Contains("Data Source='" & DBPath & "';") Then
             conStr = "Data Source='" & DBPath & "';" & "User ID=Admin; OLE DB Services = -4; " & "Jet OLEDB:Database Password=<db-password>;" & "Provider=" & DatabaseProvider & ";"
         End If
 
@@ -285,6 +285,7 @@ Public Module modBase
         reader.XmlResolver = Nothing
         El = String.Empty
         i = String.Empty
+        Try
         With reader
             Do While .Read
                 Select Case .NodeType
@@ -302,6 +303,9 @@ Public Module modBase
             Loop
             .Close()
         End With
+        Finally
+            reader.Close()
+        End Try
         reader = Nothing
         ' Replaces the whole list, so keys from the previously loaded file do not survive.
         FormLanguageList = CFL
