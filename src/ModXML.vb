@@ -43,8 +43,8 @@ Module ModXML
     ''' signal.
     ''' </summary>
     Public Sub XMLWriter(ByVal IniFile As String)
+        Dim w As XmlTextWriter = Nothing
         Try
-            Dim w As XmlTextWriter
             Dim uniEncoding As System.Text.UnicodeEncoding = New System.Text.UnicodeEncoding()
             w = New XmlTextWriter(IniFile, uniEncoding)
             w.Formatting = Formatting.Indented
@@ -182,6 +182,10 @@ Module ModXML
             w = Nothing
         Catch ex As Exception
             Log.Info("ERROR MBox XMLWriter: Ex: " & ex.ToString)
+        Finally
+            If w IsNot Nothing Then
+                Try : w.Close() : Catch : End Try
+            End If
         End Try
     End Sub
     ''' <summary>
@@ -198,6 +202,7 @@ Module ModXML
         ' With no resolver, external DTDs and entities referenced by the file are not fetched.
         xtr = New XmlTextReader(IniFile) With {.XmlResolver = Nothing}
 
+        Try
         While xtr.Read()
             Select Case xtr.NodeType
                 Case XmlNodeType.Element
@@ -370,7 +375,9 @@ Module ModXML
                     Console.WriteLine("Es folgt ein Kommentar: " & xtr.Value)
             End Select
         End While
-        xtr.Close()
+        Finally
+            xtr.Close()
+        End Try
         xtr = Nothing
     End Sub
 End Module
