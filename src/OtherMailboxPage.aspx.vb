@@ -162,6 +162,7 @@ Partial Public Class OtherMailboxPage
                             End If
 
                         Catch ex As Exception
+                            TraceUtils.WriteLine("DelegateBL entry " & i.ToString & " Ex: " & ex.Message)
                         End Try
                     Next
                 End If
@@ -200,7 +201,7 @@ Partial Public Class OtherMailboxPage
                                 ' entry starting with "cn=mbx_jdoe".
                                 If s1.ToLower.StartsWith("$grp=") Then
 
-                                    Dim sGroupName As String = s1.Substring(5) & u.sAMAccountName
+                                    Dim sGroupName As String = (s1.Substring(5) & u.sAMAccountName).ToLower
 
                                     TraceUtils.WriteLine("Share1 GroupToFind value: " & sGroupName)
 
@@ -370,6 +371,8 @@ Partial Public Class OtherMailboxPage
 
             Catch ex_we As WebException
                 TraceUtils.WriteLine("Error WE: " & ex_we.Message)
+            Catch ex_ge As Exception
+                TraceUtils.WriteLine("Error: " & ex_ge.Message)
             End Try
 
             ' Splasher schließen
@@ -441,7 +444,8 @@ Partial Public Class OtherMailboxPage
             If arEmail_Rowcount.Contains(",") Then
 
                 ' e.Argument = {"email_address":"<mail address>","rowcount":"4"}
-                Dim Email_Rowcount_arr = arEmail_Rowcount.Split(New [Char]() {","c})
+                Dim iLastComma As Integer = arEmail_Rowcount.LastIndexOf(","c)
+                Dim Email_Rowcount_arr As String() = {arEmail_Rowcount.Substring(0, iLastComma), arEmail_Rowcount.Substring(iLastComma + 1)}
 
                 Dim Email_arr As String() = Email_Rowcount_arr(0).Split(New [Char]() {":"c})
                 Dim Rowcount_arr As String() = Email_Rowcount_arr(1).Split(New [Char]() {":"c})
@@ -538,6 +542,8 @@ Partial Public Class OtherMailboxPage
                 If Not u Is Nothing Then
                     ' The original user is saved only on the first switch. After several switches
                     ' in a row, Cancel still returns to the mailbox the user started with.
+                    Dim uPrevSelected = gSettings.mySelected_user
+                    Dim uPrevSaved = gSettings.Save_mySelectedUser
                     If gSettings.Save_mySelectedUser Is Nothing Then gSettings.Save_mySelectedUser = gSettings.mySelected_user
 
                     Try
@@ -555,7 +561,9 @@ Partial Public Class OtherMailboxPage
                         gSettings.CurrentStorage = Nothing
                         gSettings.MyMessages = Nothing
                         Response.Redirect("Default.aspx", True)
-                    Catch ex As Exception
+                    Catch ex As Exception When Not TypeOf ex Is System.Threading.ThreadAbortException
+                        gSettings.mySelected_user = uPrevSelected
+                        gSettings.Save_mySelectedUser = uPrevSaved
                         RadAjaxManager1.Alert(ex.Message)
                     End Try
                 End If
