@@ -255,7 +255,7 @@ Public Class Restorer
                             For Each item In mailStorage.Index.ArchiveTable.GetItemsBy(DB.Mailbox.ArchiveTableField.Path, folder, DB.Mailbox.ArchiveTableField.DateDeleted, Nothing)
                                 ' Returning on cancel leaves the remaining items and storages
                                 ' untouched. The completion handler still runs.
-                                If (RestoreBackgroundWorker.CancellationPending) Then Return
+                                If (RestoreBackgroundWorker.CancellationPending) Then e.Cancel = True : Return
                                 ' A year of 1990 or earlier means no date filter. The default
                                 ' Date.MinValue (year 1) restores everything, while 2015-06-01
                                 ' skips items received before that date.
@@ -278,7 +278,7 @@ Public Class Restorer
                         'get the deleted items
                         For Each item In mailStorage.Index.ArchiveTable.GetDeletedItemsBy(DB.Mailbox.ArchiveTableField.Path, folder)
                             If (RestoreNewerThan.Year <= 1990 OrElse item.RecievedDate >= RestoreNewerThan) Then
-                                If (RestoreBackgroundWorker.CancellationPending) Then Return
+                                If (RestoreBackgroundWorker.CancellationPending) Then e.Cancel = True : Return
                                 Try
                                     Me.Verbose("Creating OI message for {0}\{1}", item.Path, item.Filename)
                                     MessageReader.CreateArchiveCopyMessage(UserPreferences.ArchiveOptions.OutlookIntegrationFolder, item, mailStorage.GetMimeMessageByEntryId(item.EntryId), storage)
@@ -300,9 +300,13 @@ Public Class Restorer
                     ' An entry with this prefix names a single message. The rest of the string
                     ' is its EntryId, not a folder path.
                     If (folder.StartsWith("<CI.Archive_MESSAGE>")) Then
-                        If (RestoreBackgroundWorker.CancellationPending) Then Return
+                        If (RestoreBackgroundWorker.CancellationPending) Then e.Cancel = True : Return
 
                         Dim item As DB.Mailbox.ArchiveData = mailStorage.Index.ArchiveTable.GetItemsBy(DB.Mailbox.ArchiveTableField.EntryId, folder.Substring("<CI.Archive_MESSAGE>".Length), Nothing).FirstOrDefault()
+                        If (item Is Nothing) Then
+                            Me.Info("Message {0} was not found in the archive and will be ignored.", folder.Substring("<CI.Archive_MESSAGE>".Length))
+                            Continue For
+                        End If
                         Me.Info("Restoring message '{0}'.", item.Subject)
 
                         Dim msgStream As System.IO.FileStream = Nothing
