@@ -33,7 +33,7 @@ Public NotInheritable Class MailService
     Dim result As Boolean = False
 
     Try
-      Dim mail = New MailMessage()
+      Using mail = New MailMessage()
       mail.[To].Add(address)
       mail.IsBodyHtml = isBodyHtml
       mail.Subject = subject
@@ -50,6 +50,7 @@ Public NotInheritable Class MailService
           smtpClient.PickupDirectoryLocation = settings.SpecifiedPickupDirectory.PickupDirectoryLocation
         End If
         smtpClient.Send(mail)
+      End Using
       End Using
 
       ' Reached only if Send did not throw. Any failure leaves False and keeps no details.
