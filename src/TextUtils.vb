@@ -94,6 +94,7 @@ Public Class TextUtils
         Dim body = If(message.TextBody IsNot Nothing, message.TextBody.Text, "")
 
         If (String.IsNullOrEmpty(body)) Then
+            If message.Body Is Nothing Then Return GetOptimisedBodyForSearch(body)
             Dim bodyType = message.Body.Type
             ' were not deliting reference to avoid problems with estimation
             Return GetOptimisedBodyForSearch(message.Body.Text)
@@ -134,7 +135,7 @@ Public Class TextUtils
                 ' For HTML the plain-text body is preferred. Tags are stripped with a regex only
                 ' when that text is empty.
                 If message.Body.Type = Independentsoft.Exchange.BodyType.Html Then
-                    If Not String.IsNullOrEmpty(message.TextBody.Text) Then
+                    If message.TextBody IsNot Nothing AndAlso Not String.IsNullOrEmpty(message.TextBody.Text) Then
                         info.Body = message.TextBody.Text
                         Console.WriteLine(String.Format("use message.TextBody -- length {0} ({1})", info.Body.Length.ToString(), oldLen))
                     Else
@@ -212,7 +213,7 @@ Public Class TextUtils
     Private Shared Function stripEmptySpaces(source As String) As String
         Try
 
-            Return New Regex("[ ]{2,}", RegexOptions.IgnoreCase).Replace(New Regex("[\r\n]{1,}", RegexOptions.IgnoreCase).Replace(source.Replace(vbTab, " "), " "), String.Empty)
+            Return New Regex("[ ]{2,}", RegexOptions.IgnoreCase).Replace(New Regex("[\r\n]{1,}", RegexOptions.IgnoreCase).Replace(source.Replace(vbTab, " "), " "), " ")
 
         Catch
             Return source
