@@ -5,6 +5,8 @@ Imports System.Web.UI.WebControls
 
 Public Class TraceUtils
 
+    Private Shared ReadOnly traceLock As New Object()
+
     ''' <summary>
     ''' Only in DebugMode. Each inner exception is indented two more spaces.
     ''' </summary>
@@ -29,16 +31,20 @@ Public Class TraceUtils
                 ex = ex.InnerException
             Loop
 
-            ' The text is used as a format string, so braces in a message or stack trace make
-            ' String.Format throw inside WriteLine.
-            WriteLine(Text)
+            ' The text is passed as an argument, not as the format string, so braces in a message
+            ' or stack trace are written as they are.
+            WriteLine("{0}", Text)
         End If
     End Sub
 
     Public Shared Sub WriteLine(format As String, ParamArray args As Object())
         Try
             If modBase.traceListener Is Nothing Then
-                initTraceListener()
+                SyncLock traceLock
+                    If modBase.traceListener Is Nothing Then
+                        initTraceListener()
+                    End If
+                End SyncLock
             End If
             ' Adds the listener again if something removed it from Trace.Listeners.
             If Not Trace.Listeners.Contains(modBase.traceListener) Then
@@ -94,14 +100,14 @@ Public Class TraceUtils
             If Not Trace.Listeners.Contains(traceListener) Then
                 Trace.Listeners.Add(traceListener)
             End If
+            ' Runs after the listener is assigned, so the WriteLine inside deleteOldLogs does not come
+            ' back here.
+            deleteOldLogs()
         Catch ex As Exception
             If HttpContext.Current.Trace.IsEnabled Then
                 HttpContext.Current.Trace.Write(ex.ToString)
             End If
         End Try
-        ' Runs after the listener is assigned, so the WriteLine inside deleteOldLogs does not come
-        ' back here.
-        deleteOldLogs()
     End Sub
 
     Public Shared Sub deleteOldLogs()
