@@ -874,10 +874,11 @@ Public Class User
         Return _displayName
     End Function
     ''' <summary>
-    ''' Two users are equal when their object SIDs match. No other field is compared. obj is late
-    ''' bound, so it must expose an ObjectSid member at run time.
+    ''' Two users are equal when their object SIDs match. No other field is compared. Nothing gives
+    ''' False. Otherwise obj is late bound, so it must expose an ObjectSid member at run time.
     ''' </summary>
     Public Overrides Function Equals(obj As Object) As Boolean
+        If obj Is Nothing Then Return False
         Return _objectSid = obj.ObjectSid
     End Function
     Private _whenCreated As Date
