@@ -183,6 +183,7 @@ Public Class WebMailSearcher
 
                If searchedItems = SearchResult.Count - 1 Then
                    RaiseEvent MailsFound(Me, New MailsFoundEventArgs(New List(Of ArchiveMailItem)(_itemSearchList)))
+                   _itemSearchList.Clear()
                End If
 
            Next
@@ -197,7 +198,7 @@ Public Class WebMailSearcher
 
            _storage = Nothing
 
-           RaiseEvent SearchCompleted(Me, Nothing)
+           RaiseEvent SearchCompleted(Me, New RunWorkerCompletedEventArgs(Nothing, Nothing, _stopME))
 
            ' This is the live list, not a copy. The next run clears it.
            Return SearchResult
@@ -216,6 +217,8 @@ Public Class WebMailSearcher
 
            RaiseEvent SearchStarted(Me, New EventArgs())
            SearchResult.Clear()
+
+           _stopME = False
 
            SearcherBackgroundWorker.RunWorkerAsync()
 
@@ -388,6 +391,8 @@ Public Class WebMailSearcher
                End Select
 
            Next
+
+           e.Cancel = SearcherBackgroundWorker.CancellationPending
 
        End Sub
 
