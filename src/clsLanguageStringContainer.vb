@@ -33,6 +33,7 @@ Public Class clsLanguageStringContainer
                     Dim sLngKey As String = String.Empty
                     Dim sLngValue As String = String.Empty
 
+                    Try
                     With reader
                         ' With no resolver, DTDs and external entities named in the file are
                         ' not fetched.
@@ -79,6 +80,9 @@ Public Class clsLanguageStringContainer
                         .Close()
 
                     End With
+                    Finally
+                        reader.Close()
+                    End Try
 
                     reader = Nothing
                     ' The cache is assigned only after the whole file has been read. If Read
