@@ -194,9 +194,9 @@ Public Class clsWebService
                 End If
 
                 'check if already bound to Exchange
-                If Not (Me.ewsService IsNot Nothing Or Me.CurrentServer = sEwsURL) Then
-                    ' A service is built only when ewsService is still Nothing and CurrentServer
-                    ' differs from sEwsURL. Once a service is bound, later calls reuse it,
+                If Me.ewsService Is Nothing Then
+                    ' A service is built only when ewsService is still Nothing.
+                    ' Once a service is bound, later calls reuse it,
                     ' whatever URL they compute.
                     Me.CurrentServer = sEwsURL
 
@@ -369,11 +369,11 @@ Public Class clsWebService
                 End If
             End If
 
-            ' This runs on every call, whether newly bound or reused, and points the shared
-            ' service at sMailbox through impersonation. This comparison is case-sensitive and the
-            ' one below is not. A change only in letter case therefore resets impersonation but
-            ' keeps ewsMailbox.
-            If ewsService.ExchangeImpersonation.PrimarySmtpAddress <> sMailbox Then
+            ' When impersonation is already set, this runs on every call, whether newly bound or
+            ' reused, and points the shared service at sMailbox through impersonation. This
+            ' comparison is case-sensitive and the one below is not. A change only in letter case
+            ' therefore resets impersonation but keeps ewsMailbox.
+            If ewsService.ExchangeImpersonation IsNot Nothing AndAlso ewsService.ExchangeImpersonation.PrimarySmtpAddress <> sMailbox Then
                 If IsDebugMode Then
                     TraceUtils.WriteLine(String.Format("CHECKMAILBOX Setting impersonation to {0}", sMailbox))
                 End If
@@ -1314,7 +1314,7 @@ Public Class clsWebService
         Dim response As GetServerTimeZonesResponse = svc.GetServerTimeZones()
 
         For Each tzd As TimeZoneDefinition In response.TimeZoneDefinitions
-            If tzd.Name.IndexOf(name) > 0 Then
+            If tzd.Name.IndexOf(name) > -1 Then
                 Return tzd
             End If
         Next
@@ -1498,9 +1498,14 @@ Public Class clsWebService
                 End If
             Loop
 
-            ' CreateItem runs whether or not the search above found a contact. Saving the same
-            ' name twice therefore leaves two contacts, and Service_Template_Read returns
-            ' whichever one FindItem lists first.
+            ' When the search above found a contact, its body is replaced and no new contact is
+            ' created.
+            If c IsNot Nothing Then
+                Dim p As New Independentsoft.Exchange.Property(ItemPropertyPath.BodyPlainText, content)
+                myServiceService.UpdateItem(c.ItemId, p)
+                Return True
+            End If
+
             Dim nc As New Contact
 
             nc.Email1Address = className
@@ -1531,8 +1536,8 @@ Public Class clsWebService
 
     ''' <summary>
     ''' Reads a template stored by Service_Template_Create, reducing the name to its file name in
-    ''' the same way to build the key. Returns String.Empty when no contact matches or after an EWS
-    ''' or web error.
+    ''' the same way to build the key. Returns String.Empty when no contact matches; an EWS
+    ''' or web error is rethrown.
     ''' </summary>
     Public Function Service_Template_Read(ByVal sTemplateName As String) As String
         If myServiceService Is Nothing Then
@@ -1578,11 +1583,11 @@ Public Class clsWebService
         Catch ex As Independentsoft.Exchange.ServiceRequestException
             TraceUtils.WriteLine("Error: " & ex.Message)
             TraceUtils.WriteLine("Error: " & ex.XmlMessage)
-            Console.Read()
+            Throw New System.Exception(ex.Message.ToString)
 
         Catch ex As System.Net.WebException
             TraceUtils.WriteLine("Error: " & ex.Message)
-            Console.Read()
+            Throw New System.Exception(ex.Message.ToString)
         End Try
 
         Return String.Empty
@@ -1698,16 +1703,19 @@ Public Class clsWebService
                     tpClassFilter,
                     myIdxPageView)
 
+                Dim kept As Integer = 0
                 For i As Integer = 0 To myTemplates.Items.Count - 1
                     If TypeOf myTemplates.Items(i) Is Contact Then
                         myServiceService.DeleteItem(myTemplates.Items(i).ItemId, DeleteType.HardDelete)
+                    Else
+                        kept += 1
                     End If
                 Next i
 
                 ' Paging Support nicht vollständig ausgelesen?
                 If myTemplates.IndexedPagingOffset < myTemplates.TotalItemsInView Then
                     ' Paging Offset für nächste Abfrage setzen
-                    indexPvOffset = myTemplates.IndexedPagingOffset
+                    indexPvOffset = indexPvOffset + kept
                     RaiseEvent BgwInfo(myTemplates.IndexedPagingOffset, myTemplates.TotalItemsInView)
                 Else
                     ' Abfrage vollständig ausgelesen, Ausstieg aus der Paging-Do-Schleife!
