@@ -187,6 +187,8 @@ Public Class LogonPage
                 End If
             Catch ex As Exception
                 ModelState.AddModelError("", ex.Message)
+                TraceUtils.WriteLine("Error: logon.aspx CheckAndRedirect: Could not initialize Servicemailbox - exit here. Error was: " & ex.Message)
+                Return
             End Try
 
             TraceUtils.WriteLine("logon.aspx CheckAndRedirect: Init service mailbox successful.")
@@ -231,7 +233,7 @@ Public Class LogonPage
                 ModelState.AddModelError("", clr(gSettings.UserLanguage).ReturnLngString(clsLanguageStringContainer.LngString.msgUsernameIsEmpty))
                 Return
             Else
-                Return
+                TraceUtils.WriteLine("logon.aspx CheckAndRedirect: Logon with given e-mail: " & sEmail)
             End If
         End If
 
@@ -387,6 +389,8 @@ Public Class LogonPage
                     End If
                 Catch ex As Exception
                     ModelState.AddModelError("", ex.Message)
+                    TraceUtils.WriteLine("Error: logon.aspx CheckAndRedirect: Could not initialize Servicemailbox - exit here. Error was: " & ex.Message)
+                    Return
                 End Try
             End If
 
@@ -419,6 +423,9 @@ Public Class LogonPage
         End If
 
         Try
+            If gSettings.IsAzure AndAlso microsoftToken IsNot Nothing Then
+                bLogOnAnotherMailbox = True
+            End If
             If Not gSettings.IsAzure Then
                 If bLogOnAnotherMailbox = False AndAlso ConfigurationManager.AppSettings("AuthenticateByActiveDirectory") IsNot Nothing AndAlso CType(ConfigurationManager.AppSettings("AuthenticateByActiveDirectory"), Boolean) Then
                     TraceUtils.WriteLine("logon.aspx Authenticate by AD...")
