@@ -22,12 +22,14 @@ Module modActiveDirectory
       If strLoginName.IndexOfAny({"\"c, "@"c}) < 0 AndAlso strDomain.ToUpper.Contains("DC=") Then
         strLoginName &= "@" & String.Join(".", strDomain.Substring(strDomain.ToUpper.IndexOf("DC=")).Split(","c).Select(Function(p) p.Trim.Substring(3)))
       End If
-      Dim objDirEntry As New System.DirectoryServices.DirectoryEntry("LDAP://" & strDomain, strLoginName, strPassword)
+      Using objDirEntry As New System.DirectoryServices.DirectoryEntry("LDAP://" & strDomain, strLoginName, strPassword)
 
-      Dim objSearcher As New System.DirectoryServices.DirectorySearcher(objDirEntry)
+      Using objSearcher As New System.DirectoryServices.DirectorySearcher(objDirEntry)
       objSearcher.PageSize = 9000
 
       Dim objResult As System.DirectoryServices.SearchResult = objSearcher.FindOne()
+      End Using
+      End Using
 
       ' The outcome depends only on FindOne not throwing. Any exception, including network errors,
       ' gives False.
