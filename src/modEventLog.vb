@@ -22,6 +22,8 @@ Module modEventLog
 			Return True
 		Catch Ex As Exception
 			Return False
+		Finally
+			objEventLog.Dispose()
 		End Try
 	End Function
 End Module
