@@ -289,7 +289,7 @@ Module startMod
     {"2.0.0.48", "17.10.2013"}, _
     {"2.0.0.49", "21.10.2013"}, _
     {"2.0.0.50", "21.10.2013"}, _
-    {"2.0.0.50", "31.10.2013"}, _
+    {"2.0.0.51", "31.10.2013"}, _
     {"2.0.0.52", "14.11.2013"}, _
     {"2.0.0.53", "15.11.2013"}, _
     {"2.0.0.54", "29.11.2013"}, _
@@ -607,8 +607,8 @@ Module startMod
                 Log.Info("User {0} Mail is Empty", user.Login)
                 CheckForAddUser = False
             End If
-            ' A Nothing DisplayName, UserPrincipalName or Mail throws here. The empty Catch then
-            ' keeps whatever result the earlier checks produced.
+            ' A Nothing DisplayName, UserPrincipalName or Mail throws here. The Catch then
+            ' excludes the user.
             If user.DisplayName.StartsWith("SystemMailbox") Then
                 Log.Info("User {0} is SystemMailbox", user.Login)
                 CheckForAddUser = False
@@ -658,9 +658,11 @@ Module startMod
             End If
 
         Catch e As Exception
+            Log.Error(e, "User {0} check failed", user.Login)
+            CheckForAddUser = False
         End Try
 
-        ' Also logged when a check threw, showing the partial result.
+        ' Also logged when a check threw, showing the result False.
         Log.Info("User {0} checkresult {1}", user.Login, CheckForAddUser.ToString)
 
     End Function
