@@ -36,6 +36,14 @@ Public Class SignInTests
     End Sub
 
     <Fact>
+    Public Sub SignInWithTheEmailFieldShownReachesTheArchive()
+        Dim c As New PortalClient()
+        c.Get("logon.aspx?showemail=true")
+        c.Post(New Dictionary(Of String, String) From {{"txtEmail", "alice@archive.test"}, {"txtUser", "alice"}, {"txtPass", "Alice.Pass1"}, {"btnLogin", "Login"}})
+        Assert.EndsWith("/Default.aspx", c.LastUrl)
+    End Sub
+
+    <Fact>
     Public Sub WrongPasswordAndEmptyUserNameAreRefused()
         Dim wrong = SignIn("alice", "Bob.Pass1")
         Assert.EndsWith("/logon.aspx", wrong.LastUrl)
