@@ -193,7 +193,7 @@ Public Class ArchiverTests
     End Sub
 
     ''' <summary>
-    ''' Issue 7: a cloud IMAP user gets an ImapMessageReader; the run opens carol's Dovecot mailbox,
+    ''' A cloud IMAP user gets an ImapMessageReader; the run opens carol's Dovecot mailbox,
     ''' learns Inbox and Sent, finds the mails of the date window, reads them as MIME and, with the
     ''' delete option, deletes them. Its own mail, far older than the sample's, keeps it apart from
     ''' what other tests do to that mailbox.

@@ -5,7 +5,7 @@ Imports GALVENO.Archive.DB.Master
 Imports GALVENO.Archive.MessageReaders
 
 ''' <summary>
-''' Exchange (issue 5): the service account and user sign-ins (clsWebService), the EWS and WebDAV
+''' Exchange: the service account and user sign-ins (clsWebService), the EWS and WebDAV
 ''' readers finding, reading and deleting a date range of mails, and the restore of an archived
 ''' mail into the user's Inbox (clsCIArchiveWeb), all over the Exchange stand-in's store in a temp
 ''' folder, with the settings the sample setup makes.

@@ -3,7 +3,7 @@ Imports GALVENO.Archive.DB.Master
 Imports GALVENO.Archive.MessageReaders
 
 ''' <summary>
-''' Mail formats (issue 4): a mail kept in a storage as .eml and the same mail kept as .msg (made by
+''' Mail formats: a mail kept in a storage as .eml and the same mail kept as .msg (made by
 ''' MessageConverter, as the readers hand over either type) read back alike through MailStorage,
 ''' the way the viewer reads them (GetMimeMessage, GetMsgMessage), each also in the other format.
 ''' </summary>

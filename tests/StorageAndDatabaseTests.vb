@@ -40,7 +40,7 @@ Friend Module TestDatabase
 End Module
 
 ''' <summary>
-''' Storage and database (issue 6): the master database (settings, users, storage registry), a
+''' Storage and database: the master database (settings, users, storage registry), a
 ''' storage's index database and the storage itself, through MasterDb, AccessMailBoxDb and
 ''' MailStorage over the OleDb and SolFS stand-ins.
 ''' </summary>
