@@ -197,9 +197,7 @@ Namespace MessageReaders
             eml.Headers(0).Name = eml.Headers(0).Name.Replace("ï»¿", "")
 
             If generated OrElse messageStream Is Nothing Then
-                If generated OrElse messageStream Is Nothing Then
-                    messageStream = eml.GetBytes()
-                End If
+                messageStream = eml.GetBytes()
             End If
 
             ' A Received header carrying the archived received date in RFC 1123 ("R") format is
