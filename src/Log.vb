@@ -475,11 +475,7 @@ Public Class Log
             End If
 
             Dim RootDir As String
-            If Files.Count = 1 Then
-                RootDir = Files(0).Substring(0, Files(0).LastIndexOf("\"))
-            Else
-                RootDir = Files(0).Substring(0, Files(0).LastIndexOf("\"))
-            End If
+            RootDir = Files(0).Substring(0, Files(0).LastIndexOf("\"))
 
             sevZIP_SetRootDir(RootDir)
             Dim Result As Integer
