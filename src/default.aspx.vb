@@ -195,10 +195,11 @@ Public Class DefaultPage
                 setToolbarSearchBoxEmptyMessage(GetLngValue(FormLanguageList, "sLngSearchStringEmptyMessage"))
 
                 RadGrid1.Columns(0).HeaderText = GetLngValue(FormLanguageList, "lblID")
-                RadGrid1.Columns(1).HeaderText = GetLngValue(FormLanguageList, "lblSender")
-                RadGrid1.Columns(2).HeaderText = GetLngValue(FormLanguageList, "lblSubject")
-                RadGrid1.Columns(3).HeaderText = GetLngValue(FormLanguageList, "lblRecieved")
-                RadGrid1.Columns(4).HeaderText = GetLngValue(FormLanguageList, "lblAttachment")
+                RadGrid1.Columns(1).HeaderText = GetLngValue(FormLanguageList, "lblRecieved")
+                RadGrid1.Columns(2).HeaderText = GetLngValue(FormLanguageList, "lblSender")
+                RadGrid1.Columns(3).HeaderText = GetLngValue(FormLanguageList, "lblTo")
+                RadGrid1.Columns(4).HeaderText = GetLngValue(FormLanguageList, "lblSubject")
+                RadGrid1.Columns(5).HeaderText = GetLngValue(FormLanguageList, "lblAttachment")
 
                 RadGrid1.GroupPanel.Text = GetLngValue(FormLanguageList, "sLngGroupByText")
                 RadGrid1.MasterTableView.NoMasterRecordsText = GetLngValue(FormLanguageList, "sLngNoMailsToDisplay")
@@ -276,10 +277,11 @@ Public Class DefaultPage
             Else
 
                 RadGrid1.Columns(0).HeaderText = GetLngValue(FormLanguageList, "lblID")
-                RadGrid1.Columns(1).HeaderText = GetLngValue(FormLanguageList, "lblSender")
-                RadGrid1.Columns(2).HeaderText = GetLngValue(FormLanguageList, "lblSubject")
-                RadGrid1.Columns(3).HeaderText = GetLngValue(FormLanguageList, "lblRecieved")
-                RadGrid1.Columns(4).HeaderText = GetLngValue(FormLanguageList, "lblAttachment")
+                RadGrid1.Columns(1).HeaderText = GetLngValue(FormLanguageList, "lblRecieved")
+                RadGrid1.Columns(2).HeaderText = GetLngValue(FormLanguageList, "lblSender")
+                RadGrid1.Columns(3).HeaderText = GetLngValue(FormLanguageList, "lblTo")
+                RadGrid1.Columns(4).HeaderText = GetLngValue(FormLanguageList, "lblSubject")
+                RadGrid1.Columns(5).HeaderText = GetLngValue(FormLanguageList, "lblAttachment")
 
 
                 RadGrid1.GroupPanel.Text = GetLngValue(FormLanguageList, "sLngGroupByText")
@@ -776,7 +778,7 @@ Public Class DefaultPage
             Dim msg As String = String.Format(clr(gSettings.UserLanguage).ReturnLngString(clsLanguageStringContainer.LngString.sLngFoundObjects), gSettings.MyMessages.Count)
             setToolbarInformationLabel(msg, False)
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            setToolbarInformationLabel(ex.Message, True)
         End Try
 
         gSettings.SearchIsRunning = False
@@ -999,7 +1001,10 @@ Public Class DefaultPage
                     Dim sImgTB64 As String = String.Empty
                     Dim sPathImg As String = String.Empty
                     Try
-                        Dim sImg64 As String = Convert.ToBase64String(IO.File.ReadAllBytes(Trim(sTmp).Substring(7)))
+                        ' Only the pictures extracted into the user's temp folder are read.
+                        Dim sImgPath As String = IO.Path.GetFullPath(Trim(sTmp).Substring(7).Replace("\", "/"))
+                        If Not sImgPath.StartsWith(IO.Path.GetFullPath(AppSettings.MailsTempFolder.Replace("\", "/")) & IO.Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then Throw New UnauthorizedAccessException(sTmp)
+                        Dim sImg64 As String = Convert.ToBase64String(IO.File.ReadAllBytes(sImgPath))
                         sImgTB64 = "data:image/jpeg;base64," & sImg64
                         sRepaceTag.Replace(sTmp, sImgTB64)
                         sReturn = sReturn.Replace(sTmp, sImgTB64)
