@@ -42,6 +42,7 @@ Namespace MessageReaders
             Implements IEnumerator(Of MessageInfo)
 
             Dim _error As Exception = Nothing
+            Dim _completed As Boolean = False
             WithEvents _worker As New System.ComponentModel.BackgroundWorker With {
                     .WorkerSupportsCancellation = True
                     }
@@ -63,6 +64,7 @@ Namespace MessageReaders
             Public Sub Start()
                 If _worker.IsBusy = False Then
                     _error = Nothing
+                    _completed = False
                     _worker.RunWorkerAsync()
                 End If
             End Sub
@@ -87,7 +89,7 @@ Namespace MessageReaders
                 ' nothing is queued. It returns False only once the worker has finished and the
                 ' queue is empty. A failure recorded by RunWorkerCompleted is rethrown here on the
                 ' caller's thread, ahead of any items still queued.
-                Do While _worker.IsBusy AndAlso _items.Count = 0
+                Do While (_worker.IsBusy OrElse Not _completed) AndAlso _items.Count = 0
                     Threading.Thread.Sleep(100)
                 Loop
 
@@ -254,6 +256,11 @@ Namespace MessageReaders
                             Try
                                 MessageReader.Logger.Verbose("Searching folder {0}", folder.Value.FullPath)
 
+                                ' A failed last message of the previous folder left no connection.
+                                If _client Is Nothing Then
+                                    _client = ImapMessageReader.GetImapClient()
+                                    _client.Connect(MessageReader._mailServer)
+                                End If
                                 _client.SelectFolder(folder.Value)
 
                                 Dim messages As MailInfo() = _client.GetMailInfos()
@@ -263,6 +270,7 @@ Namespace MessageReaders
                                         If _client Is Nothing Then
                                             _client = ImapMessageReader.GetImapClient()
                                             _client.Connect(MessageReader._mailServer)
+                                            _client.SelectFolder(folder.Value)
                                         End If
 
                                         ' Back-pressure: the worker sleeps in 1-second steps while
@@ -319,6 +327,11 @@ Namespace MessageReaders
                             Try
                                 MessageReader.Logger.Verbose("Searching folder {0}", folder.Value.FullPath)
 
+                                ' A failed last message of the previous folder left no connection.
+                                If _client Is Nothing Then
+                                    _client = ImapMessageReader.GetImapClient()
+                                    _client.Connect(MessageReader._mailServer)
+                                End If
                                 _client.SelectFolder(folder.Value)
 
                                 Dim messages As MailInfo() = _client.SearchMail(query)
@@ -384,6 +397,7 @@ Namespace MessageReaders
                     Log.Error(e.Error, "Failed to find messages")
                     MessageReader.Logger.Error(e.Error, "Failed to find messages")
                 End If
+                _completed = True
             End Sub
 
 #Region "IDisposable Support"
@@ -401,9 +415,9 @@ Namespace MessageReaders
                             Do While _worker.IsBusy
                                 Threading.Thread.Sleep(100)
                             Loop
-                            _worker.Dispose()
-                            _client.Close()
                         End If
+                        _worker.Dispose()
+                        If _client IsNot Nothing Then _client.Close()
 
                     End If
                 End If
@@ -969,10 +983,14 @@ Namespace MessageReaders
             Dim strs() As String = ImapMessageReader.SplitHeader(header)
             Dim text As String = ""
             Dim iPosTemp As Integer = -1
+            Dim separator As String = ""
+            Dim lastEncoded As Boolean = False
             For index As Integer = 0 To strs.Length - 1
                 ' Quotes are trimmed from both ends first, so a quoted encoded display name still
                 ' decodes.
                 strs(index) = strs(index).Trim("""")
+                Dim isSeparator As Boolean = strs(index).Trim().Length = 0
+                Dim isEncoded As Boolean = strs(index).IndexOf("=?") > -1 AndAlso strs(index).IndexOf("?=") > -1
 
                 If (strs(index).IndexOf("=?") > -1 AndAlso strs(index).IndexOf("?=") > -1) Then
                     ' For the token "=?utf-8?Q?caf=C3=A9?=", the first "?" after index 2 is at 7,
@@ -1003,7 +1021,7 @@ Namespace MessageReaders
                                 enc = System.Text.Encoding.UTF8
                             End Try
 
-                            Dim strTemp As String = DecodeQuotedPrintable(encodedText, enc)
+                            Dim strTemp As String = DecodeQuotedPrintable(encodedText.Replace("_", " "), enc)
                             ' Text after "?=" within the same token, such as a trailing comma, is
                             ' kept after the decoded text.
                             If (iPosTemp > -1 AndAlso strs(index).Length > iPosTemp + 2) Then
@@ -1031,16 +1049,19 @@ Namespace MessageReaders
                     End If
                 End If
 
-                ' Tab and whitespace-only tokens are dropped, so adjacent encoded words join
-                ' without a space.
-                If (Not strs(index) = vbTab AndAlso Not strs(index).Trim().Length = 0) Then
+                ' Tabs and blank runs become one space, dropped between two encoded words.
+                If Not isSeparator Then
+                    If separator.Length > 0 AndAlso Not (isEncoded AndAlso lastEncoded) Then
+                        text = (text + separator)
+                    End If
                     text = (text + strs(index))
+                    lastEncoded = isEncoded
+                    separator = ""
+                ElseIf text.Length > 0 Then
+                    separator = " "
                 End If
             Next
 
-            ' Runs over the whole result, so underscores from Base64 words and from plain text
-            ' also become spaces.
-            text = text.Replace("_", " ")
             Return text
         End Function
 
@@ -1181,7 +1202,7 @@ Namespace MessageReaders
                                 Dim value1 As Integer = infoBuffer(Index + 1)
                                 Dim value2 As Integer = infoBuffer(Index + 2)
 
-                                If (value1 > 47 AndAlso value1 < 58) OrElse (value1 > 64 AndAlso value1 < 71) AndAlso (value2 > 47 AndAlso value2 < 58) OrElse (value2 > 64 AndAlso value2 < 71) Then
+                                If ((value1 > 47 AndAlso value1 < 58) OrElse (value1 > 64 AndAlso value1 < 71)) AndAlso ((value2 > 47 AndAlso value2 < 58) OrElse (value2 > 64 AndAlso value2 < 71)) Then
                                     Dim outBYTE As Byte = Byte.Parse(Convert.ToString(Chr(value1)) & System.Char.ToString(Chr(value2)), System.Globalization.NumberStyles.HexNumber)
 
                                     decodedBuffer(recLength) = outBYTE
