@@ -277,18 +277,38 @@ Public Class ArchiverTests
     <InlineData("2003", "Projects", GetType(WebdavPublicFolder))>
     Public Sub PublicFolderRunStoresTheConfiguredFolder(version As String, folderPath As String, reader As Type)
         MasterDB.Preferences.Instance.ExchangeServerVersion = version
-        Dim id = AddMail(_store.PublicFolders.CreateFolder("Projects"), "Project plan", 5)
+        Dim projects = _store.PublicFolders.CreateFolder("Projects")
+        Dim id = AddMail(projects, "Project plan", 5)
+        Dim subId = AddMail(projects.CreateFolder("Plans"), "Floor plan", 5)
         Dim folder = AddUser("Projects", Sub(up)
                                              up.UserType = UserType.PublicFolder
                                              up.Name = "Projects"
                                              up.EmailAddress = ""
-                                             up.RootPublicFolder = New PublicFolderSettings With {.Path = folderPath}
+                                             up.RootPublicFolder = New PublicFolderSettings With {.Path = folderPath, .SubFolders = True}
                                          End Sub)
 
         Dim archiver = Archive(folder)
         Assert.IsType(reader, archiver.MessageReader)
-        Assert.Equal({id}, Archived(folder))
+        ' The subfolder's mail is found and stored once.
+        Assert.Equal(2, archiver.TotalMessages)
+        Assert.Equal({id, subId}.OrderBy(Function(i) i), Archived(folder).OrderBy(Function(i) i))
         Assert.StartsWith("Projects_", MasterDB.Storages.GetItemsByUserPreferencesId(folder.Id).Single().Name)
+    End Sub
+
+    ''' <summary>An active move rule of the settings moves every older Inbox mail, over more than one page of the view.</summary>
+    <Fact>
+    Public Sub MoveRuleMovesEveryOldInboxMailToItsFolder()
+        Dim mailbox = _store.FindMailbox("alice@archive.test")
+        Dim old = mailbox.Root.CreateFolder("Old")
+        For i = 1 To 150
+            AddMail(mailbox.GetFolder(StoreMailbox.Inbox), "Old " & i, 2)
+        Next
+        MasterDB.Preferences.Instance.ArchiveOptions.Rules = New List(Of String) From {"active;move;inbox;Old;1"}
+        MasterDB.Preferences.SavePreferences()
+
+        Archive(AddUser("alice"))
+        Assert.Equal(0, mailbox.GetFolder(StoreMailbox.Inbox).ItemCount)
+        Assert.Equal(150, old.ItemCount)
     End Sub
 
     ''' <summary>

@@ -47,7 +47,7 @@ Namespace MessageReaders
       If searchOptions.Mode = SearchOptions.SearchMode.DateRange Then
 
         Dim sqlSelect As New Independentsoft.Webdav.Exchange.Sql.Select(properties)
-        Dim sqlFrom As New Independentsoft.Webdav.Exchange.Sql.From(_rootPath & folder, Exchange.Sql.Scope.Deep)
+        Dim sqlFrom As New Independentsoft.Webdav.Exchange.Sql.From(_rootPath & folder, Exchange.Sql.Scope.Shallow)
         Dim sqlWhere As New Independentsoft.Webdav.Exchange.Sql.Where
         ' Results are ordered by received date even when the filter uses the last-modified date.
         Dim sqlOrderBy As New Exchange.Sql.OrderBy(MessageProperty.DateReceived, Exchange.Sql.Order.Ascending)
