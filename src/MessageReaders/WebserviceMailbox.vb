@@ -907,6 +907,7 @@ Namespace MessageReaders
                                     Dim pageView = New Independentsoft.Exchange.IndexedPageView(offset1, Independentsoft.Exchange.IndexBasePoint.Beginning, 100)
 
                                     Dim searchResult As Independentsoft.Exchange.FindItemResponse = Nothing
+                                    Dim moved As Integer = 0
                                     Select Case RA(2).ToLower
                                         Case "inbox"
                                             searchResult = _ewsService.FindItem(Independentsoft.Exchange.StandardFolder.Inbox, MessagePropertyPath.AllPropertyPaths, CType(srv3, Independentsoft.Exchange.Restriction), pageView)
@@ -930,6 +931,7 @@ Namespace MessageReaders
                                             Select Case RA(1).ToLower
                                                 Case "move"
                                                     _ewsService.MoveItem(ArchiveMsg.ItemId, GetDestFolder.FolderId)
+                                                    moved += 1
                                             End Select
                                             Dim EntryID = searchResult.Items(0).ItemId
                                         End If
@@ -939,7 +941,8 @@ Namespace MessageReaders
                                     If searchResult.IndexedPagingOffset >= searchResult.TotalItemsInView Then
                                         Exit While
                                     Else
-                                        offset1 = searchResult.IndexedPagingOffset
+                                        ' Moved items leave the view, so the next page starts that many items earlier.
+                                        offset1 = searchResult.IndexedPagingOffset - moved
                                     End If
                                 End While
 
