@@ -74,8 +74,9 @@ Partial Public Class OtherMailboxPage
                         u.EMail = rUser.EmailAddress
                         If String.IsNullOrEmpty(u.EMail) Then
                             ' The "[name]|" prefix marks an entry without an address and keeps the
-                            ' key non-empty. ApplyOtherMailbox branches on this prefix.
-                            u.EMail = "[name]|" & u.Name
+                            ' key non-empty. ApplyOtherMailbox branches on this prefix and looks the
+                            ' account name after it up.
+                            u.EMail = "[name]|" & rUser.sAMAccountName
                         End If
                         htOtherMailboxUsers.Add(u.EMail, u)
                     Else
@@ -250,7 +251,7 @@ Partial Public Class OtherMailboxPage
                                 sUser.Name = modBase.MasterDB.UserPreferences.ElementAtOrDefault(iuomT).DisplayName
                                 sUser.EMail = modBase.MasterDB.UserPreferences.ElementAtOrDefault(iuomT).EmailAddress
                                 If String.IsNullOrEmpty(sUser.EMail) Then
-                                    sUser.EMail = "[name]|" & sUser.Name
+                                    sUser.EMail = "[name]|" & modBase.MasterDB.UserPreferences.ElementAtOrDefault(iuomT).sAMAccountName
                                 End If
                                 If htOtherMailboxUsers.ContainsKey(sUser.EMail) = False AndAlso Not String.IsNullOrEmpty(sUser.EMail) Then
                                     htOtherMailboxUsers.Add(sUser.EMail, sUser)
@@ -552,7 +553,7 @@ Partial Public Class OtherMailboxPage
                             Dim cu As DB.Master.UserPreferencesData = modBase.MasterDB.UserPreferences.GetItemBySAMAccountName(sMailBox.Replace("[name]|", ""))
                             gSettings.mySelected_user.ExchangeID = CStr(cu.Id)
                             gSettings.mySelected_user.Mail = sMailBox
-                            gSettings.mySelected_user.DisplayName = sMailBox.Replace("[name]|", "")
+                            gSettings.mySelected_user.DisplayName = cu.DisplayName
                         Else
                             gSettings.mySelected_user.ExchangeID = CStr(modBase.MasterDB.UserPreferences.GetItemByEmail(gSettings.mySelected_user.Mail).Id)
                         End If
