@@ -51,12 +51,14 @@ Public Class clsLanguageStringContainer
 
                                     Console.WriteLine("Es folgt ein Element vom Typ " & reader.Name)
 
-                                    ' The key is the name of the most recent start element, so
-                                    ' a text belongs to the element just before it. For
-                                    ' <root><Aborted>Abgebrochen</Aborted></root>, the entry
-                                    ' is "Aborted" -> "Abgebrochen". The root name is
-                                    ' overwritten before any text arrives.
-                                    sLngKey = reader.Name
+                                    ' The file names each text by its field, and the texts are
+                                    ' looked up by the field's English default, so the key is
+                                    ' the English text of the field named by the most recent
+                                    ' start element. For <root><Aborted>Abgebrochen</Aborted>
+                                    ' </root>, the entry is "Aborted" -> "Abgebrochen". An
+                                    ' element that names no field keeps its name as the key.
+                                    Dim field = GetType(clsLanguageStringContainer).GetField(reader.Name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                                    sLngKey = If(field Is Nothing, reader.Name, CStr(field.GetValue(Me)))
                                 Case XmlNodeType.Text
 
                                     Console.WriteLine("Es folgt ein Text: " & reader.Value)
@@ -65,10 +67,9 @@ Public Class clsLanguageStringContainer
                                     ' file arrives here as &.
                                     sLngValue = reader.Value
 
-                                    ' SortedList.Add throws ArgumentException on a key it
-                                    ' already holds, so each element name may carry text only
-                                    ' once in the file.
-                                    Lngs.Add(sLngKey, sLngValue)
+                                    ' Fields with the same English default share one entry;
+                                    ' the later text wins.
+                                    Lngs(sLngKey) = sLngValue
 
                                 Case XmlNodeType.Comment
 

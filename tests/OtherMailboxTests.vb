@@ -53,6 +53,23 @@ Public Class OtherMailboxTests
         Assert.Contains("value=""Anmelden""", alice.Html)
     End Sub
 
+    ''' <summary>A language of its own file (not English or German) shows the file's texts, and English where the file has none.</summary>
+    <Fact>
+    Public Sub AFileLanguageShowsTheTextsOfItsFile()
+        Dim folder = Path.Combine(Path.GetTempPath(), "languages-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(folder)
+        File.WriteAllText(folder & "fr-base.xml", "<root><Done>Opération effectuée</Done></root>")
+        GALVENO.Archive.modBase.BaseLanguage = Nothing
+        Try
+            Dim texts As New GALVENO.Archive.clsLanguageStringContainer(folder, "fr")
+            Assert.Equal("Opération effectuée", texts.ReturnLngString(GALVENO.Archive.clsLanguageStringContainer.LngString.Done))
+            Assert.Equal("Error", texts.ReturnLngString(GALVENO.Archive.clsLanguageStringContainer.LngString.ErrorInfo))
+        Finally
+            GALVENO.Archive.modBase.BaseLanguage = Nothing
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub FeedbackIsMailedAndNeedsSubjectAndMessage()
         Dim pickup = Path.Combine(PortalFixture.RunFolder, "mailpickup")
