@@ -363,6 +363,7 @@ Partial Public Class ArchiveConfigPage
         Catch ex As Exception
             ' Nothing is saved: drop the half-filled preferences so the stored ones show again.
             Log.Info("Fill: " + ex.ToString())
+            lblInfo.Text = ex.Message
             MasterDB.Preferences.Refresh()
         End Try
     End Sub

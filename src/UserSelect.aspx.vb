@@ -105,6 +105,8 @@ Public Class UserSelectPage
                 Dim mytime As TimeSpan = waitTime.Elapsed
                 Splasher.Close()
             Catch ex As Exception
+                Splasher.Close()
+                lblInfo.Text = ex.Message
             End Try
         End If
     End Sub

@@ -60,6 +60,8 @@ Public Class SettingsPageTests
         form(Prefix & "tbeMailSrvPort") = "twenty-five"
         form(Prefix & "btSave") = "Save"
         alice.Post(form)
+        ' The page says that the save failed.
+        Assert.Matches("id=""\w*lblInfo""[^>]*>[^<]+<", alice.Html)
 
         AssertChanged(dbBefore, StoredPreferences(), New Dictionary(Of String, String))
         alice.Get("ArchiveConfig.aspx")
