@@ -124,12 +124,12 @@ Partial Public Class PstMessageReader
                                 End Select
                             Next
 
-                            ' Entry id fallback order: the binary EntryId read as ASCII, then
+                            ' Entry id fallback order: the binary EntryId as hex digits, then
                             ' InternetMessageId, then "ParentId-Id".
                             If itm.EntryId Is Nothing OrElse itm.EntryId.Length = 0 Then
                                 d.EntryId = itm.InternetMessageId
                             Else
-                                d.EntryId = System.Text.Encoding.ASCII.GetString(itm.EntryId)
+                                d.EntryId = BitConverter.ToString(itm.EntryId).Replace("-", "")
                             End If
                             If String.IsNullOrEmpty(d.EntryId) Then
                                 ' generowanie unikalnego id (u nas pusty inet message id pojawia sie w 50% przypadków)
