@@ -199,14 +199,12 @@ Public Class clsCIArchiveWeb
             ' Strip a byte order mark from the name of the first header.
             eml.Headers(0).Name = eml.Headers(0).Name.Replace("ï»¿", "")
 
-            If messageStream Is Nothing Then
-                If changedMessageId OrElse messageStream Is Nothing Then
-                    messageStream = eml.GetBytes()
-                End If
+            If changedMessageId OrElse messageStream Is Nothing Then
+                messageStream = eml.GetBytes()
             End If
 
             ' Saving email thought Exchange web service:
-            Dim mail As Independentsoft.Exchange.Message = New Independentsoft.Exchange.Message(New Independentsoft.Exchange.MimeContent(New Independentsoft.Email.Mime.Header(Independentsoft.Email.Mime.StandardHeader.Received, "ci-archive restore tool;" & archiveInfo.RecievedDate.ToString("R")).ToString() & Environment.NewLine & System.Text.Encoding.ASCII.GetString(messageStream)))
+            Dim mail As Independentsoft.Exchange.Message = New Independentsoft.Exchange.Message(New Independentsoft.Exchange.MimeContent(New Independentsoft.Email.Mime.Header(Independentsoft.Email.Mime.StandardHeader.Received, "ci-archive restore tool;" & archiveInfo.RecievedDate.ToString("R")).ToString() & Environment.NewLine & System.Text.Encoding.UTF8.GetString(messageStream)))
             ' Any archived flags are dropped, so the restored message always shows as read and
             ' from the mailbox owner.
             mail.MessageFlags.Clear()

@@ -27,7 +27,7 @@ Public Class ViewerTests
                 "Date: " & Date.UtcNow.ToString("r", Globalization.CultureInfo.InvariantCulture), "Message-ID: <harbour.visit@archive.test>",
                 "MIME-Version: 1.0", "Content-Type: multipart/mixed; boundary=""mixed""", "", "--mixed",
                 "Content-Type: multipart/related; boundary=""related""", "", "--related", "Content-Type: text/html; charset=utf-8", "",
-                "<html><body><p>The harbour tour starts at nine.</p><img src=""cid:logo.png@archive.test""></body></html>", "--related",
+                "<html><body><p>The harbour tour starts at nine.</p><p>Grüße, Bob</p><img src=""cid:logo.png@archive.test""></body></html>", "--related",
                 "Content-Type: image/png; name=""logo.png""", "Content-Disposition: inline; filename=""logo.png""",
                 "Content-ID: <logo.png@archive.test>", "Content-Transfer-Encoding: base64", "", Image, "--related--", "--mixed",
                 "Content-Type: text/plain; name=""notes.txt""", "Content-Disposition: attachment; filename=""notes.txt""", "",
@@ -184,7 +184,7 @@ Public Class ViewerTests
         Assert.Contains("successfully restored in &lt;Inbox&gt;", c.Html)
         Dim inbox = Path.Combine(PortalFixture.RunFolder, "exchange", "alice@archive.test", "Inbox")
         Assert.Contains(Directory.GetFiles(inbox, "*.eml").Select(AddressOf File.ReadAllText),
-                        Function(m) m.Contains("ci-archive restore tool") AndAlso m.Contains("Subject: " & Subject) AndAlso m.Contains("Content-ID: <logo.png@archive.test>"))
+                        Function(m) m.Contains("ci-archive restore tool") AndAlso m.Contains("Subject: " & Subject) AndAlso m.Contains("Content-ID: <logo.png@archive.test>") AndAlso m.Contains("Grüße, Bob"))
     End Sub
 
     <Fact>
