@@ -30,7 +30,7 @@ Partial Public Class PstMessageReader
     End Function
 
     ''' <summary>
-    ''' The entry id FindMessages gives an item: its binary EntryId read as ASCII, else its
+    ''' The entry id FindMessages gives an item: its binary EntryId as hex digits, else its
     ''' InternetMessageId, else "ParentId-Id".
     ''' </summary>
     Private Shared Function EntryIdOf(itm As Independentsoft.Pst.Item) As String
@@ -38,7 +38,7 @@ Partial Public Class PstMessageReader
         If itm.EntryId Is Nothing OrElse itm.EntryId.Length = 0 Then
             id = itm.InternetMessageId
         Else
-            id = System.Text.Encoding.ASCII.GetString(itm.EntryId)
+            id = BitConverter.ToString(itm.EntryId).Replace("-", "")
         End If
         If String.IsNullOrEmpty(id) Then id = String.Format("{0}-{1}", itm.ParentId, itm.Id)
         Return id
